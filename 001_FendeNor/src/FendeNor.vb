@@ -1,0 +1,31 @@
+Module FendeNor
+    Private Const QUIET_FILENAME As String = "quiet.exe"
+    Private Const IXNEREL_FILENAME As String = "ixnerel.exe"
+
+    <STAThread()> _
+    Sub Main()
+        Dim I As Object
+        Dim cArgs As Object
+        ' Built from the current directory, not this program's folder, so the shortcut or
+        ' task's start-in folder decides which file runs.
+        Dim Cmd As Object = Environment.CurrentDirectory & "\" & IXNEREL_FILENAME
+        Dim Params() As String
+
+        If Not FileExists(Cmd) Then
+            MsgBox("Error: """ & IXNEREL_FILENAME & """ not found in current directory """ & Environment.CurrentDirectory & """." & vbCrLf & vbCrLf & _
+                            "This may be because you do not have " & QUIET_FILENAME & " in the same folder as " & IXNEREL_FILENAME & " or you may" & vbCrLf & "not have the current directory set as the same as " & IXNEREL_FILENAME & " in the Windows shortcut or task." & vbCrLf, MsgBoxStyle.Critical)
+            Exit Sub
+        End If
+
+        Params = Environment.GetCommandLineArgs()
+        ' Starts at 1 because element 0 of GetCommandLineArgs is this launcher's own path.
+        For I = 1 To UpBound(Params, 1)
+            ' Arguments are rejoined with single spaces and no added quotes.
+            cArgs = cArgs & Params(I) & " "
+        Next I
+        cArgs = Trim(cArgs)
+
+        RunProgramFile(Cmd, cArgs, False)
+    End Sub
+
+End Module
