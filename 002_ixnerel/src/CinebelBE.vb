@@ -169,7 +169,7 @@ Public Class CinebelBE
                         Exit Do
                     End If
 
-                    lngTempFilePos2 = InStr(lngTempFilePos1 + 1, strTempTheaterList, strFieldDelimeter)
+                    lngTempFilePos2 = InStr(CInt(lngTempFilePos1 + 1), strTempTheaterList, strFieldDelimeter)
                     If lngTempFilePos2 = 0 Then
                         strTempMovieDateList = Mid(strTempTheaterList, lngTempFilePos1)
                         strTempTheaterList = ""
@@ -194,7 +194,7 @@ Public Class CinebelBE
                                 Exit Do
                             End If
 
-                            lngTempFilePos2 = InStr(lngTempFilePos1 + 1, strTempMovieDateList, strItemDelimeter)
+                            lngTempFilePos2 = InStr(CInt(lngTempFilePos1 + 1), strTempMovieDateList, strItemDelimeter)
                             If lngTempFilePos2 = 0 Then
                                 strTempMovieList = Mid(strTempMovieDateList, lngTempFilePos1)
                                 strTempMovieDateList = ""
@@ -292,7 +292,7 @@ Public Class CinebelBE
         strPageURL = Replace(strPageURL, vbTab, "")
         strPageURL = Replace(strPageURL, vbLf, "")
 
-        strTempFile = sTempFolderPath & pstrCity & TEMP_FILE_EXT
+        strTempFile = sTempFolderPath & pstrCity & "-" & CleanUpFileName(pstrTheater) & TEMP_FILE_EXT
 
         '*****************************************************
 
@@ -337,6 +337,8 @@ Public Class CinebelBE
                 ' The first field is parsed by position. "20140603" gives year 2014, month 6, day
                 ' 3.
                 dDateNum = DateSerial(Val(Left(arrTimeInfo(0), 4)), Val(Mid(arrTimeInfo(0), 5, 2)), Val(Mid(arrTimeInfo(0), 7, 2)))
+                ' Showings after the NumDays cutoff (see GetMovieData) are not stored.
+                If dDateNum > DateAdd(DateInterval.Day, Val(sNumDays) - 1, Now) Then Continue For
                 strMovieTimes = arrTimeInfo(1)
                 strMovieInfo = arrTimeInfo(2)
 

@@ -530,9 +530,10 @@ foo:    Return text
 
         Dim file As Object
         Dim fileinfo As IO.FileInfo
-        ' filespec is split at its last backslash into a folder and a wildcard pattern. For
+        ' filespec is split at its last backslash or slash into a folder and a wildcard pattern. For
         ' example, "C:\tmp\*.log" gives the folder "C:\tmp\" and the pattern "*.log".
-        Dim filecollection As Object = IO.Directory.GetFiles(GetSubStringFirstLast(filespec, "", "\") & "\", GetSubStringLastFirst(filespec, "\", ""))
+        Dim nSplit As Integer = Math.Max(InStrRev(filespec, "\"), InStrRev(filespec, "/"))
+        Dim filecollection As Object = IO.Directory.GetFiles(Left(filespec, nSplit), Mid(filespec, nSplit + 1))
 
         ' retv stays Nothing when every delete succeeds, and otherwise holds only the last
         ' failure's text.

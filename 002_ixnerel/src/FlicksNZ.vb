@@ -174,9 +174,9 @@ Public Class FlicksNZ
                     ' e.g. "1:00pm, 3:30pm, " becomes "1:00pm 3:30pm".
                     Dim vals = oTemp4.ToString.Split(",")
                     oTemp4 = ""
-                    For Each val In vals
-                        If val.Trim <> "" Then
-                            oTemp4 += val.Trim + " "
+                    For Each sVal In vals
+                        If sVal.Trim <> "" Then
+                            oTemp4 += sVal.Trim + " "
                         End If
                     Next
                     If oTemp4.ToString.EndsWith(" ") Then

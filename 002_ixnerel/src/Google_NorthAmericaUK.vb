@@ -222,7 +222,7 @@ Implements IDisposable
                 sGoogleCountrySuffix = " UK"
         End Select
         ' Day offset from today. For example, tomorrow gives date=1.
-        nDaysBeyond = DateDiff(DateInterval.DayOfYear, Now.ToShortDateString, Me.dTargetDate.ToShortDateString)
+        nDaysBeyond = DateDiff(DateInterval.DayOfYear, Now.Date, Me.dTargetDate.Date)
 
         ' A cached page is reused and no download is made.
         If Not FileExists(Me.sTempFolderPath & THEATER_TEMP_NAME & Format(Me.dTargetDate, DATE_URL_FORMAT) & THEATER_TEMP_EXT) Then

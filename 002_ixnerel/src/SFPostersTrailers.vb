@@ -36,7 +36,7 @@ Public Class SFPostersTrailers
 
     Private sMovieTitle As String
 
-    Public Sub New(ByRef newMediaLibrary As MediaLibrary, ByRef newLogFile As ixnerel.LogFile, ByVal TempFolderPath As String, _
+    Public Sub New(ByRef newMediaLibrary As MediaLibrary, ByRef newLogFile As LogFile, ByVal TempFolderPath As String, _
                    ByVal TrailerMovieTag As String, ByVal TrailerFolderPath As String, _
                    ByVal PosterImageTag As String, ByVal PosterFolderPath As String, ByVal DownloadFile As Boolean)
 

@@ -18,8 +18,8 @@ Public Class TMDB
 #End Region
 
 #Region "Local Variables"
-    Private oMediaLibrary As ixnerel.MediaLibrary
-    Private oLogFile As ixnerel.LogFile
+    Private oMediaLibrary As MediaLibrary
+    Private oLogFile As LogFile
 
     Private bDownloadExtraDetails As Boolean
     Private bDownloadFanArt As Boolean
@@ -32,7 +32,7 @@ Public Class TMDB
 #End Region
 
 #Region "Constructor"
-    Public Sub New(ByRef newMediaLibrary As ixnerel.MediaLibrary, ByRef newLogFile As ixnerel.LogFile, ByVal PosterImageTag As String, ByVal PosterFolderPath As String, ByVal BackDropTag As String, ByVal BackDropPath As String, ByVal DownloadExtraDetails As String, ByVal DownloadFanArt As String)
+    Public Sub New(ByRef newMediaLibrary As MediaLibrary, ByRef newLogFile As LogFile, ByVal PosterImageTag As String, ByVal PosterFolderPath As String, ByVal BackDropTag As String, ByVal BackDropPath As String, ByVal DownloadExtraDetails As String, ByVal DownloadFanArt As String)
 
         oMediaLibrary = newMediaLibrary
         oLogFile = newLogFile
