@@ -10,6 +10,13 @@ Imports ixnerel
 Public Module Support
     Private ReadOnly oServer As StandInWeb.StandInServer = StartServer()
 
+    ''' <summary>The stand-in's proxy address, for programs that the tests start.</summary>
+    Public ReadOnly Property ProxyUrl As String
+        Get
+            Return "http://127.0.0.1:" & oServer.Port
+        End Get
+    End Property
+
     Private Function StartServer() As StandInWeb.StandInServer
         Dim server As New StandInWeb.StandInServer(0, Path.Combine(AppContext.BaseDirectory, "listings.xml"))
         server.Start()
