@@ -78,7 +78,7 @@ Public Class Belbios_NL_Common_Declarations
         lcIndex = InStr(lcRes, "<select name=""city""")
         If lcIndex = 0 Then Exit Function
 
-        lcRes = Mid(lcRes, lcIndex)
+        lcRes = GetSubString(Mid(lcRes, lcIndex), "", "</select>")
         lcIndex = InStr(lcRes, "<option")
         If lcIndex = 0 Then Exit Function
 
