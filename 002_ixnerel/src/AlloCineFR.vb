@@ -180,6 +180,7 @@ Public Class AlloCineFR : Inherits AlloCine_FR_Common_Declarations : Implements 
 			For j = 0 To Common.UpBound(Me.asMovieList, 1)
 				' Me.sTitle must be set here because GetMoreMovieData stores every value under it.
 				Me.sTitle = Me.asMovieList(j)
+				If Me.GetMovieTimes(sTheaterHTML, Me.asMovieUrl(j)) = "N/A" Then Continue For ' no showing on this day: no row
 				Me.oMediaLibrary.AddLocation(Me.sTheater, Format(Me.dTargetDate, DATE_VIEW_FORMAT), Me.sTitle)
 				Me.oMediaLibrary.AddLocationValue _
 					( _
