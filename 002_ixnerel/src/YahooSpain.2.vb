@@ -63,6 +63,7 @@ Public Class YahooSpain : Inherits Yahoo_Spain_Common_Declarations : Implements 
         oMediaLibrary.AddMediaTag(sPosterImageTag)
         oMediaLibrary.AddMediaTag(CRITICS_GRADE)
         oMediaLibrary.AddMediaTag(RATING)
+        oMediaLibrary.AddMediaTag(DURATION)
         oMediaLibrary.AddMediaTag(STARRING)
         oMediaLibrary.AddMediaTag(DIRECTOR)
         oMediaLibrary.AddMediaTag(RELEASE_DATE)
@@ -308,12 +309,12 @@ Public Class YahooSpain : Inherits Yahoo_Spain_Common_Declarations : Implements 
 
         sMovieLink = moviehtml
         ' The link is the quoted href ending just before the title's anchor text, prefixed with
-        ' the site host; "" means it was not found.
+        ' the site host; "N/A" means it was not found.
         sMovieLink = Common.GetSubString(sMovieLink, "", """>" & stitle)
         sMovieLink = Common.GetSubStringLastFirst(sMovieLink, """", "")
 
         If sMovieLink = "N/A" Then
-            Return ""
+            Return "N/A"
         Else
             Return "http://es.movies.yahoo.com" & sMovieLink
 
