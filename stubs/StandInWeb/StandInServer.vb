@@ -55,10 +55,15 @@ Public Class StandInServer
                 Dim ask As WebAsk = WebAsk.Read(stream, XElement.Load(sListingsFile))
                 If ask Is Nothing Then Return
                 Dim answer As WebAnswer = Nothing
-                For Each m In aoSites
-                    answer = CType(m.Invoke(Nothing, {ask}), WebAnswer)
-                    If answer IsNot Nothing Then Exit For
-                Next
+                Try
+                    For Each m In aoSites
+                        answer = CType(m.Invoke(Nothing, {ask}), WebAnswer)
+                        If answer IsNot Nothing Then Exit For
+                    Next
+                Catch ex As TargetInvocationException
+                    ' A request that a module cannot read (a missing parameter, say) is an unknown URL.
+                    answer = Nothing
+                End Try
                 If answer Is Nothing Then answer = WebAnswer.NotFound()
                 answer.Write(stream, ask.Method = "HEAD")
             Catch ex As IOException
