@@ -618,7 +618,7 @@ Implements IDisposable
         For i = 0 To UpBound(sAlias, 1)
             For Each sMediaFileName In sFiles
                 ' Always use the MediaAlias (for naming too)!
-                If LCase(CleanUpFileName(Replace(sAlias(i), " &amp; ", " & "))) = LCase(GetSubStringLastLast(sMediaFileName, "\", ".")) Then
+                If LCase(CleanUpFileName(Replace(sAlias(i), " &amp; ", " & "))) = LCase(Path.GetFileNameWithoutExtension(sMediaFileName)) Then
                     ' Here we check only the name of the file not the extension
                     ' So it's OK to have different extension than the name 
                     ' of the media file. For example the name of the media is 

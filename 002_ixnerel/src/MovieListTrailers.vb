@@ -343,6 +343,7 @@ FindTrailer:
             Do
                 ' Each label search starts from the end, so the last matching link on the page
                 ' wins.
+                sTempString = "N/A"
                 iPos = sTemp.ToString.Length
                 sFileTypeExt = aryQuality(CInt(i))
                 Do
@@ -396,7 +397,7 @@ FindTrailer:
                 sTemp = GetSubStringFirstLast(CStr(sTemp), "", CStr(sFileTypeExt))
             End If
             If sTemp <> "N/A" Then
-                sTemp = sTemp & sFileTypeExt
+                sTemp = sTemp & ".mov"
                 sFileTypeExt = "http://"
                 sTemp = GetSubStringLastFirst(CStr(sTemp), CStr(sFileTypeExt), "")
                 If sTemp <> "N/A" Then
