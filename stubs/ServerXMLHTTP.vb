@@ -39,25 +39,28 @@ Public Class ServerXMLHTTP
         Return oDone.WaitOne(If(timeoutSeconds Is Nothing, Timeout.Infinite, CInt(timeoutSeconds) * 1000))
     End Function
 
+    ''' <summary>
+    ''' Any failure (a bad URL, a lost connection) still ends the request, with status 0, so the
+    ''' caller does not wait out its timeout and no exception escapes the worker thread.
+    ''' </summary>
     Private Sub Fetch()
-        Dim oRequest As HttpWebRequest = CType(WebRequest.Create(sUrl), HttpWebRequest)
-        oRequest.Method = sMethod
-        Dim oResponse As HttpWebResponse
         Try
-            oResponse = CType(oRequest.GetResponse(), HttpWebResponse)
-        Catch ex As WebException When ex.Response IsNot Nothing
-            oResponse = CType(ex.Response, HttpWebResponse)
-        Catch ex As WebException
-            oResponse = Nothing
-        End Try
-        If oResponse IsNot Nothing Then
+            Dim oRequest As HttpWebRequest = CType(WebRequest.Create(sUrl), HttpWebRequest)
+            oRequest.Method = sMethod
+            Dim oResponse As HttpWebResponse
+            Try
+                oResponse = CType(oRequest.GetResponse(), HttpWebResponse)
+            Catch ex As WebException When ex.Response IsNot Nothing
+                oResponse = CType(ex.Response, HttpWebResponse)
+            End Try
             Using oBuffer As New MemoryStream()
                 oResponse.GetResponseStream().CopyTo(oBuffer)
                 responseBody = oBuffer.ToArray()
                 status = oResponse.StatusCode
             End Using
             oResponse.Close()
-        End If
+        Catch ex As Exception
+        End Try
         readyState = 4
         oDone.Set()
     End Sub

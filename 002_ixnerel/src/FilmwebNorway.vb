@@ -104,7 +104,7 @@ Public Class FilmwebNorway
                 ' Narrows the page to the text after the target date's heading, then to the movie
                 ' table starting at "FILMTITTEL".
                 sTheaterHTML = GetSubString(sTheaterHTML, Format(dTargetDate, DATE_VIEW_FORMAT), "")
-                sTheaterHTML = GetSubStringFirstLast(sTheaterHTML, "FILMTITTEL", "</table")
+                sTheaterHTML = GetSubString(sTheaterHTML, "FILMTITTEL", "</table")
                 GetMovieList(sTheaterHTML)
 
                 For iMovie = 0 To UpBound(asMovieList, 1)

@@ -96,6 +96,7 @@ Public Class KinoGermany
         oMediaLibrary.AddMediaTag(TRAILER_AVAILABLE)
         oMediaLibrary.AddMediaTag(GENRE)
         oMediaLibrary.AddMediaTag(RELEASE_DATE)
+        oMediaLibrary.AddMediaTag(PLOT_OUTLINE)
         oMediaLibrary.AddMediaTag(DURATION)
         'The below For...Next loop loops through each theater in the theater list being used for this movie grabber and grabs all the movies
         'currently playing at that theater.
@@ -290,7 +291,7 @@ Public Class KinoGermany
             'So, gotta make the url. Strip up to the last slash...
             Dim g As Integer = url.LastIndexOf("/")
             If g > 0 Then
-                Dim newcreditsurl As String = url.Substring(0, g - 1) + "/credits" + url.Substring(g)
+                Dim newcreditsurl As String = url.Substring(0, g) + "/credits" + url.Substring(g)
                 moviehtml = Common.SaveWebPageToStringCodePage(newcreditsurl, "ISO-8859-1", False)
             End If
         End If
@@ -338,7 +339,7 @@ Public Class KinoGermany
             'So, gotta make the url. Strip up to the last slash...
             Dim g As Integer = url.LastIndexOf("/")
             If g > 0 Then
-                Dim newcreditsurl As String = url.Substring(0, g - 1) + "/trailer" + url.Substring(g)
+                Dim newcreditsurl As String = url.Substring(0, g) + "/trailer" + url.Substring(g)
                 moviehtml = Common.SaveWebPageToStringCodePage(newcreditsurl, "ISO-8859-1", False)
             End If
         End If
