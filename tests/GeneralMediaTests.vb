@@ -5,13 +5,12 @@ Public Class GeneralMediaTests
 
     ''' <summary>The library as Belgium fills it (Gent: Film Alpha, Beta and Gamma), without the country's posters.</summary>
     Private Function Belgium() As MediaLibrary
-        Return Showtimes("Belgium", "Gent", "Kinepolis Gent|Sphinx", "PosterQuality=None", "TrailerQuality=None")
+        Return Showtimes("Belgium", "Gent", "Kinepolis Gent|Sphinx")
     End Function
 
     ''' <summary>A config with only the given general media settings on; its folder is the config's.</summary>
     Private Function MediaConfig(ParamArray settings As String()) As String
-        Dim off As String() = {"DownloadExtraDetails=False", "DownloadExtraDetailsTMDB=False", "DownloadFanArt=False", "PosterQuality=None", "TrailerQuality=None"}
-        Return NewConfig(Locations("Belgium", "Gent", "Kinepolis Gent|Sphinx"), off.Concat(settings).ToArray())
+        Return NewConfig(Locations("Belgium", "Gent", "Kinepolis Gent|Sphinx"), MediaOff.Concat(settings).ToArray())
     End Function
 
     Private Function Values(library As MediaLibrary, film As String, ParamArray tags As String()) As String()

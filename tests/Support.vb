@@ -64,10 +64,13 @@ Public Module Support
         Return {result...<Active>.Value, result...<Inactive>.Value}
     End Function
 
-    ''' <summary>Gathers one country's showtimes as the program does, with the given settings.</summary>
+    ''' <summary>The media steps that the sample config turns on, turned off: a test turns on what it checks.</summary>
+    Public ReadOnly MediaOff As String() = {"DownloadExtraDetails=False", "DownloadExtraDetailsTMDB=False", "DownloadFanArt=False", "PosterQuality=None", "TrailerQuality=None", "RemoveOldMedia=False"}
+
+    ''' <summary>Gathers one country's showtimes as the program does, with the media off and the given settings.</summary>
     Public Function Showtimes(country As String, cities As String, active As String, ParamArray settings As String()) As MediaLibrary
         Dim library As New MediaLibrary()
-        GetCountryMovieData(Start(NewConfig(Locations(country, cities, active), settings)), library, country, cities, active)
+        GetCountryMovieData(Start(NewConfig(Locations(country, cities, active), MediaOff.Concat(settings).ToArray())), library, country, cities, active)
         Return library
     End Function
 
