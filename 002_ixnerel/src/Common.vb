@@ -850,7 +850,7 @@ retry:
                 WriteTextFileUTF8(filepath, True, html)
             End If
 
-            myWebResponse = Nothing
+            myWebResponse.Close()
         End If
 
         myWebRequest = Nothing
@@ -909,7 +909,7 @@ retry:
             html = responseStreamReader.ReadToEnd
             On Error GoTo 0
 
-            myWebResponse = Nothing
+            myWebResponse.Close()
         End If
 
         myWebRequest = Nothing
