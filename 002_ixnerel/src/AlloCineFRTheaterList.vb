@@ -3,10 +3,12 @@ Public Class AlloCineFRTheaterList
 
     Implements IDisposable
 
+    Private sCityName As String
 
     Public Sub New(ByVal CityLocation As String, _
                    ByVal TempFolderPath As String)
         sCityLocation = CleanUpURL(CityLocation, False)
+        sCityName = CityLocation
         sTempFolderPath = TempFolderPath
         CreateTheaterList()
     End Sub
@@ -73,10 +75,10 @@ Public Class AlloCineFRTheaterList
 
                 Dim lc As String
                 ' The text after the last " - " holds the location. A row matches when it ends
-                ' with ", <city>" ignoring case and the listed accents.
+                ' with ", <city>" or starts with the city, ignoring case and the listed accents.
                 lc = NormalizeName(GetSubStringLastLast(lcTemp, " - ", ""))
-                If lc.EndsWith(", " & NormalizeName(sCityLocation)) OrElse _
-                   lc.StartsWith(sCityLocation) Then
+                If lc.EndsWith(", " & NormalizeName(sCityName)) OrElse _
+                   lc.StartsWith(NormalizeName(sCityName)) Then
                     'Retain only the city and theater name
                     lcTemp = GetSubString(lcTemp, "", " - ")
                     If Not asTheaterList Is Nothing Then

@@ -60,7 +60,7 @@ Public Class Channel24ZA
         ' Start by downloading the list of cities.
         oLogFile.AddEntry("[C24ZA] Downloading Theater List for " & Format(dTargetDate, DATE_VIEW_FORMAT) & " ...")
         ' The theater list is built straight away, and its name and code arrays share indexes.
-        oTheaterList = New Channel24ZATheaterList(sPostalOrCityLocation, dTargetDate, sTempFolderPath)
+        oTheaterList = New Channel24ZATheaterList(PostalOrCityLocation, dTargetDate, sTempFolderPath)
         asTheaterList = oTheaterList.GetTheaterList
         asTheaterCodeList = oTheaterList.GetTheaterCodeList
 

@@ -14,7 +14,7 @@ Public Class Channel24ZATheaterList
     Public Sub New(ByVal PostalOrCityLocation As String, ByVal TargetDate As Date, ByVal TempFolderPath As String)
 
         ' Save the required location parameters.
-        sPostalOrCityLocation = Common.CleanUpURL(PostalOrCityLocation, False)
+        sPostalOrCityLocation = PostalOrCityLocation
         dTargetDate = TargetDate
         sTempFolderPath = TempFolderPath
 

@@ -46,9 +46,10 @@ Public Class CinebelBE
 
         oMediaLibrary = newMediaLibrary
         oLogFile = newLogFile
-        ' This cleaned form is what every city-column match is compared against, and it names the
-        ' per-city temp file.
+        ' This cleaned form names the per-city temp file. The city column is matched against the
+        ' name as written.
         sPostalOrCityLocation = CleanUpURL(PostalOrCityLocation, False)
+        sCityName = PostalOrCityLocation
         sNumDays = NumDays
         asValidTheaters = ValidTheaters
         sTempFolderPath = TempFolderPath
@@ -145,7 +146,7 @@ Public Class CinebelBE
                     ' The city filter compares against this text case-insensitively and as a
                     ' substring. So a location of "gent" matches any title containing "Gent".
                     strLocationTitle = GetSubString(strTempTheaterList, "<td class=""theatre"">", "<")
-                    If InStr(LCase(strLocationTitle), LCase(sPostalOrCityLocation)) > 0 Then
+                    If InStr(LCase(strLocationTitle), LCase(sCityName)) > 0 Then
                         ' The raw link text is matched against the selection, so names must be
                         ' stored exactly as the site shows them.
                         If ArraySearch(asValidTheaters, strTheaters) > -1 Then

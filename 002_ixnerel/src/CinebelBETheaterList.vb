@@ -8,6 +8,7 @@ Public Class CinebelBETheaterList
 
     Public Sub New(ByVal PostalOrCityLocation As String, ByVal TempFolderPath As String)
         sPostalOrCityLocation = CleanUpURL(PostalOrCityLocation, False)
+        sCityName = PostalOrCityLocation
         sTempFolderPath = TempFolderPath
         CreateTheaterList()
     End Sub
@@ -41,7 +42,7 @@ Public Class CinebelBETheaterList
 
                 ' This uses the same link text and city test as GetMovieData, so names picked from
                 ' this list pass its selection check.
-                If InStr(LCase(strLocation), LCase(sPostalOrCityLocation)) > 0 Then
+                If InStr(LCase(strLocation), LCase(sCityName)) > 0 Then
                     ' The list grows by one per match and keeps the earlier names.
                     ReDim Preserve asTheaterList(UpBound(asTheaterList, 1) + 1)
                     asTheaterList(UpBound(asTheaterList, 1)) = strCode

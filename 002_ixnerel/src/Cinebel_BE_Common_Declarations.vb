@@ -25,6 +25,7 @@ Public Class Cinebel_BE_Common_Declarations
 
     ' These are used to define the current location being Mined.
     Public sPostalOrCityLocation As String
+    Public sCityName As String
     Public lCityIndex As Long
 
     ' This is used to define where the temp folder is.

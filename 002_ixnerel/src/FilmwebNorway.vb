@@ -60,7 +60,7 @@ Public Class FilmwebNorway
         oLogFile.AddEntry("[FilmwebNorway] Downloading Theater List for " & Format(dTargetDate, DATE_VIEW_FORMAT) & " ...")
         ' This constructor already downloads or reuses the programme page, so GetMovieData can
         ' read it from disk later.
-        oTheaterList = New FilmwebNorwayTheaterList(sCityLocation, dTargetDate, sTempFolderPath)
+        oTheaterList = New FilmwebNorwayTheaterList(CityLocation, dTargetDate, sTempFolderPath)
         asTheaterList = oTheaterList.GetTheaterList()
         oLogFile.AddEntry("[FilmwebNorway] Downloaded.")
         oLogFile.AddEntry("")

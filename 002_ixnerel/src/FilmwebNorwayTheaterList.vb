@@ -22,7 +22,7 @@ Public Class FilmwebNorwayTheaterList
         '-------------------------------------------------------------------
 
         'Save parameters in memory for later use.
-        sCityLocation = CleanUpURL(CityLocation, False)
+        sCityLocation = CityLocation
         dTargetDate = TargetDate
         sTempFolderPath = TempFolderPath
 

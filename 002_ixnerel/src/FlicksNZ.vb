@@ -53,7 +53,7 @@ Public Class FlicksNZ
         oLogFile.AddEntry("[FlicksNZ] Downloading Theater List for " & Format(dTargetDate, DATE_VIEW_FORMAT) & " ...")
 		' Constructing the list downloads and parses the city's theater list straight away.
 		' GetMovieData depends on that.
-		oTheaterList = New FlicksNZTheaterList(sCityLocation, sTempFolderPath)
+		oTheaterList = New FlicksNZTheaterList(CityLocation, sTempFolderPath)
 
 		asTheaterList = oTheaterList.GetTheaterList()
         asTheaterCodeList = oTheaterList.GetTheaterCodeList()

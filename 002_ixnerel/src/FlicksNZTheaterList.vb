@@ -10,7 +10,7 @@ Public Class FlicksNZTheaterList
 
 	'***************************************************************
 	Public Sub New(ByVal CityLocation As String, ByVal TempFolderPath As String)
-		sCityLocation = CleanUpURL(CityLocation, False)
+		sCityLocation = CityLocation
 		sTempFolderPath = TempFolderPath
 		CreateTheaterList()
 	End Sub

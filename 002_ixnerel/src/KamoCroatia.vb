@@ -63,7 +63,7 @@ Public Class KamoCroatia
 
         ' The theater list is fetched here in the constructor, so building an instance already
         ' does network or cache work.
-        oTheaterList = New KamoCroatiaTheaterList(sPostalOrCityLocation, dTargetDate, sTempFolderPath)
+        oTheaterList = New KamoCroatiaTheaterList(PostalOrCityLocation, dTargetDate, sTempFolderPath)
         asTheaterList = oTheaterList.GetTheaterList()
         asTheaterURLList = oTheaterList.GetTheaterURLList()
         oLogFile.AddEntry("[KamoIT] Downloaded.")

@@ -9,9 +9,9 @@ Public Class KamoCroatiaTheaterList
     Private Const DATE_URL_FORMAT As String = "yyyy-MM-dd"
 
     Public Sub New(ByVal PostalOrCityLocation As String, ByVal TargetDate As Date, ByVal TempFolderPath As String)
-        ' The location is cleaned here as URL text, and again as HTML text when it is compared, so
-        ' both forms must still match the site's display names.
-        sPostalOrCityLocation = Common.CleanUpURL(PostalOrCityLocation, False)
+        ' The location is kept as written and cleaned as HTML text when it is compared with the
+        ' site's display names.
+        sPostalOrCityLocation = PostalOrCityLocation
         dTargetDate = TargetDate
         sTempFolderPath = TempFolderPath
         CreateTheaterList()
