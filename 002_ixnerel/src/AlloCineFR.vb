@@ -80,7 +80,7 @@ Public Class AlloCineFR : Inherits AlloCine_FR_Common_Declarations : Implements 
 		
 		Me.oMediaLibrary = newMediaLibrary
 		Me.oLogFile = newLogFile
-		Me.sCityLocation = Common.CleanUpURL(CityLocation, False)
+		Me.sCityLocation = CityLocation
 		Me.asValidTheaters = ValidTheaters
 		Me.dTargetDate = TargetDate
 		Me.sPosterImageTag = PosterImageTag
@@ -101,7 +101,7 @@ Public Class AlloCineFR : Inherits AlloCine_FR_Common_Declarations : Implements 
 		)
 		
 		' The theater list is downloaded once, when the object is created.
-		Me.oTheaterList = New AlloCineFRTheaterList(CityLocation, Me.sTempFolderPath)
+		Me.oTheaterList = New AlloCineFRTheaterList(Me.sCityLocation, Me.sTempFolderPath)
 		Me.asTheaterList = Me.oTheaterList.GetTheaterList()
 		Me.asTheaterCodeList = Me.oTheaterList.GetTheaterCodeList()
 		

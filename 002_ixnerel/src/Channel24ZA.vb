@@ -52,7 +52,7 @@ Public Class Channel24ZA
         oLogFile = newLogFile
 
         ' Save the required location parameters.
-        sPostalOrCityLocation = Common.CleanUpURL(PostalOrCityLocation, False)
+        sPostalOrCityLocation = PostalOrCityLocation
         asValidTheaters = ValidTheaters
         dTargetDate = TargetDate
         sTempFolderPath = TempFolderPath
@@ -60,7 +60,7 @@ Public Class Channel24ZA
         ' Start by downloading the list of cities.
         oLogFile.AddEntry("[C24ZA] Downloading Theater List for " & Format(dTargetDate, DATE_VIEW_FORMAT) & " ...")
         ' The theater list is built straight away, and its name and code arrays share indexes.
-        oTheaterList = New Channel24ZATheaterList(PostalOrCityLocation, dTargetDate, sTempFolderPath)
+        oTheaterList = New Channel24ZATheaterList(sPostalOrCityLocation, dTargetDate, sTempFolderPath)
         asTheaterList = oTheaterList.GetTheaterList
         asTheaterCodeList = oTheaterList.GetTheaterCodeList
 

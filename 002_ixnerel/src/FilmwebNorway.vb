@@ -46,9 +46,8 @@ Public Class FilmwebNorway
         'Save parameters in memory for later use.
         oMediaLibrary = newMediaLibrary
         oLogFile = newLogFile
-        ' The theater list cleans the city the same way before matching it after ", " in each
-        ' theater name.
-        sCityLocation = CleanUpURL(CityLocation, False)
+        ' The theater list matches the city as written after ", " in each theater name.
+        sCityLocation = CityLocation
         asValidTheaters = ValidTheaters
         dTargetDate = TargetDate
         sPosterImageTag = PosterImageTag
@@ -60,7 +59,7 @@ Public Class FilmwebNorway
         oLogFile.AddEntry("[FilmwebNorway] Downloading Theater List for " & Format(dTargetDate, DATE_VIEW_FORMAT) & " ...")
         ' This constructor already downloads or reuses the programme page, so GetMovieData can
         ' read it from disk later.
-        oTheaterList = New FilmwebNorwayTheaterList(CityLocation, dTargetDate, sTempFolderPath)
+        oTheaterList = New FilmwebNorwayTheaterList(sCityLocation, dTargetDate, sTempFolderPath)
         asTheaterList = oTheaterList.GetTheaterList()
         oLogFile.AddEntry("[FilmwebNorway] Downloaded.")
         oLogFile.AddEntry("")

@@ -44,7 +44,7 @@ Public Class FlicksNZ
                   ByVal TempFolderPath As String)
         oMediaLibrary = newMediaLibrary
         oLogFile = newLogFile
-		sCityLocation = Common.CleanUpURL(CityLocation, False)
+		sCityLocation = CityLocation
 		asValidTheaters = ValidTheaters
         dTargetDate = TargetDate
         sTempFolderPath = TempFolderPath
@@ -53,7 +53,7 @@ Public Class FlicksNZ
         oLogFile.AddEntry("[FlicksNZ] Downloading Theater List for " & Format(dTargetDate, DATE_VIEW_FORMAT) & " ...")
 		' Constructing the list downloads and parses the city's theater list straight away.
 		' GetMovieData depends on that.
-		oTheaterList = New FlicksNZTheaterList(CityLocation, sTempFolderPath)
+		oTheaterList = New FlicksNZTheaterList(sCityLocation, sTempFolderPath)
 
 		asTheaterList = oTheaterList.GetTheaterList()
         asTheaterCodeList = oTheaterList.GetTheaterCodeList()

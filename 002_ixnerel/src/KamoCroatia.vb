@@ -47,7 +47,7 @@ Public Class KamoCroatia
         oMediaLibrary = newMediaLibrary
         oLogFile = newLogFile
 
-        sPostalOrCityLocation = Common.CleanUpURL(PostalOrCityLocation, False)
+        sPostalOrCityLocation = PostalOrCityLocation
 
         asValidTheaters = ValidTheaters
         iDayOffSet = DayOffSet
@@ -63,7 +63,7 @@ Public Class KamoCroatia
 
         ' The theater list is fetched here in the constructor, so building an instance already
         ' does network or cache work.
-        oTheaterList = New KamoCroatiaTheaterList(PostalOrCityLocation, dTargetDate, sTempFolderPath)
+        oTheaterList = New KamoCroatiaTheaterList(sPostalOrCityLocation, dTargetDate, sTempFolderPath)
         asTheaterList = oTheaterList.GetTheaterList()
         asTheaterURLList = oTheaterList.GetTheaterURLList()
         oLogFile.AddEntry("[KamoIT] Downloaded.")
