@@ -120,7 +120,7 @@ Public Class MsnGermany
         Dim sSearchPattern As String            'Search Pattern
 
         '-- Read the Current Theater File
-        Dim sMsnGermanyHtml As String = ReadTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+        Dim sMsnGermanyHtml As String = ReadTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & sCityLocation & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
         '-- Clean Up the File
         sMsnGermanyHtml = Replace(sMsnGermanyHtml, vbCr, "")
         ' With line breaks removed, the start and end markers passed to GetSubString can match
@@ -452,7 +452,7 @@ Public Class MsnGermany
             sTemp4 = GetSubString(sTemp1, "&DSLVideo=", "")
             '-- Url
             sTemp2 = CleanUpHTMLURL(sTemp3) & "/?file=" & CleanUpHTMLURL(sTemp4) & sStartTag
-            If sTemp2 <> "N/A" Then
+            If sTemp3 <> "N/A" And sTemp4 <> "N/A" Then
                 If sDownloadFile Then
                     ' A trailer already saved under the cleaned title is reused without
                     ' downloading it again.

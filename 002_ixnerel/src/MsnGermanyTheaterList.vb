@@ -17,11 +17,11 @@ Public Class MsnGermanyTheaterList
 		Dim sTempString, sContents, sNextPageFlag, iPageIndex
 
 		'Get the list of theaters from the HTML web site
-		If Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT) = False Then
-			Common.SaveWebPageToFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, _
+		If Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & sCityLocation & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT) = False Then
+			Common.SaveWebPageToFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & sCityLocation & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, _
 				 "http://film.unterhaltung.msn.de/film/kinotimer/?cinema=&film=&genre=&output_by=cinema&date=" & _
 				 Format(dTargetDate, DATE_URL_FORMAT) & "&city=" & sCityLocation, True)
-			sContents = Common.ReadTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+			sContents = Common.ReadTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & sCityLocation & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
 
 			sNextPageFlag = sContents
 			sNextPageFlag = Common.GetSubString(sNextPageFlag, "          weiter", "</a")
@@ -31,23 +31,23 @@ Public Class MsnGermanyTheaterList
 			' GetSubString yields "N/A" when the "weiter" link is absent, which ends paging after
 			' the last page.
 			Do While sNextPageFlag <> "N/A"
-				Common.SaveWebPageToFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, _
+				Common.SaveWebPageToFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & sCityLocation & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, _
 					 ("http://film.unterhaltung.msn.de/film/kinotimer/?cinema=&film=&genre=&output_by=cinema&date=" & _
 					 Format(dTargetDate, DATE_URL_FORMAT)) & "&city=" & sCityLocation & "&page=" & iPageIndex, True)
 
 				' Each page overwrites the same file; the combined pages are written back
 				' afterwards.
-				sNextPageFlag = Common.ReadTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+				sNextPageFlag = Common.ReadTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & sCityLocation & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
 
 				sContents = sContents & sNextPageFlag
 				sNextPageFlag = Common.GetSubString(sNextPageFlag, "          weiter", "</a")
 				iPageIndex = iPageIndex + 1
 			Loop
 
-			Common.WriteTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, True, sContents)
+			Common.WriteTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & sCityLocation & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, True, sContents)
 		End If
 
-		sContents = Common.ReadTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+		sContents = Common.ReadTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & sCityLocation & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
 		sContents = Common.GetSubString(sContents, "alle Kinos", "</select")
 
 		' Each matched option is removed from sContents, so the next search finds the following

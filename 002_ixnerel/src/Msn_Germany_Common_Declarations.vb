@@ -16,8 +16,8 @@ Public Class Msn_Germany_Common_Declarations
     Public Const DEBUG_ON As Boolean = False
     Public Const SOURCE_LABEL As String = "[MsnGermany]"
     ''' <summary>
-    ''' The theater file name is this prefix, the date as yyyyMMdd and THEATER_TEMP_EXT, so 1 Oct
-    ''' 2005 gives "MsnGermany-20051001.tmp".
+    ''' The theater file name is this prefix, the city, the date as yyyyMMdd and THEATER_TEMP_EXT,
+    ''' so Berlin on 1 Oct 2005 gives "MsnGermany-Berlin20051001.tmp".
     ''' </summary>
     Public Const THEATER_TEMP_NAME As String = "MsnGermany-"
     Public Const THEATER_TEMP_EXT As String = ".tmp"

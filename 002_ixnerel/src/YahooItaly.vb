@@ -77,7 +77,7 @@ Public Class YahooItaly
         oMediaLibrary.AddMediaTag(PLOT_OUTLINE)
 
         'Download Web Page
-        sWebPage = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & _
+        sWebPage = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & oTheaterList.sPostalOrCityLocation & _
             Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
         ' Line breaks are removed so that markers split across lines still match.
         sWebPage = Replace(sWebPage, vbCr, "")
@@ -350,9 +350,10 @@ Public Class YahooItaly
     End Sub
 
     Public Sub Dispose() Implements System.IDisposable.Dispose
-        ' Removes only the per-movie pages. The theatre cache file is removed by the theatre
-        ' list's own Dispose.
+        ' Removes the per-movie pages, and through the theatre list's own Dispose its cache file,
+        ' also when GetMovieData did not run to the end.
         DeleteFileSpec(sTempFolderPath & "*-yu.tmp")
+        oTheaterList.Dispose()
     End Sub
 
 End Class

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Builds, or reuses from a per-date temp file, the concatenated schedule pages of every cinema for
+''' Builds, or reuses from a per-location, per-date temp file, the concatenated schedule pages of every cinema for
 ''' the location.
 ''' </summary>
 Public Class YahooItalyTheaterList
@@ -22,16 +22,16 @@ Public Class YahooItalyTheaterList
         Dim sWebPage As Object
 
         'Create Temp File
-        If Not FileExists(sTempFolderPath & THEATER_TEMP_NAME & _
+        If Not FileExists(sTempFolderPath & THEATER_TEMP_NAME & sPostalOrCityLocation & _
                 Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT) Then
-            SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & _
-                Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, _
+            SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & sPostalOrCityLocation & _
+                Format(dTargetDate, DATE_FILE_FORMAT) & TEMP_FILE_EXT, _
                 "http://it.movies.yahoo.com/cinemas/index.html?zip=" & _
                 sPostalOrCityLocation & "&sp=sel", True)
 
             'Create Theater List 
-            sWebPage = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & _
-                Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+            sWebPage = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & sPostalOrCityLocation & _
+                Format(dTargetDate, DATE_FILE_FORMAT) & TEMP_FILE_EXT)
             ' Keeps only the cinema options after "Tutti i cinema". "value=" is added back because
             ' cutting at the marker drops it.
             sWebPage = GetSubString(sWebPage, "value="""">Tutti i cinema</option>", _
@@ -48,15 +48,15 @@ Public Class YahooItalyTheaterList
                 If sCinemaNum <> "N/A" Then
                     Dim sCinemaUrl As String = "http://it.movies.yahoo.com/cinemas/index.html?dt=" & Format(dTargetDate, DATE_URL_FORMAT) & _
                         "&cid=" & sCinemaNum & "&zip=" & sPostalOrCityLocation & "&sp=mov"
-                    ' Every cinema page overwrites the same file, so it must be read back before
-                    ' the next download.
-                    SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & _
-                        Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, _
+                    ' Every cinema page overwrites the same working file, so it must be read back
+                    ' before the next download; the cache file is written only once all are read.
+                    SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & sPostalOrCityLocation & _
+                        Format(dTargetDate, DATE_FILE_FORMAT) & TEMP_FILE_EXT, _
                         sCinemaUrl, True)
 
                     'Add temp page to temp variable
-                    sPage = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & _
-                        Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+                    sPage = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & sPostalOrCityLocation & _
+                        Format(dTargetDate, DATE_FILE_FORMAT) & TEMP_FILE_EXT)
                     sPage = Replace(sPage, vbCr, "")
                     sPage = Replace(sPage, vbLf, "")
                     sTemp = sTemp & sPage
@@ -65,12 +65,12 @@ Public Class YahooItalyTheaterList
                 sWebPage = GetSubString(sWebPage, "</option>", "")
             Loop While sWebPage <> "N/A"
 
-            ' The file finally holds all cinema pages joined together, replacing the index page.
-            WriteTextFile(sTempFolderPath & THEATER_TEMP_NAME & _
+            ' The cache file holds all cinema pages joined together.
+            WriteTextFile(sTempFolderPath & THEATER_TEMP_NAME & sPostalOrCityLocation & _
                 Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, True, sTemp)
         End If
 
-        sWebPage = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & _
+        sWebPage = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & sPostalOrCityLocation & _
             Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
         ' Each cinema page yields one name: the text after "del cinema <strong>" up to
         ' "</strong>", found after that page's "ai cercato <strong>".

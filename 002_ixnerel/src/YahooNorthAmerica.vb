@@ -155,7 +155,7 @@ Public Class YahooNorthAmerica
     'Only movie html is provided via an argument at a time.
     Dim varMovieTimes, varData As Object
     ' Keep only the current cell, ending at whichever comes first, the next "<td" or "</tr>".
-    If Len(Common.GetSubString(moviehtml, "", "<td")) < Len(Common.GetSubString(moviehtml, "", "</tr>")) Then
+    If InStr(moviehtml, "<td", CompareMethod.Text) > 0 And Len(Common.GetSubString(moviehtml, "", "<td")) < Len(Common.GetSubString(moviehtml, "", "</tr>")) Then
       moviehtml = Common.GetSubString(moviehtml, "", "<td")
     Else
       moviehtml = Common.GetSubString(moviehtml, "", "</tr>")
@@ -192,7 +192,7 @@ Public Class YahooNorthAmerica
   ''' </summary>
   Private Function GetNextMovieData(ByVal theaterhtml As String) As String
     Dim varLink, varData As Object
-    If Len(Common.GetSubString(theaterhtml, "", "<td")) < Len(Common.GetSubString(theaterhtml, "", "</tr>")) Then
+    If InStr(theaterhtml, "<td", CompareMethod.Text) > 0 And Len(Common.GetSubString(theaterhtml, "", "<td")) < Len(Common.GetSubString(theaterhtml, "", "</tr>")) Then
       theaterhtml = Common.GetSubString(theaterhtml, "", "<td")
     Else
       theaterhtml = Common.GetSubString(theaterhtml, "", "</tr>")

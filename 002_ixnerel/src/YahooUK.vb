@@ -175,7 +175,7 @@ Public Class YahooUK
             sTempMovieName = Trim(sTempMovieName)
 
             If (InStr(sTempMovieName, " (") > 0) Then
-                sTempMovieName = GetSubStringFirstLast(sTempMovieName, "", " (")
+                sTempMovieName = GetSubString(sTempMovieName, "", " (")
             End If
 
             ' This is the last space-separated word, which is compared with the classification

@@ -4,7 +4,8 @@ Public Class Yahoo_Italy_Common_Declarations
     Public Const DEBUG_ON As Boolean = False
     Public Const SOURCE_LABEL As String = "[YahooIT]"
     ''' <summary>
-    ''' The theatre cache file is named "YahooIT-yyyyMMdd.tmp". The Dispose wildcards depend on
+    ''' The theatre cache file is named "YahooIT-<location>yyyyMMdd.tmp", and the pages it is built
+    ''' from are downloaded to "YahooIT-<location>yyyyMMdd-yu.tmp". The Dispose wildcards depend on
     ''' these prefixes and suffixes.
     ''' </summary>
     Public Const THEATER_TEMP_NAME As String = "YahooIT-"
