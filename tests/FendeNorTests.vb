@@ -9,12 +9,16 @@ Public Class FendeNorTests
         Return Process.Start(info)
     End Function
 
-    <Fact>
-    Public Sub StartsIxnerelWithItsArguments()
+    ''' <summary>A config name with a space must reach ixnerel as one argument.</summary>
+    <Theory>
+    <InlineData("config.xml")>
+    <InlineData("my config.xml")>
+    Public Sub StartsIxnerelWithItsArguments(configName As String)
         Dim config As String = NewConfig(Locations("Belgium", "Gent", "Sphinx|Studio Skoop"))
         Dim folder As String = Path.GetDirectoryName(config)
+        If configName <> "config.xml" Then File.Move(config, Path.Combine(folder, configName))
         File.Copy(Path.Combine(AppContext.BaseDirectory, "ixnerel.exe"), Path.Combine(folder, "ixnerel.exe"))
-        Launch(folder, "config.xml /u").WaitForExit()
+        Launch(folder, """" & configName & """ /u").WaitForExit()
         Dim inactive As String = ""
         For i = 1 To 60
             Threading.Thread.Sleep(500)

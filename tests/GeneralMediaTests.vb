@@ -90,4 +90,42 @@ Public Class GeneralMediaTests
         Assert.Contains("<image>" & folder & "/posters\Film Gamma.jpg</image>", File.ReadAllText(folder & "/movies.xml"))
         Assert.True(File.Exists(folder & "/movies.xsd"))
     End Sub
+
+    ''' <summary>
+    ''' Apple's search page fetched as AppleTrailers does, through a one-answer proxy that sends the
+    ''' stand-in's page chunked (no Content-Length) or an empty body with Content-Length 0.
+    ''' </summary>
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub AppleSearchPageIsSavedWithoutALength(chunked As Boolean)
+        Dim url As String = "http://www.apple.com/trailers/home/scripts/quickfind.php?q=Film%20Alpha"
+        Dim page As String = If(chunked, New Net.WebClient With {.Proxy = New Net.WebProxy(ProxyUrl)}.DownloadString(url), "")
+        Assert.Equal(chunked, page.Contains("{""title"":""Film Alpha"""))
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim serve As Threading.Tasks.Task = Threading.Tasks.Task.Run(
+            Sub()
+                Using client As Net.Sockets.TcpClient = listener.AcceptTcpClient(), reader As New StreamReader(client.GetStream())
+                    Do While reader.ReadLine() <> ""
+                    Loop
+                    Dim answer As String = "HTTP/1.1 200 OK" & vbCrLf & If(chunked, "Transfer-Encoding: chunked", "Content-Length: 0") & vbCrLf & "Connection: close" & vbCrLf & vbCrLf &
+                                           If(chunked, Hex(page.Length) & vbCrLf & page & vbCrLf & "0" & vbCrLf & vbCrLf, "")
+                    Dim bytes As Byte() = Text.Encoding.ASCII.GetBytes(answer)
+                    client.GetStream().Write(bytes, 0, bytes.Length)
+                End Using
+            End Sub)
+        Dim saved As String = Path.Combine(Path.GetTempPath(), "AppleTrailers-" & Guid.NewGuid().ToString("N") & "-Index.tmp")
+        Dim proxy As Net.IWebProxy = Net.WebRequest.DefaultWebProxy
+        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:" & CType(listener.LocalEndpoint, Net.IPEndPoint).Port)
+        Try
+            Assert.True(SaveWebPageToFile_UserAgent(saved, url, "User-Agent: iTunes/7.0 (Windows)", True))
+            Assert.True(serve.Wait(5000))
+        Finally
+            Net.WebRequest.DefaultWebProxy = proxy
+            listener.Stop()
+        End Try
+        Assert.True(File.Exists(saved))
+        Assert.Equal(page, File.ReadAllText(saved))
+    End Sub
 End Class

@@ -78,9 +78,6 @@ Module Common
 		htmltext = Replace(htmltext, "&nbsp;", " ")
 		htmltext = Replace(htmltext, "&quot;", ControlChars.Quote)
 		htmltext = Replace(htmltext, "&#34;", ControlChars.Quote)
-		' &amp; is decoded after the other entities, so "&amp;quot;" ends as "&quot;" rather than
-		' a quote mark.
-		htmltext = Replace(htmltext, "&amp;", "&")
 		htmltext = Replace(htmltext, "&#60;", "<")
 		htmltext = Replace(htmltext, "&#62;", ">")
 		htmltext = Replace(htmltext, "&#193;", "Á")
@@ -95,6 +92,9 @@ Module Common
 		htmltext = Replace(htmltext, "&#246;", "ö")
 		htmltext = Replace(htmltext, "&#248;", "ø")
 		htmltext = Replace(htmltext, "&#252;", "ü")
+		' &amp; is decoded after the other entities, so "&amp;quot;" ends as "&quot;" rather than
+		' a quote mark.
+		htmltext = Replace(htmltext, "&amp;", "&")
 		Return htmltext
 	End Function
 
@@ -370,7 +370,10 @@ Module Common
 			.fFlags = vFlags
 		End With
 		Try
-			Call Shell32_SHFileOperationA(sfo)
+			If Shell32_SHFileOperationA(sfo) <> 0 Then
+				Shell32_FileOperation = "File Operation Failed"
+				Exit Function
+			End If
 		Catch ex As Exception
 			Shell32_FileOperation = ex.ToString
 			Exit Function
@@ -419,13 +422,15 @@ tryagain:
 	Sub SaveWebPageToFile_UserAgent(ByVal filepath As String, ByVal url As String, ByVal useragent As String, Optional ByVal overwrite As Boolean = True)
 		On Error GoTo tryagain
 		Dim starttime As Date
+' Each retry resumes here, so it sends a new request; a spent one cannot be sent again.
+sendrequest:
 		Dim headobj As HttpWebRequest = HttpWebRequest.Create(url)
 		' INTERNET_RETRY doubles here as the request timeout in milliseconds, which is 5 seconds
 		' per attempt.
 		headobj.Timeout = INTERNET_RETRY
 		headobj.UserAgent = useragent
 		Dim respobj As HttpWebResponse = headobj.GetResponse
-		Dim bodystream As New StreamReader(respobj.GetResponseStream(), System.Text.Encoding.Default, False, respobj.ContentLength)
+		Dim bodystream As New StreamReader(respobj.GetResponseStream(), System.Text.Encoding.Default, False)
 		Dim pagetext As String = bodystream.ReadToEnd
 		Call WriteTextFile(filepath, overwrite, pagetext)
 		bodystream.Close()
@@ -443,7 +448,7 @@ tryagain:
 			Exit Sub
 		End If
 		Thread.Sleep(INTERNET_RETRY)
-		Resume
+		Resume sendrequest
 	End Sub
 
 	Function SaveWebPageToFile_XML2_Valid() As Boolean
@@ -504,6 +509,8 @@ tryagain:
 	Function HttpFileSize(ByVal url As String) As Long
 		On Error GoTo tryagain
 		Dim starttime As Date
+' Each retry resumes here, so it sends a new request; a spent one cannot be sent again.
+sendrequest:
 		Dim headobj As HttpWebRequest = HttpWebRequest.Create(url)
 		headobj.Timeout = INTERNET_RETRY
 		Dim respobj As HttpWebResponse = headobj.GetResponse
@@ -518,13 +525,14 @@ tryagain:
 		' two cases apart.
 		If DateDiff("s", starttime, Now) > INTERNET_TIMEOUT Then Return -1
 		Thread.Sleep(INTERNET_RETRY)
-		Resume
+		Resume sendrequest
 	End Function
 
 	Function GetRegKeyLM(ByVal tree As String, ByVal key As String) As String
 		' tree must exist, because OpenSubKey returns Nothing otherwise and GetValue then throws.
 		Dim myregkey = Registry.LocalMachine.OpenSubKey(tree)
 		GetRegKeyLM = myregkey.GetValue(key)
+		myregkey.Close()
 		myregkey = Nothing
 	End Function
 
@@ -532,6 +540,7 @@ tryagain:
 		' CreateSubKey opens the key for writing, creating it if needed.
 		Dim myregkey = Registry.CurrentUser.CreateSubKey(tree)
 		myregkey.SetValue(key, value) 'overwrite or create
+		myregkey.Close()
 		myregkey = Nothing
 	End Sub
 

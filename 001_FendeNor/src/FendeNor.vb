@@ -20,8 +20,8 @@ Module FendeNor
         Params = Environment.GetCommandLineArgs()
         ' Starts at 1 because element 0 of GetCommandLineArgs is this launcher's own path.
         For I = 1 To UpBound(Params, 1)
-            ' Arguments are rejoined with single spaces and no added quotes.
-            cArgs = cArgs & Params(I) & " "
+            ' Each argument is quoted, so one that holds spaces reaches the child whole.
+            cArgs = cArgs & VBQUOTE & Params(I) & VBQUOTE & " "
         Next I
         cArgs = Trim(cArgs)
 

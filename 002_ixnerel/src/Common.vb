@@ -191,7 +191,6 @@ Module Common
 
     'this function decodes most of the html escape codes
     Public Function CleanUpHtmlText(ByVal htmltext As String) As String
-        htmltext = Replace(htmltext, "&amp;", "&")
         htmltext = Replace(htmltext, "&auml;", "ä")
         htmltext = Replace(htmltext, "&eacute;", "é")
         htmltext = Replace(htmltext, "&egrave;", "è")
@@ -248,6 +247,8 @@ Module Common
         htmltext = Replace(htmltext, "&#249;", "ù")
         htmltext = Replace(htmltext, "&#250;", "ú")
         htmltext = Replace(htmltext, "&#252;", "ü")
+        ' &amp; comes last, so an escaped entity such as "&amp;lt;" ends as the text "&lt;".
+        htmltext = Replace(htmltext, "&amp;", "&")
         If htmltext Is Nothing Then
             Return ""
         Else
@@ -716,7 +717,9 @@ foo:    Return text
         End With
 
         Try
-            Shell32_SHFileOperationA(shf)
+            If Shell32_SHFileOperationA(shf) <> 0 Then
+                Return "File Operation Failed"
+            End If
         Catch ex
             errmsg = ex.ToString
             Return (errmsg)
@@ -802,6 +805,8 @@ retry:
         ' URL-encoded.
         byteData = encAscii.GetBytes(postData)
         Dim requestUri As Uri = New Uri(url)
+        ' Each retry resumes here, so it sends a new request; a spent one cannot be sent again.
+sendrequest:
         myWebRequest = System.Net.WebRequest.Create(requestUri)
         myWebRequest.Method = "POST"
         myWebRequest.ContentType = "application/x-www-form-urlencoded"
@@ -863,7 +868,7 @@ retry:
         End If
         If DateDiff("s", stime, Now) <= INTERNET_TIMEOUT Then
             Thread.Sleep(INTERNET_RETRY)
-            Resume
+            Resume sendrequest
         End If
     End Sub
 
@@ -877,6 +882,8 @@ retry:
 
         byteData = encAscii.GetBytes(postData)
         Dim requestUri As Uri = New Uri(url)
+        ' Each retry resumes here, so it sends a new request; a spent one cannot be sent again.
+sendrequest:
         myWebRequest = System.Net.WebRequest.Create(requestUri)
         myWebRequest.Method = "POST"
         myWebRequest.ContentType = "application/x-www-form-urlencoded"
@@ -923,7 +930,7 @@ retry:
         ' Once the window has passed, the function ends without Return and gives Nothing.
         If DateDiff("s", stime, Now) <= INTERNET_TIMEOUT Then
             Thread.Sleep(INTERNET_RETRY)
-            Resume
+            Resume sendrequest
         End If
     End Function
 
@@ -1194,6 +1201,8 @@ retry:
 
     'this function write a html file to disk specifying a mime like user agent (this doesn't work very well)
     Public Function SaveWebPageToFile_UserAgent(ByVal filepath As String, ByVal url As String, ByVal useragent As String, Optional ByVal overwrite As Boolean = True) As Boolean
+        ' Each retry comes back here, so it sends a new request; a spent one cannot be sent again.
+sendrequest:
         Dim httpWebRequest As Net.HttpWebRequest = DirectCast(System.Net.WebRequest.Create(url), Net.HttpWebRequest)
 
         'is this working?
@@ -1235,6 +1244,7 @@ retry:
                     If DateDiff("s", sTime, Now) <= INTERNET_TIMEOUT Then
                         retrying = True
                         Thread.Sleep(INTERNET_RETRY)
+                        GoTo sendrequest
                     Else
                         retrying = False
                         SaveWebPageToFile_UserAgent = False
@@ -1249,9 +1259,10 @@ retry:
 
         If Not httpWebResponse Is Nothing Then
             Try
-                responseStreamReader = New IO.StreamReader(httpWebResponse.GetResponseStream(), System.Text.Encoding.Default, False, CInt(httpWebResponse.ContentLength))
+                responseStreamReader = New IO.StreamReader(httpWebResponse.GetResponseStream(), System.Text.Encoding.Default, False)
                 httpresult = responseStreamReader.ReadToEnd
             Catch ex2 As Exception
+                SaveWebPageToFile_UserAgent = False
             End Try
             If Not httpresult Is Nothing Then
                 WriteTextFile(filepath, overwrite, httpresult)
@@ -1574,6 +1585,8 @@ retry:
         Dim httpReq As System.Net.HttpWebRequest
         Dim httpResp As System.Net.HttpWebResponse
 
+        ' Each retry resumes here, so it sends a new request; a spent one cannot be sent again.
+sendrequest:
         httpReq = CType(System.Net.HttpWebRequest.Create(url), HttpWebRequest)
         ' The request timeout reuses INTERNET_RETRY, 3000 milliseconds.
         httpReq.Timeout = INTERNET_RETRY
@@ -1594,7 +1607,7 @@ retry:
         End If
         If DateDiff("s", stime, Now) <= INTERNET_TIMEOUT Then
             Thread.Sleep(INTERNET_RETRY)
-            Resume
+            Resume sendrequest
         End If
         Return (-1)
     End Function
@@ -1606,6 +1619,7 @@ retry:
         ' value gives an empty string through CStr.
         Dim regKey As RegistryKey = Registry.LocalMachine.OpenSubKey(tree)
         Dim value As String = CStr(regKey.GetValue(key))
+        regKey.Close()
         regKey = Nothing
         Return (value)
     End Function
@@ -1616,6 +1630,7 @@ retry:
         ' .NET type, for example REG_SZ for a String and REG_DWORD for an Integer.
         Dim regKey As RegistryKey = Registry.CurrentUser.CreateSubKey(tree)
         regKey.SetValue(key, value)
+        regKey.Close()
         regKey = Nothing
     End Sub
 

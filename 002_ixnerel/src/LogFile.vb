@@ -31,7 +31,7 @@ Public Class LogFile
         ' Checked before writing, so the file can exceed MAX_SIZE by one entry; later entries are
         ' silently dropped.
         If FileLen(sFilePath) < MAX_SIZE Then
-            Common.WriteTextFile(sFilePath, False, Format(Date.Now, "yyyy-MM-dd hh.mm.ss") & " " & sAddEntry & ControlChars.CrLf)
+            Common.WriteTextFile(sFilePath, False, Format(Date.Now, "yyyy-MM-dd HH.mm.ss") & " " & sAddEntry & ControlChars.CrLf)
         End If
     End Sub
 
