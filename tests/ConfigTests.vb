@@ -16,6 +16,29 @@ Public Class ConfigTests
         Assert.False(ReadConfigFile(NewConfig(Locations("Belgium", "Gent", "Sphinx"), setting)))
     End Sub
 
+    ''' <summary>RemoveOldMedia cleans these folders, so none of them may be the working directory.</summary>
+    <Theory>
+    <InlineData("PosterFolder")>
+    <InlineData("TrailerFolder")>
+    <InlineData("BackDropFolder")>
+    Public Sub CleanedFolderInTheWorkingDirectoryIsRejected(folder As String)
+        Assert.False(ReadConfigFile(NewConfig(Locations("Belgium", "Gent", "Sphinx"), folder & "=" & Environment.CurrentDirectory)))
+    End Sub
+
+    ''' <summary>The United States listed first: the Netherlands after it still gets its five days and its local posters.</summary>
+    <Fact>
+    Public Sub EnglishCountryFirstLeavesTheNextCountrysDaysAndPosters()
+        Dim config As String = NewConfig(<LocationList>
+                                             <LocationDetails><Country>United States</Country><Locations>10001</Locations><Active>Regal Union Square</Active></LocationDetails>
+                                             <LocationDetails><Country>Netherlands</Country><Locations>Amsterdam</Locations><Active>Pathe Tuschinski</Active></LocationDetails>
+                                         </LocationList>, MediaOff.Concat({"NumberOfDays=5", "PosterQuality=Low"}).ToArray())
+        Dim log As LogFile = Start(config), library As New MediaLibrary()
+        Assert.True(GetCountryMovieData(log, library, "United States", "10001", "Regal Union Square"))
+        Assert.True(GetCountryMovieData(log, library, "Netherlands", "Amsterdam", "Pathe Tuschinski"))
+        Assert.Contains("Pathe Tuschinski|" & Day(4, "MM/dd/yyyy") & "|Film Gamma|18:30", Rows(library))
+        Assert.True(File.Exists(library.GetMediaValue("Film Gamma", "image").Replace("\", "/")), "image: " & library.GetMediaValue("Film Gamma", "image"))
+    End Sub
+
     <Fact>
     Public Sub MalformedLocationFileIsRejected()
         Dim config As String = NewConfig(Locations("Belgium", "Gent", "Sphinx"))

@@ -78,6 +78,45 @@ Public Class GeneralMediaTests
         Assert.False(File.Exists(Path.ChangeExtension(trailer, ".mov")))
     End Sub
 
+    ''' <summary>Cinebel writes "Salt &amp;amp; Pepper"; the trailer on disk is "Salt &amp; Pepper.mov".</summary>
+    <Fact>
+    Public Sub TrailerOnDiskIsFoundForATitleWithAnAmpersand()
+        Dim library As MediaLibrary = Showtimes("Belgium", "Brugge", "Cinema Lumiere"), config As String = MediaConfig("TrailerQuality=Medium")
+        Dim trailer As String = Path.Combine(Path.GetDirectoryName(config), "trailers", "Salt & Pepper.mov")
+        Directory.CreateDirectory(Path.GetDirectoryName(trailer))
+        File.WriteAllText(trailer, "on disk")
+        GetGeneralMovieData(Start(config), library)
+        Assert.Equal({trailer, "Yes"}, {Path.GetFullPath(library.GetMediaValue("Salt &amp; Pepper", "location")), library.GetMediaValue("Salt &amp; Pepper", "Trailer")})
+    End Sub
+
+    ''' <summary>Film Theta's cast rows have no end tags: the IMDB step still ends and reads the fields after the cast.</summary>
+    <Fact>
+    Public Sub ImdbCastWithoutRowEndsDoesNotHang()
+        Dim library As MediaLibrary = Showtimes("Belgium", "Brugge", "Cinema Lumiere"), log As LogFile = Start(MediaConfig("DownloadExtraDetails=True"))
+        Assert.True(Threading.Tasks.Task.Run(Sub() GetGeneralMovieData(log, library)).Wait(TimeSpan.FromSeconds(60)))
+        Assert.Equal({"Jan Kader", "6.9/10", "101 min", "PG"}, Values(library, "Film Theta", "Director", "ImdbUserReview", "Runtime", "Rating"))
+    End Sub
+
+    ''' <summary>
+    ''' Torino's Cinema Massimo (Italy gives the year): Film Delta (2026) is listed after Film Delta Returns (2025), Film Epsilon
+    ''' (2026) after Film Epsilon Saga (no release) and a Film Epsilon of 2019, and Film Zeta's release is "n/d".
+    ''' </summary>
+    <Fact>
+    Public Sub TmdbTakesTheCandidateOfTheFilmsYear()
+        Dim library As MediaLibrary = Showtimes("Italy", "Torino", "Cinema Massimo"), config As String = MediaConfig("DownloadExtraDetailsTMDB=True")
+        GetGeneralMovieData(Start(config), library)
+        Assert.Equal({"7.10", "7.70", "6.60"}, {"Il film Delta", "Il film Epsilon", "Il film Zeta"}.Select(Function(f) library.GetMediaValue(f, "ImdbUserReview")))
+    End Sub
+
+    ''' <summary>TMDB answers Film Eta's details with an empty body: the step gives up on them and keeps the fan art.</summary>
+    <Fact>
+    Public Sub TmdbEmptyAnswerEndsAfterThreeTries()
+        Dim library As MediaLibrary = Showtimes("Italy", "Torino", "Cinema Lux"), config As String = MediaConfig("DownloadExtraDetailsTMDB=True", "DownloadFanArt=True")
+        Dim log As LogFile = Start(config)
+        Assert.True(Threading.Tasks.Task.Run(Sub() GetGeneralMovieData(log, library)).Wait(TimeSpan.FromSeconds(60)))
+        Assert.Equal({"", Path.GetDirectoryName(config) & "/backdrops\Film Eta.jpg"}, Values(library, "Il film Eta", "ImdbUserReview", "Backdrop"))
+    End Sub
+
     <Fact>
     Public Sub RemoveOldMediaDeletesUnreferencedFilesAndSaves()
         Dim library As MediaLibrary = Belgium(), config As String = MediaConfig("PosterQuality=High")

@@ -374,8 +374,9 @@ Public Class IMDB
                         TempString = GetSubString(TempString, "src=""http://ia.media-imdb.com/", """")
                         If TempString <> "N/A" Then
                             ' Everything after "@@" is dropped and ".jpg" added back. For example,
-                            ' "images/M/abc@@._V1_SX100.jpg" gives "images/M/abc@@.jpg".
-                            TempString = GetSubString(TempString, "", "@@") & "@@.jpg"
+                            ' "images/M/abc@@._V1_SX100.jpg" gives "images/M/abc@@.jpg". A name
+                            ' without "@@" is kept as it is.
+                            If InStr(TempString, "@@") > 0 Then TempString = GetSubString(TempString, "", "@@") & "@@.jpg"
                             TempString = "http://ia.media-imdb.com/" & TempString 'Add "_SX104_SY75_SS25" to resize
                             oMediaLibrary.AddMediaValue(movietitle, sPosterImageTag, CStr(TempString))
                         End If
@@ -487,8 +488,11 @@ Public Class IMDB
                     Dim castseparator As String = " ... "
                     ' Each pass replaces one " ... role</tr>" stretch with ", ", leaving the actor
                     ' names separated by commas.
+                    ' A separator with no row end after it ends the loop. GetSubString finds the
+                    ' row end ignoring letter case, so Replace ignores it too.
                     While InStr(TempString, CStr(castseparator)) > 0
-                        TempString = Replace(TempString, CStr(castseparator & GetSubString(TempString, CStr(castseparator), "</tr>") & "</tr>"), ", ")
+                        If GetSubString(TempString, CStr(castseparator), "</tr>") = "N/A" Then Exit While
+                        TempString = Replace(TempString, CStr(castseparator & GetSubString(TempString, CStr(castseparator), "</tr>") & "</tr>"), ", ", 1, -1, CompareMethod.Text)
                     End While
 
                     'If it's in static IMDB format, all the cast is on the single page.

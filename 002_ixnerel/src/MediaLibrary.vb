@@ -136,9 +136,9 @@ Implements IDisposable
         dvDataView = New DataView(dtLocationTable)
 
         For Each drDataRow In dvDataView
-            If drDataRow(LOCATION_NAME) = sLocationName AndAlso _
+            If LCase(drDataRow(LOCATION_NAME)) = LCase(sLocationName) AndAlso _
                drDataRow(LOCATION_DATE) = sDate AndAlso _
-               drDataRow(LOCATION_MEDIA) = sMediaName Then
+               LCase(drDataRow(LOCATION_MEDIA)) = LCase(sMediaName) Then
 
                 Return drDataRow(LOCATION_ID)
 
@@ -301,6 +301,10 @@ Implements IDisposable
         If iIndex >= 0 Then
             Return dvDataView(iIndex)(MEDIA_ID)
         End If
+
+        ' GetMediaNames and GetUniqueMediaAliases hand out a stored "&amp;" as "&", so such a name is
+        ' looked up in its stored form too.
+        If InStr(sMediaName, "&") > 0 And InStr(sMediaName, "&amp;") = 0 Then Return FindMedia(Replace(sMediaName, "&", "&amp;"))
 
         ' Not found
         Return ""
@@ -673,10 +677,14 @@ Implements IDisposable
                             If InStr(sMediaPath, sHttpHeader) = 0 Then
                                 ' Both sides are made absolute, so a relative stored path and the
                                 ' full path from GetFiles compare equal.
-                                If Path.GetFullPath(sMediaPath) = Path.GetFullPath(sFolderPath) Then
-                                    n = True
-                                    Exit For
-                                End If
+                                ' A value that is no local path (e.g. an https link) refers to no file.
+                                Try
+                                    If Path.GetFullPath(sMediaPath) = Path.GetFullPath(sFolderPath) Then
+                                        n = True
+                                        Exit For
+                                    End If
+                                Catch ex As Exception
+                                End Try
                             End If
                         End If
                     Next f

@@ -148,7 +148,7 @@ Public Class TMDB
         End If
         ' For a release that is not a date, the last four characters are taken as the year if
         ' numeric.
-        If (st_release <> "") AndAlso (st_year = "") AndAlso (IsNumeric(st_release.Substring(st_release.Length - 4, 4))) Then
+        If (st_release.Length >= 4) AndAlso (st_year = "") AndAlso (IsNumeric(st_release.Substring(st_release.Length - 4, 4))) Then
             st_year = st_release.Substring(st_release.Length - 4, 4)
         End If
 
@@ -168,43 +168,42 @@ Public Class TMDB
                         Dim st_recv_title As String = Node.SelectSingleNode("title").InnerText
                         Dim st_recv_release As String = ""
                         Dim st_recv_year As String = ""
+                        Dim st_cand_year As String = st_year    'The local year for this candidate only
                         If st_year <> "" AndAlso Node.SelectSingleNode("release") IsNot Nothing Then
                             st_recv_release = Node.SelectSingleNode("release").InnerText
                             If st_recv_release <> "" AndAlso IsDate(st_recv_release) Then
                                 st_recv_year = DateTime.Parse(st_recv_release).Year
                             Else
-                                ' A candidate whose release is present but not a date clears the
-                                ' local year. It stays cleared for every later candidate, so from
-                                ' then on only titles are compared.
-                                st_year = ""
+                                ' A candidate whose release is present but not a date is compared
+                                ' by title only; later candidates are still checked by year.
+                                st_cand_year = ""
                             End If
                         End If
 
                         ' A local year one above the returned year is accepted, e.g. local 2010
-                        ' against returned 2009. st_year is overwritten with 2009 and keeps that
-                        ' value for the remaining candidates.
-                        If st_year <> "" AndAlso st_recv_year <> "" AndAlso CInt(st_year - 1) = CInt(st_recv_year) Then
-                            st_year = st_recv_year
+                        ' against returned 2009, for this candidate only.
+                        If st_cand_year <> "" AndAlso st_recv_year <> "" AndAlso CInt(st_cand_year - 1) = CInt(st_recv_year) Then
+                            st_cand_year = st_recv_year
                         End If
 
                         ' The returned title is compared with the uncleaned library title, not
                         ' with the cleaned search title.
-                        If CheckTitle(st_recv_title, st_title) AndAlso st_year = st_recv_year Then
+                        If CheckTitle(st_recv_title, st_title) AndAlso st_cand_year = st_recv_year Then
                             NumberOfMovies = CurrentMovieNumber
                             Exit For
                         End If
 
                         If Node.SelectSingleNode("alternative_title") IsNot Nothing Then
                             st_recv_title = Node.SelectSingleNode("alternative_title").InnerText
-                            If st_recv_title.ToLower <> "none found." AndAlso CheckTitle(st_recv_title, st_title) AndAlso st_year = st_recv_year Then
+                            If st_recv_title.ToLower <> "none found." AndAlso CheckTitle(st_recv_title, st_title) AndAlso st_cand_year = st_recv_year Then
                                 NumberOfMovies = CurrentMovieNumber
                                 Exit For
                             End If
                         End If
                     End If
-                    ' Counts only movie nodes that have a title.
-                    CurrentMovieNumber += 1
                 End If
+                ' Counts every movie node, as the list is indexed by position below.
+                CurrentMovieNumber += 1
             Next
 
             If NumberOfMovies >= 0 Then
@@ -302,8 +301,8 @@ Public Class TMDB
         If st_title = NewTitle Then Return True
 
         ' replace ': ' with ' in ' - e.g. Pirates of the Caribbean: Curse of the Black Pearl converts to Pirates of the Caribbean IN Curse of the Black Pearl
-        NewTitle = Replace(NewTitle, ": ", " in ")
-        If st_title = NewTitle Then Return True
+        ' NewTitle lost its colons above, so the returned title is used.
+        If st_title = Replace(title, ": ", " in ") Then Return True
 
         ' check for movie titles that contain ' & ' or ' and '
         sArticle = " and "
@@ -428,9 +427,9 @@ Public Class TMDB
         Dim TimeOutMs As Integer = 30
         Dim WaitTimeBetweenRetry As Integer = 5
 
-        ' Loops until a non-empty body is read. Only a WebException counts toward the three
-        ' attempts, and no delay is applied between them.
-        While respXML = String.Empty
+        ' Loops until a non-empty body is read, for at most three attempts (an empty body counts
+        ' too), and no delay is applied between them.
+        While respXML = String.Empty And TryCount < RetryLimit
             Try
                 TryCount += 1
                 Dim sr As StreamReader
@@ -458,9 +457,9 @@ Public Class TMDB
             ' fetched.
             xDoc.XmlResolver = Nothing
             xDoc.LoadXml(respXML)
-            ' The root is expected as the second node, after the XML declaration. Any other root
-            ' name returns Nothing, which callers treat as no result.
-            Dim xRoot As XmlNode = xDoc.FirstChild.NextSibling
+            ' The root element is taken with or without an XML declaration before it. Any other
+            ' root name returns Nothing, which callers treat as no result.
+            Dim xRoot As XmlNode = xDoc.DocumentElement
             If xRoot.Name = "results" Then
                 Return xDoc
             End If

@@ -9,6 +9,8 @@ Module ixnerel
     'Variables
     Private sLocationFile, sLogFile, sTempFolder, sNumDays, sDownloadExtraDetails, sDownloadExtraDetailsTMDB, sDownloadFanart, sPosterFolder, sPosterQuality, sTrailerFolder, _
             sTrailerQuality, sRemoveOldMedia, sBackdropFolder, sPreferEnglishPosters, sPreferEnglishTrailers, sXmlDataFile, sXmlSchemaDataFile As String
+    ' The English media flags as configured; countries turn sPreferEnglish* on for the general media only.
+    Private sConfigPreferEnglishPosters, sConfigPreferEnglishTrailers As String
     ''' <summary>
     ''' There is one field per site. Each use creates a new instance and disposes it right after.
     ''' </summary>
@@ -325,6 +327,8 @@ Module ixnerel
             If sDownloadFanart = "" Then sDownloadFanart = "False"    'By default, set to false
             If sPreferEnglishPosters = "" Then sPreferEnglishPosters = "False"    'By Default it is set to false
             If sPreferEnglishTrailers = "" Then sPreferEnglishTrailers = "False"    'By Default it is set to false
+            sConfigPreferEnglishPosters = sPreferEnglishPosters
+            sConfigPreferEnglishTrailers = sPreferEnglishTrailers
             If Right(sPosterFolder, 1) <> "\" Then sPosterFolder = sPosterFolder & "\"
             If Not FolderValid(sPosterFolder) Then Return False
             If Right(sTrailerFolder, 1) <> "\" Then sTrailerFolder = sTrailerFolder & "\"
@@ -410,21 +414,21 @@ Module ixnerel
                     Return False
                 End Try
 
-                'Check for invalid combination of poster and trailer folder relating to RemoveOldMedia setting
+                'Check for invalid combination of poster, trailer and backdrop folder relating to RemoveOldMedia setting
                 If sRemoveOldMedia Then
                     ' Cleanup runs in these folders when RemoveOldMedia is on, so they may not be
                     ' the current directory or a drive root. The comparisons rely on the trailing
                     ' backslash added above. Example: "D:" was already turned into "D:\" and
                     ' matches ":\".
-                    If sPosterFolder = Environment.CurrentDirectory & "\" Or sTrailerFolder = Environment.CurrentDirectory & "\" Then
+                    If sPosterFolder = Environment.CurrentDirectory & "\" Or sTrailerFolder = Environment.CurrentDirectory & "\" Or sBackdropFolder = Environment.CurrentDirectory & "\" Then
                         Console.WriteLine()
-                        Console.WriteLine("Invalid combination: " & GetSubStringLastFirst("/ConfigurationSettings/PosterFolder", "/", "") & " and " & GetSubStringLastFirst("/ConfigurationSettings/TrailerFolder", "/", "") & " cannot point to the program folder with " & GetSubStringLastFirst("/ConfigurationSettings/RemoveOldMedia", "/", "") & " enabled.")
+                        Console.WriteLine("Invalid combination: " & GetSubStringLastFirst("/ConfigurationSettings/PosterFolder", "/", "") & ", " & GetSubStringLastFirst("/ConfigurationSettings/TrailerFolder", "/", "") & " and " & GetSubStringLastFirst("/ConfigurationSettings/BackDropFolder", "/", "") & " cannot point to the program folder with " & GetSubStringLastFirst("/ConfigurationSettings/RemoveOldMedia", "/", "") & " enabled.")
                         Console.WriteLine()
                         Return False
                     Else
-                        If Right(sPosterFolder, 2) = ":\" Or Right(sPosterFolder, 1) = ":" Or Right(sTrailerFolder, 2) = ":\" Or Right(sTrailerFolder, 1) = ":" Then
+                        If Right(sPosterFolder, 2) = ":\" Or Right(sPosterFolder, 1) = ":" Or Right(sTrailerFolder, 2) = ":\" Or Right(sTrailerFolder, 1) = ":" Or Right(sBackdropFolder, 2) = ":\" Then
                             Console.WriteLine()
-                            Console.WriteLine("Invalid combination: " & GetSubStringLastFirst("/ConfigurationSettings/PosterFolder", "/", "") & " and " & GetSubStringLastFirst("/ConfigurationSettings/TrailerFolder", "/", "") & " cannot point to a root folder with " & GetSubStringLastFirst("/ConfigurationSettings/RemoveOldMedia", "/", "") & " enabled.")
+                            Console.WriteLine("Invalid combination: " & GetSubStringLastFirst("/ConfigurationSettings/PosterFolder", "/", "") & ", " & GetSubStringLastFirst("/ConfigurationSettings/TrailerFolder", "/", "") & " and " & GetSubStringLastFirst("/ConfigurationSettings/BackDropFolder", "/", "") & " cannot point to a root folder with " & GetSubStringLastFirst("/ConfigurationSettings/RemoveOldMedia", "/", "") & " enabled.")
                             Console.WriteLine()
                             Return False
                         End If
@@ -660,6 +664,7 @@ Module ixnerel
         Dim oLocation As Object
         Dim nDate As Object
         Dim bPosterYes, bTrailerYes As Boolean
+        Dim sDays As String = sNumDays    'The days this country fetches; the configured count stays for the next country
 
         'Ensures that sCountry is formatted consistanly with the data in the databases and the movie data object country field
         sCountry = StrConv(sCountry, VbStrConv.ProperCase, 0)
@@ -689,9 +694,9 @@ Module ixnerel
                 bTrailerYes = False
         End Select
 
-        'Skip the local trailer and poster downloads when English media is preferred
-        If sPreferEnglishTrailers = "True" Then bTrailerYes = False
-        If sPreferEnglishPosters = "True" Then bPosterYes = False
+        'Skip the local trailer and poster downloads when the config prefers English media
+        If sConfigPreferEnglishTrailers = "True" Then bTrailerYes = False
+        If sConfigPreferEnglishPosters = "True" Then bPosterYes = False
 
         'Go through each location and theater selected
         For Each oLocation In sLocationArray
@@ -714,10 +719,10 @@ Module ixnerel
 
                 Case FRANCE
                     'A full week is limited to 4 days
-                    If sNumDays = 7 Then sNumDays = 4
+                    If sNumDays = 7 Then sDays = 4
 
                     'Loop for number of days requested
-                    For nDate = 0 To sNumDays - 1
+                    For nDate = 0 To sDays - 1
                         oAlloCineFR = New AlloCineFR(oMovieLibrary, oLogFile, oLocation, sTheaterArray, Today.AddDays(nDate), POSTER_IMAGE_TAG, TRAILER_MOVIE_TAG, sTempFolder, sPosterFolder, If(sPosterQuality = QUALITY_NONE, False, True), sTrailerFolder, bTrailerYes)
                         oAlloCineFR.GetMovieData()
                         oAlloCineFR.Dispose()
@@ -817,9 +822,9 @@ Module ixnerel
 
                 Case UNITED_STATES, CANADA, UNITED_KINGDOM
                     'Limit to 4 days
-                    If sNumDays > 4 Then sNumDays = 4
+                    If sNumDays > 4 Then sDays = 4
                     'Loop for number of days requested
-                    For nDate = 0 To sNumDays - 1
+                    For nDate = 0 To sDays - 1
                         oGoogleNorthAmericaUK = New GoogleNorthAmericaUK(oMovieLibrary, oLogFile, sCountry, oLocation, sTheaterArray, Today.AddDays(nDate), IMDB_TAG, sTempFolder)
                         oGoogleNorthAmericaUK.GetMovieData()
                         oGoogleNorthAmericaUK.Dispose()

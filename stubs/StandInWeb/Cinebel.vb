@@ -16,7 +16,7 @@ Module Cinebel
         Dim page As New StringBuilder("<html><body><p id=""theatre_intro"" class=""top_Separation"">" & theater.@name & "</p>" & vbLf)
         For Each group In theater.<show>.GroupBy(Function(s) s.@film)
             Dim n As Integer = Array.IndexOf(country.Parent.<film>.Select(Function(f) f.@id).ToArray(), group.Key) + 101
-            page.Append("<div id=""movieID_" & n & """><a id=""anchor" & n & """ name=""m" & n & """>" & ask.Film(group.Key).@title & "</a>" & vbLf & "<table><tbody>" & vbLf)
+            page.Append("<div id=""movieID_" & n & """><a id=""anchor" & n & """ name=""m" & n & """>" & ask.Film(group.Key).@title.Replace("&", "&amp;") & "</a>" & vbLf & "<table><tbody>" & vbLf)
             For Each s In group
                 Dim d As Date = WebAsk.Day(s.@day)
                 page.Append("<tr><td>" & d.ToString("ddd") & "</td><td>" & d.ToString("yyyy-MM-dd") & "</td><td>" & s.@info & "</td><td>" & s.@times & "</td></tr>" & vbLf)

@@ -1,5 +1,6 @@
 ' Stand-in for www.imdb.com and its poster host ia.media-imdb.com (IMDB, DownloadExtraDetails): the
-' title search, each film's title page and the poster image.
+' title search, each film's title page and the poster image. A film whose castrows is "open" gets cast
+' rows without their optional </tr>.
 Module Imdb
     Public Function Answer(ask As WebAsk) As WebAnswer
         If ask.Host = "ia.media-imdb.com" Then
@@ -29,7 +30,7 @@ Module Imdb
         page.Append("<div class=""info""><h5>User Rating:</h5> <b>" & film.@userrating & "/10</b></div>" & vbLf)
         page.Append("<div>(Cast overview, first billed only)</div><table>" & vbLf)
         For Each actor In film.@actors.Split({", "}, StringSplitOptions.None)
-            page.Append("<tr><td><a href=""/name/nm2/"">" & actor & "</a></td><td> ... </td><td></td></tr>" & vbLf)
+            page.Append("<tr><td><a href=""/name/nm2/"">" & actor & "</a></td><td> ... </td><td></td>" & If(film.@castrows = "open", "", "</tr>") & vbLf)
         Next
         page.Append("</table><a href=""fullcredits"">more</a></form></div>" & vbLf)
         page.Append("<div class=""info""><h5>Runtime:</h5>" & film.@runtime & " min</div>" & vbLf)

@@ -1,6 +1,7 @@
 ' Stand-in for the TMDB API 2.0 at api.themoviedb.org and its image host images.themoviedb.org
 ' (TMDB, DownloadExtraDetailsTMDB and DownloadFanArt): Movie.search, Movie.getInfo, posters and
-' backdrops. Films with a tmdb id are known; each has a backdrop.
+' backdrops. Films with a tmdb id are known; each has a backdrop. A film whose tmdbinfo is "empty"
+' gets an empty Movie.getInfo answer.
 Module Tmdb
     Public Function Answer(ask As WebAsk) As WebAnswer
         Dim known = ask.Listings.<film>.Where(Function(f) f.@tmdb IsNot Nothing)
@@ -18,6 +19,7 @@ Module Tmdb
                                     Select <poster size=<%= size %>><%= "http://images.themoviedb.org/posters/" & f.@tmdb & "/" & size & ".jpg" %></poster> %>
                                 <backdrop size="original"><%= "http://images.themoviedb.org/backdrops/" & f.@tmdb & "/original.jpg" %></backdrop></movie>
         ElseIf ask.IsAt("api.themoviedb.org", "/2.0/Movie.getInfo") Then
+            If known.Any(Function(f) f.@tmdb = ask.Query("id") AndAlso f.@tmdbinfo = "empty") Then Return WebAnswer.Xml("")
             movies = From f In known Where f.@tmdb = ask.Query("id")
                      Select <movie><title><%= f.@title %></title><id><%= f.@tmdb %></id><short_overview><%= f.Value %></short_overview>
                                 <rating><%= f.@userrating %></rating><release><%= f.@release %></release><runtime><%= f.@runtime %></runtime></movie>
