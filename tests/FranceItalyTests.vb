@@ -41,4 +41,12 @@ Public Class FranceItalyTests
         ' A film without an HD trailer keeps the country site's trailer.
         Assert.Equal("http://trailer.mymovies.it/filmclub/filmbeta/trailer.flv", library.GetMediaValue("Il film Beta", "location"))
     End Sub
+
+    <Fact>
+    Public Sub ItalyHDTrailerTitlesEndingInANumber()
+        Dim library = Showtimes("Italy", "Milano", "Anteo", "TrailerQuality=HD720")
+        ' The site writes "Il film Delta 3" as "Il film delta III", and the search for "Il film Epsilon" lists "Il film epsilon 0" first.
+        Assert.Equal({"http://video.comingsoon.it/hd/filmdelta_720P.mov", "http://video.comingsoon.it/hd/filmepsilon_720P.mov"},
+                     {"Il film Delta 3", "Il film Epsilon"}.Select(Function(f) library.GetMediaValue(f, "location")))
+    End Sub
 End Class

@@ -59,6 +59,17 @@ Public Class GeneralMediaTests
     End Sub
 
     <Fact>
+    Public Sub ReferenceMoviesLeadToTheMovieTheyName()
+        Dim library As MediaLibrary = Showtimes("Belgium", "Brugge", "Lumiere"), config As String = MediaConfig("TrailerQuality=Medium")
+        Dim log As LogFile = Start(config)
+        ' Apple's link for Film Delta and movie-list's for Film Epsilon answer a reference movie that holds just the name.
+        Dim run As Threading.Tasks.Task = Threading.Tasks.Task.Run(Sub() GetGeneralMovieData(log, library))
+        Assert.True(run.Wait(120000), "the trailer search did not end")
+        Dim folder As String = Path.GetDirectoryName(config) & "/trailers\"
+        Assert.Equal({"filmdelta-full.mov", "filmepsilon-full.mov"}, {"Film Delta", "Film Epsilon"}.Select(Function(f) File.ReadAllText(folder & f & ".mov").Split(" "c)(0)))
+    End Sub
+
+    <Fact>
     Public Sub StreamedTrailersKeepTheirLinks()
         Dim library As MediaLibrary = Belgium(), config As String = MediaConfig("TrailerQuality=StreamHigh")
         GetGeneralMovieData(Start(config), library)

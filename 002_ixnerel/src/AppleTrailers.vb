@@ -535,11 +535,11 @@ Public Class AppleTrailers
         If sGetTrailerFileName.IndexOf("/images") > 0 Then
             sGetTrailerFileName = "N/A"
         End If
-        ' Final pass: qualities 1 and 2 look for "480p.mov", 3 and 4 for "720p.mov", anything
-        ' else, including 0, for "1080p.mov".
+        ' Final pass: qualities 0 to 2 look for "480p.mov", 3 and 4 for "720p.mov", anything
+        ' else for "1080p.mov".
         If last And sGetTrailerFileName = "N/A" Then
             Select Case byResolutionQuality
-                Case 1, 2 : sTempString = "480p.mov"
+                Case 0, 1, 2 : sTempString = "480p.mov"
                 Case 3, 4 : sTempString = "720p.mov"
                 Case Else : sTempString = "1080p.mov"
             End Select
@@ -571,10 +571,10 @@ Public Class AppleTrailers
         If sFileString <> "N/A" Then
             iOffset = 0
             ' Walks back through the reversed text while characters are letters, digits, "_" or
-            ' "-", so the name stops at the first other character.
+            ' "-", so the name stops at the first other character or at the start of the text.
             Do
                 iOffset += 1
-            Loop While InStr("0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz_-", Mid(sFileString, iOffset, 1)) <> 0
+            Loop While iOffset <= Len(sFileString) AndAlso InStr("0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz_-", Mid(sFileString, iOffset, 1)) <> 0
             sFileString = Mid(sFileString, 1, iOffset - 1)
             sFileString = StrReverse(sFileString) & sTempString
             ' One leading digit, "_" or "-" is dropped, e.g. "_abc.mov" becomes "abc.mov".

@@ -470,7 +470,7 @@ Public Class AppleTrailers_old
 
             ElseIf InStr(sNext, sSearch & "'") > 0 Then
 
-                sSearch = ".htm"
+                sSearch = ".html"
 
                 sNext = Common.GetSubString(sNext, "", sSearch & "'") & sSearch
                 sNext = StrReverse(sNext)
@@ -536,9 +536,10 @@ Public Class AppleTrailers_old
             sWebPageText = Common.GetSubStringLastFirst(sWebPageText, sKey1, "');")
 
             ' The last qt_writeobject_xhtml call is used, and its text up to the first ".mov'" is
-            ' the trailer address.
+            ' the trailer address; without one the result is "N/A".
             Dim sFileExt As String = ".mov"
-            sWebPageText = Common.GetSubString(sWebPageText, "", sFileExt & "'") & sFileExt
+            sWebPageText = Common.GetSubString(sWebPageText, "", sFileExt & "'")
+            If sWebPageText <> "N/A" Then sWebPageText &= sFileExt
 
             Return sWebPageText
 
@@ -577,7 +578,7 @@ Public Class AppleTrailers_old
 
                 End If
 
-                If (InStr(sEmbedText, "controller=""false""") > 0 Or InStr(sEmbedText, "NAME=""controller"" VALUE=""false""")) Then
+                If (InStr(sEmbedText, "controller=""false""") > 0 Or InStr(sEmbedText, "name=""controller"" value=""false""")) Then
 
                     sWebPageText = Replace(sWebPageText, sEmbedText, "")
 
@@ -636,11 +637,11 @@ Public Class AppleTrailers_old
         If sInFile <> "N/A" Then
 
             ' Walks back from ".mov" while characters are letters, digits, "_" or "-", so the name
-            ' stops at the first other byte.
+            ' stops at the first other byte or at the start of the text.
             Dim i As Integer = 0
             Do
                 i += 1
-            Loop Until InStr("0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz_-", Mid(sInFile, i, 1)) = 0
+            Loop Until i > Len(sInFile) OrElse InStr("0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz_-", Mid(sInFile, i, 1)) = 0
 
             sInFile = Mid(sInFile, 1, i - 1)
 

@@ -138,8 +138,8 @@ Public Class CSTrailers
     ''' <summary>
     ''' Walks each BoxVideo block. Only blocks with a link and a description containing "trailer in
     ''' hd" are compared. The href of the first matching block is returned, otherwise "N/A".
-    ''' Matching tries, in order: an exact match ignoring case, then a trailing number turned into a
-    ''' roman numeral, then ":", "-" and "." read as spaces.
+    ''' Matching tries, in order: an exact match ignoring case, then a trailing number 1 to 10 in
+    ''' either title turned into a roman numeral, then ":", "-" and "." read as spaces.
     ''' </summary>
     Private Function FindMovie(ByVal movielist As String, ByVal movietitle As String) As String
         sMovieTitle = movietitle
@@ -185,10 +185,17 @@ Public Class CSTrailers
                             Dim iSpacePos As Integer = sNewMovieName.ToString.LastIndexOf(" ")
                             Dim sNumberPart As String = sNewMovieName.ToString.Substring(iSpacePos + 1, sNewMovieName.ToString.Length - (iSpacePos + 1))
 
-                            ' Example: "rocky 3" becomes "rocky iii". Numbers over 10 stay as
-                            ' digits. Only the site title is converted.
-                            If IsNumeric(sNumberPart) AndAlso CType(sNumberPart, Integer) <= 10 Then
+                            ' Example: "rocky 3" becomes "rocky iii". Numbers outside 1 to 10
+                            ' stay as digits. The library title is converted the same way below.
+                            If IsNumeric(sNumberPart) AndAlso CType(sNumberPart, Integer) >= 1 AndAlso CType(sNumberPart, Integer) <= 10 Then
                                 sNewMovieName = sNewMovieName.ToString.Substring(0, iSpacePos) & " " & sNumberParts(CType(sNumberPart, Integer) - 1)
+                            End If
+                        End If
+                        If sCurrentMovieName.LastIndexOf(" ") > 0 Then
+                            Dim iCurrentSpacePos As Integer = sCurrentMovieName.LastIndexOf(" ")
+                            Dim sCurrentNumberPart As String = sCurrentMovieName.Substring(iCurrentSpacePos + 1)
+                            If IsNumeric(sCurrentNumberPart) AndAlso CType(sCurrentNumberPart, Integer) >= 1 AndAlso CType(sCurrentNumberPart, Integer) <= 10 Then
+                                sCurrentMovieName = sCurrentMovieName.Substring(0, iCurrentSpacePos) & " " & sNumberParts(CType(sCurrentNumberPart, Integer) - 1)
                             End If
                         End If
 

@@ -266,10 +266,11 @@ FindTrailer:
         If sTempFileNameMov <> "N/A" Then
             i = 0
             ' The text is reversed, so this walks backwards from ".mov" until the first
-            ' character outside the allowed set. The name is the first i - 1 characters.
+            ' character outside the allowed set or the start of the text. The name is the first
+            ' i - 1 characters.
             Do
                 i = i + 1
-            Loop While InStr("0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz_-", _
+            Loop While i <= Len(CStr(sTempFileNameMov)) AndAlso InStr("0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz_-", _
                 Mid(CStr(sTempFileNameMov), CInt(i), 1)) <> 0
             sTempFileNameMov = Mid(CStr(sTempFileNameMov), 1, CInt(i - 1))
             sTempFileNameMov = StrReverse(CStr(sTempFileNameMov)) & sSubText

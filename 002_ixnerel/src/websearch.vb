@@ -174,8 +174,9 @@ Public Class MsnGermanTrailers
         Else
             sBackupPage = "http://tv.tomorrow.de/"
             sLink = ""
-            ' Each tested HREF is removed from the map text so the next search finds a different
-            ' one. The loop stops at the first quality match or when no HREF is left.
+            ' Each tested HREF (the first, with its quotes) is removed from the map text so the
+            ' next search finds a different one. The loop stops at the first quality match or
+            ' when no HREF is left.
             Do
                 For Each sQuality In aQuality
                     If InStr(LCase(sNextPossibility), sQuality) > 0 Then
@@ -184,7 +185,7 @@ Public Class MsnGermanTrailers
                     End If
                 Next
 
-                sTempString = Replace(sTempString, sNextPossibility, "")
+                sTempString = Replace(sTempString, "HREF=""" & sNextPossibility & """", "", 1, 1, CompareMethod.Text)
                 sLastPage = sBackupPage & sNextPossibility
                 sNextPossibility = GetNextPossibility(sTempString)
 
@@ -215,7 +216,7 @@ Public Class MsnGermanTrailers
 
     Private Function ExtractTrailerLink(ByVal url As String) As String
         Dim sEnd As Object = ".asx"
-        If InStr(url, sEnd) > 0 Then
+        If InStr(url, sEnd) > 0 AndAlso GetSubString(url, "&url=", sEnd) <> "N/A" Then
             Return GetSubString(url, "&url=", sEnd) & sEnd
         Else
             Return "N/A"

@@ -1,10 +1,14 @@
 ' Stand-in for Apple's trailer site: the quickfind search and the trailer pages on www.apple.com,
 ' and the movies on movies.apple.com (AppleTrailers). Films with an apple attribute are found; it
-' lists the trailer sizes, e.g. "320 480 h720p" for film-tlr1_320.mov etc.
+' lists the trailer sizes, e.g. "320 480 h720p" for film-tlr1_320.mov etc. With a reference
+' attribute each size answers a small reference movie naming <reference>.mov in the same folder.
 Module AppleTrailers
     Public Function Answer(ask As WebAsk) As WebAnswer
         Dim known = ask.Listings.<film>.Where(Function(f) f.@apple IsNot Nothing)
         If ask.Host = "movies.apple.com" Then
+            Dim referring As XElement = known.FirstOrDefault(Function(f) f.@reference IsNot Nothing AndAlso f.@apple.Split(" "c).Any(Function(size) ask.Path = Movie(f, size)))
+            If referring IsNot Nothing Then Return New WebAnswer With {.Body = Encoding.ASCII.GetBytes(referring.@reference & ".mov"), .ContentType = "video/quicktime"}
+            If known.Any(Function(f) f.@reference IsNot Nothing AndAlso ask.Path = "/movies/standin/" & Key(f) & "/" & f.@reference & ".mov") Then Return WebAnswer.Movie(ask.Path.Substring(ask.Path.LastIndexOf("/"c) + 1))
             Return If(known.Any(Function(f) f.@apple.Split(" "c).Any(Function(size) ask.Path = Movie(f, size))), WebAnswer.Movie(ask.Path.Substring(ask.Path.LastIndexOf("/"c) + 1)), Nothing)
         End If
         If ask.IsAt("www.apple.com", "/trailers/home/scripts/quickfind.php") Then

@@ -18,7 +18,10 @@ Module ComingSoon
         Return Nothing
     End Function
 
-    ''' <summary>Per film found a trailer box and, with HD qualities, a "Trailer in HD" box; titles in sentence case, as the site writes them.</summary>
+    ''' <summary>
+    ''' Per film found a trailer box and, with HD qualities, a "Trailer in HD" box; titles in sentence case, as the site writes them,
+    ''' with a closing number 1 to 10 as a roman numeral ("Rocky 3" is "Rocky III").
+    ''' </summary>
     Private Function Search(found As List(Of XElement)) As WebAnswer
         Dim html As New StringBuilder("<html><body><form></form>" & vbLf & "<!--DATA-->" & vbLf)
         Dim count As Integer = 0
@@ -26,6 +29,10 @@ Module ComingSoon
             Dim title As String = f.@title
             Dim link As String = "/film/" & title.ToLower().Replace(" ", "-") & "/" & f.@review & "/video/?vid="
             title = title.Substring(0, 1) & title.Substring(1).ToLower()
+            Dim number As Integer
+            If Integer.TryParse(title.Substring(title.LastIndexOf(" "c) + 1), number) AndAlso number >= 1 AndAlso number <= 10 Then
+                title = title.Substring(0, title.LastIndexOf(" "c) + 1) & Split("I II III IV V VI VII VIII IX X")(number - 1)
+            End If
             html.Append("<div id=""BoxVideo""><a href=""" & link & "1""><img src=""t.jpg"" /></a><span class=""occhiellobox"">" & title & "</span><br />Trailer italiano</div>" & vbLf)
             count += 1
             If f.@hd IsNot Nothing Then

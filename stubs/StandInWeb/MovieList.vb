@@ -1,12 +1,16 @@
 ' Stand-in for www.movie-list.com and its movie host web.movie-list.com (MovieListTrailers): the
 ' now-playing and coming-soon listings, each film's page and the movies. Films with a movielist
-' attribute are listed; it holds the page's quality labels (empty: one unlabelled link).
+' attribute are listed; it holds the page's quality labels (empty: one unlabelled link). With a
+' reference attribute each link answers a small reference movie naming <reference>.mov in the same folder.
 Module MovieList
     ReadOnly oFiles As New Dictionary(Of String, String) From {{"lo-res", "300k"}, {"med-res", "500k"}, {"hi-res", "h480"}, {"480p", "480p"}, {"720p", "720p"}, {"1080p", "1080p"}}
 
     Public Function Answer(ask As WebAsk) As WebAnswer
         Dim known = ask.Listings.<film>.Where(Function(f) f.@movielist IsNot Nothing)
         If ask.Host = "web.movie-list.com" Then
+            Dim referring As XElement = known.FirstOrDefault(Function(f) f.@reference IsNot Nothing AndAlso Movies(f).Contains(ask.Path))
+            If referring IsNot Nothing Then Return New WebAnswer With {.Body = Encoding.ASCII.GetBytes(referring.@reference & ".mov"), .ContentType = "video/quicktime"}
+            If known.Any(Function(f) f.@reference IsNot Nothing AndAlso ask.Path = "/movie/" & Key(f) & "/" & f.@reference & ".mov") Then Return WebAnswer.Movie(ask.Path.Substring(ask.Path.LastIndexOf("/"c) + 1))
             Return If(known.Any(Function(f) Movies(f).Contains(ask.Path)), WebAnswer.Movie(ask.Path.Substring(ask.Path.LastIndexOf("/"c) + 1)), Nothing)
         End If
         If ask.Host <> "www.movie-list.com" Then Return Nothing
