@@ -11,4 +11,11 @@ Public Class BelgiumTests
                                     "Kinepolis Gent|" & d0 & "|Film Beta|16:30", "Sphinx|" & d0 & "|Film Gamma|19:00", "Sphinx|" & d1 & "|Film Beta|21:30"}
         Assert.Equal(expected, Rows(Showtimes("Belgium", "Gent", "Kinepolis Gent|Sphinx", "NumberOfDays=2")))
     End Sub
+
+    <Fact>
+    Public Sub FilmWithAnEmptyTimesTableGetsNoShowings()
+        ' Liberty's second film and Lumiere's first have only yesterday's showing, so their times tables have no rows.
+        Dim d0 As String = Day(0, "MM/dd/yyyy")
+        Assert.Equal({"Liberty|" & d0 & "|Film Beta|20:00", "Lumiere|" & d0 & "|Film Alpha|15:00"}, Rows(Showtimes("Belgium", "Brugge", "Liberty|Lumiere")))
+    End Sub
 End Class

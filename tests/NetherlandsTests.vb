@@ -18,6 +18,12 @@ Public Class NetherlandsTests
     End Sub
 
     <Fact>
+    Public Sub DaysPastTheSixthAreSkippedForAnUnknownCityToo()
+        ' Utrecht's six showings of the week; Rotterdam is not in the site's city list.
+        Assert.Equal(6, Rows(Showtimes("Netherlands", "Utrecht|Rotterdam", "Louis Hartlooper Complex|Pathe Rembrandt", "NumberOfDays=8")).Length)
+    End Sub
+
+    <Fact>
     Public Sub BiosAgendaPostersLandInThePosterFolder()
         Dim library As MediaLibrary = Showtimes("Netherlands", "Utrecht", "Louis Hartlooper Complex|Pathe Rembrandt", "PosterQuality=Low")
         Assert.Equal({"Film Alpha", "Film Beta, NL", "Film Beta (OV)"}, library.GetMediaNames())

@@ -19,12 +19,12 @@ Public Class AlloCineFRTheaterList
         Dim lcTemp, lcPageCount, lcPageCurr, lcRes, lcCin As Object
 
 
-        ' The combined results of all pages are cached under one file name, so later instances for
-        ' any city reuse it until Dispose deletes it.
-        If Not FileExists(sTempFolderPath & "AlloCineFR-TheaterList-.tmp") Then
-            SaveWebPageToFile(sTempFolderPath & "AlloCineFR-TheaterList-.tmp", _
+        ' The combined results of all pages are cached under the city's file name, so later
+        ' instances for the same city reuse it until Dispose deletes it.
+        If Not FileExists(sTempFolderPath & "AlloCineFR-TheaterList-" & CleanUpFileName(sCityLocation) & ".tmp") Then
+            SaveWebPageToFile(sTempFolderPath & "AlloCineFR-TheaterList-" & CleanUpFileName(sCityLocation) & ".tmp", _
                                  "http://www.allocine.fr/recherche/default.html?motcle=" & sCityLocation & "&rub=3&page=1", True)
-            lcRes = ReadTextFile(sTempFolderPath & "AlloCineFR-TheaterList-.tmp")
+            lcRes = ReadTextFile(sTempFolderPath & "AlloCineFR-TheaterList-" & CleanUpFileName(sCityLocation) & ".tmp")
 
             lcPageCurr = 2
             ' Looks for a link to the next page number. "N/A" means there is no further page and
@@ -38,9 +38,9 @@ Public Class AlloCineFRTheaterList
             Do Until lcPageCount = "N/A"
                 ' Each page overwrites the same temp file. Only the extracted text accumulates in
                 ' lcRes.
-                SaveWebPageToFile(sTempFolderPath & "AlloCineFR-TheaterList-.tmp", _
+                SaveWebPageToFile(sTempFolderPath & "AlloCineFR-TheaterList-" & CleanUpFileName(sCityLocation) & ".tmp", _
                                  "http://www.allocine.fr/recherche/default.html?motcle=" & sCityLocation & "&rub=3&page=" & lcPageCurr, True)
-                lcTemp = ReadTextFile(sTempFolderPath & "AlloCineFR-TheaterList-.tmp")
+                lcTemp = ReadTextFile(sTempFolderPath & "AlloCineFR-TheaterList-" & CleanUpFileName(sCityLocation) & ".tmp")
 
                 lcPageCurr = lcPageCurr + 1
 
@@ -50,10 +50,10 @@ Public Class AlloCineFRTheaterList
             Loop
             ' Replaces the last raw page with the merged cinema blocks, which the parse below
             ' reads.
-            WriteTextFile(sTempFolderPath & "AlloCineFR-TheaterList-.tmp", True, lcRes)
+            WriteTextFile(sTempFolderPath & "AlloCineFR-TheaterList-" & CleanUpFileName(sCityLocation) & ".tmp", True, lcRes)
         End If
 
-        lcRes = ReadTextFile(sTempFolderPath & "AlloCineFR-TheaterList-.tmp")
+        lcRes = ReadTextFile(sTempFolderPath & "AlloCineFR-TheaterList-" & CleanUpFileName(sCityLocation) & ".tmp")
 
         Do
             lcTemp = GetSubString(lcRes, "<tr><td colspan=""2"" valign=""top"">", "</td></tr><tr>")

@@ -101,7 +101,8 @@ Public Class BelbiosNL
         ' Dates more than six days after today are skipped; today and past dates pass this check.
         If DateDiff(DateInterval.Day, Today, dTargetDate) > 6 Then
             'Optimization only allow search from current date to next 6 days
-            oTheaterList.Dispose()
+            ' An unknown city or empty location has no theater list to dispose.
+            If Not oTheaterList Is Nothing Then oTheaterList.Dispose()
             oLogFile.AddEntry("[BelbiosNL] Completed.")
             oLogFile.AddEntry("")
         ElseIf bValidCity = False Then

@@ -143,9 +143,10 @@ Public Class CinebelBE
                     ' The href is site-relative. GetMovieDetails prefixes the host.
                     strPageURL = GetSubString(strTempTheaterList, "href=""", """")
                     strTheaters = GetSubString(strTempTheaterList, ">", "</a")
-                    ' The city filter compares against this text case-insensitively and as a
-                    ' substring. So a location of "gent" matches any title containing "Gent".
-                    strLocationTitle = GetSubString(strTempTheaterList, "<td class=""theatre"">", "<")
+                    ' The city is the text of the cell after the link's cell. The city filter
+                    ' compares against it case-insensitively and as a substring. So a location of
+                    ' "gent" matches any title containing "Gent".
+                    strLocationTitle = GetSubString(GetSubString(strTempTheaterList, "<td", ""), ">", "<")
                     If InStr(LCase(strLocationTitle), LCase(sCityName)) > 0 Then
                         ' The raw link text is matched against the selection, so names must be
                         ' stored exactly as the site shows them.
@@ -270,8 +271,8 @@ Public Class CinebelBE
     End Sub
 
     ''' <summary>
-    ''' Downloads one theater page, reusing a cached copy while present, and adds each film's dated
-    ''' times and notes under pstrTheater.
+    ''' Downloads one theater page, reusing today's cached copy while present, and adds each film's
+    ''' dated times and notes under pstrTheater.
     ''' </summary>
     Public Sub GetMovieDetails(ByVal pstrURL As String, ByVal pstrTheater As String, ByVal pstrCity As String)
         Dim strPageURL As String
@@ -293,7 +294,7 @@ Public Class CinebelBE
         strPageURL = Replace(strPageURL, vbTab, "")
         strPageURL = Replace(strPageURL, vbLf, "")
 
-        strTempFile = sTempFolderPath & pstrCity & "-" & CleanUpFileName(pstrTheater) & TEMP_FILE_EXT
+        strTempFile = sTempFolderPath & pstrCity & "-" & CleanUpFileName(pstrTheater) & "-" & Format(Today, DATE_FILE_FORMAT) & TEMP_FILE_EXT
 
         '*****************************************************
 
@@ -371,8 +372,10 @@ Public Class CinebelBE
         Dim strShowFeatures As String
         Dim strShowTimes As String
 
-        ' Starting at -1 puts the first row at index 0.
+        ' Starting at -1 puts the first row at index 0. A table with no rows gives an empty array,
+        ' not the caller's earlier one.
         lngRowCounter = -1
+        ReDim parrTimes(lngRowCounter)
         strCurrentTimes = GetSubString(pstrTimesHTML, "<tbody>", "")
 
         Do

@@ -38,7 +38,8 @@ Public Class CinebelBETheaterList
             Do
                 strTemp = GetSubString(strTemp, strFieldDelimeter, "")
                 strCode = GetSubString(strTemp, ">", "</a")
-                strLocation = GetSubString(strTemp, "<td class=""theatre"">", "<")
+                ' The city is the text of the cell after the link's cell.
+                strLocation = GetSubString(GetSubString(strTemp, "<td", ""), ">", "<")
 
                 ' This uses the same link text and city test as GetMovieData, so names picked from
                 ' this list pass its selection check.

@@ -100,7 +100,7 @@ Public Class MyMoviesItaly
 
 
         ' Get Master page for the seleted city from disk or the web
-        Dim sTheatherSetion As String = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+        Dim sTheatherSetion As String = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & Common.CleanUpFileName(sPostalOrCityLocation) & THEATER_TEMP_EXT)
         ' Line breaks are removed so that the search in GetTheaterLink, which has none, can match
         ' markup that was wrapped across lines.
         sTheatherSetion = Replace(sTheatherSetion, vbCr, "")
@@ -122,6 +122,8 @@ Public Class MyMoviesItaly
 
                 'http://www.mymovies.it/cinema/bologna/            
                 schoice = GetTheaterLink(Common.CleanUpHTMLURL(sPostalOrCityLocation), sTheater, sTheatherSetion)
+                ' Without its link the theater has no page to read.
+                If schoice = "" Then Continue For
 
                 ' Grab City page for from disk or the web
                 If Not Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & schoice & TEMP_FILE_EXT) Then
@@ -158,10 +160,11 @@ Public Class MyMoviesItaly
 
                         'get movie link
                         If Not Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & Common.CleanUpFileName(sTitle) & TEMP_FILE_EXT) Then
-                            ' This can be empty when the block has no review link.
+                            ' This can be empty when the block has no review link; then nothing is
+                            ' downloaded and no details are read.
                             sMovieLink = GetMovieLink(sTitle, sMovieHTML)
                             'http://www.mymovies.it/dizionario/recensione.asp?id=36342
-                            Common.SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & Common.CleanUpFileName(sTitle) & TEMP_FILE_EXT, sMovieLink, False)
+                            If sMovieLink <> "" Then Common.SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & Common.CleanUpFileName(sTitle) & TEMP_FILE_EXT, sMovieLink, False)
                         End If
 
                         ' From here on sMovieHTML holds the review page, not the showtime block.

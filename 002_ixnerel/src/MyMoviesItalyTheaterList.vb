@@ -14,7 +14,7 @@ Public Class MyMoviesItalyTheaterList
         sTempFolderPath = TempFolderPath
 
         ' The constructor builds the list, so creating this object may download the city page. A
-        ' cached file for the same date is reused.
+        ' cached file for the same city and date is reused.
         CreateTheaterList()
     End Sub
 
@@ -26,15 +26,15 @@ Public Class MyMoviesItalyTheaterList
     Private Sub CreateTheaterList()
 
         ' Grab Cities page for the seleted city from disk or the web
-        If Not Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT) Then
+        If Not Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & Common.CleanUpFileName(sPostalOrCityLocation) & THEATER_TEMP_EXT) Then
             'http://www.mymovies.it/cinema/bologna/
-            Common.SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "http://www.mymovies.it/cinema/" & NormalizeCity(sPostalOrCityLocation), True)
+            Common.SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & Common.CleanUpFileName(sPostalOrCityLocation) & THEATER_TEMP_EXT, "http://www.mymovies.it/cinema/" & NormalizeCity(sPostalOrCityLocation), True)
         End If
 
 
         ' Get cities to extract the city page url
         Dim schoice
-        Dim sTheatherSection As Object = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+        Dim sTheatherSection As Object = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & Common.CleanUpFileName(sPostalOrCityLocation) & THEATER_TEMP_EXT)
         Dim sTheaterHTML
         ' Each pass moves past the next theater cell marker. When no marker is left, GetSubString
         ' gives N/A and the loop exits after that final pass.

@@ -7,7 +7,7 @@ Module Cinebel
         If ask.IsAt("www.cinebel.be", "/nl/film/alle-bioscopen/") Then
             Dim rows As New StringBuilder()
             For Each t In country...<theater>
-                rows.Append("<tr><td class=""theatre""><a href=""/nl/bioscoop/" & t.@id & """>" & t.@name & "</a></td><td class=""theatre"">" & t.Parent.@name & "</td></tr>" & vbLf)
+                rows.Append("<tr><td class=""theatre""><a href=""/nl/bioscoop/" & t.@id & """>" & t.@name & "</a></td><td class=""city"">" & t.Parent.@name & "</td></tr>" & vbLf)
             Next
             Return WebAnswer.Html("<html><body><table>" & vbLf & rows.ToString() & "</table></body></html>")
         End If
@@ -17,7 +17,8 @@ Module Cinebel
         For Each group In theater.<show>.GroupBy(Function(s) s.@film)
             Dim n As Integer = Array.IndexOf(country.Parent.<film>.Select(Function(f) f.@id).ToArray(), group.Key) + 101
             page.Append("<div id=""movieID_" & n & """><a id=""anchor" & n & """ name=""m" & n & """>" & ask.Film(group.Key).@title & "</a>" & vbLf & "<table><tbody>" & vbLf)
-            For Each s In group
+            ' The site lists today onward: a film whose showings are past keeps its block, with no rows.
+            For Each s In group.Where(Function(x) CInt(x.@day) >= 0)
                 Dim d As Date = WebAsk.Day(s.@day)
                 page.Append("<tr><td>" & d.ToString("ddd") & "</td><td>" & d.ToString("yyyy-MM-dd") & "</td><td>" & s.@info & "</td><td>" & s.@times & "</td></tr>" & vbLf)
             Next
