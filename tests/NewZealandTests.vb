@@ -16,4 +16,19 @@ Public Class NewZealandTests
         Assert.Equal("1h 52m", library.GetMediaValue("Film Alpha", "Runtime"))
         Assert.Equal("http://www.flicks.co.nz/trailers/alpha.flv", library.GetMediaValue("Film Alpha", "location"))
     End Sub
+
+    ''' <summary>A times cell that only links to the theater's sessions page, and a details line with an origin in place of a rating.</summary>
+    <Fact>
+    Public Sub LinkedSessionTimesAndOriginInPlaceOfRating()
+        Dim library = Showtimes("New Zealand", "Christchurch", "Isaac Theatre", "NumberOfDays=1")
+        Assert.Equal({"Isaac Theatre|" & Day(0, "dd.MM.yyyy") & "|Film Delta|7:00pm 9:15pm"}, Rows(library))
+        Assert.Equal("Documentary", library.GetMediaValue("Film Delta", "Genre"))
+        Assert.Equal("", library.GetMediaValue("Film Delta", "Rating"))
+    End Sub
+
+    ''' <summary>The page's "today" table is today's only: a week ahead falls on the same weekday but has no showings there.</summary>
+    <Fact>
+    Public Sub SameWeekdayNextWeekIsNotToday()
+        Assert.Equal({"Downtown Cinemas|" & Day(0, "dd.MM.yyyy") & "|Film Gamma|7:15pm"}, Rows(Showtimes("New Zealand", "Palmerston North", "Downtown Cinemas", "NumberOfDays=8")))
+    End Sub
 End Class

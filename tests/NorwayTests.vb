@@ -15,6 +15,15 @@ Public Class NorwayTests
         Assert.Equal("1 t 44 min", library.GetMediaValue("Nordlys", "Runtime"))
     End Sub
 
+    ''' <summary>"Nordlys 2" is listed before "Nordlys" that day: each title keeps its own film page.</summary>
+    <Fact>
+    Public Sub TitleThatBeginsAnotherTitleGetsItsOwnDetails()
+        Dim library = Showtimes("Norway", "Trondheim", "Nova", "NumberOfDays=3")
+        Assert.Equal({"Nova|" & Label(2) & "|Nordlys 2|18:15", "Nova|" & Label(2) & "|Nordlys|20:45"}, Rows(library))
+        Assert.Equal("Siri Fjell", library.GetMediaValue("Nordlys 2", "Director"))
+        Assert.Equal("Ola Nordmann", library.GetMediaValue("Nordlys", "Director"))
+    End Sub
+
     ''' <summary>The site's date label: "15.12.2026 - Tirsdag".</summary>
     Private Function Label(offset As Integer) As String
         Return Day(offset, "dd.MM.yyyy - ") & {"Søndag", "Mandag", "Tirsdag", "Onsdag", "Torsdag", "Fredag", "Lørdag"}(Date.Today.AddDays(offset).DayOfWeek)

@@ -144,13 +144,15 @@ Public Class FilmwebNorway
     End Sub
 
     ''' <summary>
-    ''' Only files matching "*-filmweb.tmp" in the temp folder are removed.
+    ''' Files matching "*-filmweb.tmp" in the temp folder are removed, and the theater list's
+    ''' Dispose removes the programme page.
     ''' </summary>
     Public Sub Dispose() Implements System.IDisposable.Dispose
         'This is the class destructor
         'Delete all temporary files in temp folder.
         '-------------------------------------------------------------------
         DeleteFileSpec(sTempFolderPath & "*-filmweb.tmp")
+        oTheaterList.Dispose()
     End Sub
 
 #End Region
@@ -222,8 +224,8 @@ Public Class FilmwebNorway
         'Find the link to the movie information page.
         '-------------------------------------------------------------------
         Dim sLink As Object = moviehtml
-        ' Only the first info link starting with the title is used.
-        sLink = GetSubString(sLink, "InfoLinkWithMovieTitle(""" & sTitle, """)")
+        ' Only the first info link with exactly this title is used.
+        sLink = GetSubString(sLink, "InfoLinkWithMovieTitle(""" & sTitle & """", """)")
         Dim sPrefix As Object = "http://"
         sLink = GetSubString(sLink, sPrefix, "")
         If sLink <> "N/A" Then

@@ -99,12 +99,12 @@ Public Class FilmwebNorwayTheaterList
                     End If
                     oRegex = Nothing
 
-                    If ArraySearch(asTheaterList, sEntry) < 0 Then
+                    If ArraySearch(asTheaterList, sName) < 0 Then
                         ReDim Preserve asTheaterList(UpBound(asTheaterList, 1) + 1)
                         asTheaterList(UpBound(asTheaterList, 1)) = sName
                     End If
 
-                    If ArraySearch(asTheaterCodeList, sEntry) < 0 Then
+                    If ArraySearch(asTheaterCodeList, sCode) < 0 Then
                         ReDim Preserve asTheaterCodeList(UpBound(asTheaterCodeList, 1) + 1)
                         asTheaterCodeList(UpBound(asTheaterCodeList, 1)) = sCode
                     End If

@@ -202,7 +202,7 @@ Public Class FlicksNZ
     ''' </summary>
     Private Function GetMovieTimes(ByVal url As String, ByVal movietitle As String) As String
         If Not FileExists(sTempFolderPath & "FlicksNZ-TheaterList--" & Common.CleanUpFileName(url) & TEMP_FILE_EXT) Then
-            SaveWebPageToFileUTF8(sTempFolderPath & "FlicksNZ-TheaterList--" & Common.CleanUpFileName(url) & TEMP_FILE_EXT, url, False)
+            SaveWebPageToFileUTF8(sTempFolderPath & "FlicksNZ-TheaterList--" & Common.CleanUpFileName(url) & TEMP_FILE_EXT, "http://www.flicks.co.nz" & url, False)
         End If
 
         Dim oTemp3 As Object = ReadTextFileUTF8(sTempFolderPath & "FlicksNZ-TheaterList--" & Common.CleanUpFileName(url) & TEMP_FILE_EXT)
@@ -215,7 +215,7 @@ Public Class FlicksNZ
 
         ' The end marker includes exact whitespace, so any change in the page's indentation breaks
         ' this match.
-        oTemp3 = GetSubString(CStr(oTemp3), """>" & movietitle, "</table>                </td>              </tr>            </table>")
+        oTemp3 = GetSubString(CStr(oTemp3), """>" & movietitle & "<", "</table>                </td>              </tr>            </table>")
 
         ' Three-letter day name plus the day number with no leading zero, e.g. a Saturday the 5th
         ' gives "Sat 5".
@@ -240,9 +240,8 @@ Public Class FlicksNZ
     End Function
     '---------------------------------------------------------------
     Private Function DayOfWeekNZ(ByVal day As DayOfWeek) As String
-        ' Only the weekday is compared, so any target date that falls on today's weekday maps to
-        ' "today".
-        If day = Now.DayOfWeek Then
+        ' Only today's date maps to "today"; the same weekday a week later keeps its weekday name.
+        If dTargetDate.Date = Now.Date Then
             Return "today"
         Else
             Return DaysOfWeek(day)
@@ -327,7 +326,7 @@ Public Class FlicksNZ
             If str.GetUpperBound(0) = 3 Then
                 oMediaLibrary.AddMediaValue(sTitle, GENRE, str(0).Trim)
                 oMediaLibrary.AddMediaValue(sTitle, DURATION, str(1).Trim)
-                If Not str(2).ToLower.StartsWith("origin:") Then
+                If Not str(2).Trim.ToLower.StartsWith("origin:") Then
                     oMediaLibrary.AddMediaValue(sTitle, RATING, str(2).Trim)
                 End If
             End If
@@ -346,8 +345,9 @@ Public Class FlicksNZ
     End Sub
 
 	Public Sub Dispose() Implements System.IDisposable.Dispose
-        ' Removes only files matching "*-FlicksNZ.tmp". Theater-list files are removed by
-        ' FlicksNZTheaterList.Dispose.
+        ' Removes the files matching "*-FlicksNZ.tmp". Theater-list files are removed by
+        ' FlicksNZTheaterList.Dispose, called here too.
         DeleteFileSpec(sTempFolderPath & "*-FlicksNZ.tmp")
+        oTheaterList.Dispose()
 	End Sub
 End Class

@@ -45,7 +45,7 @@ Public Class FlicksNZTheaterList
                     If Not asTheaterList Is Nothing Then
                         ' Duplicate names are skipped. The names and codes are appended together
                         ' so their indexes stay aligned.
-                        If ArraySearch(asTheaterList, vTemp2) = -1 Then
+                        If ArraySearch(asTheaterList, CleanUpHtmlText(vTemp2)) = -1 Then
                             ReDim Preserve asTheaterList(UpBound(asTheaterList, 1) + 1)
                             asTheaterList(UpBound(asTheaterList, 1)) = CleanUpHtmlText(vTemp2)
 

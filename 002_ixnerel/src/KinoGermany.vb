@@ -111,12 +111,12 @@ Public Class KinoGermany
                 If Fix((dTargetDate - Now.Date).TotalDays) > 0 Then
                     incomingkg = incomingkg & (DaysOfWeek(dTargetDate.DayOfWeek)).ToString.Substring(0, 2).ToLower & "/"
                 End If
-                ' The cache name carries the date and the theater index, so the index must refer
-                ' to the same theater on every run that day.
-                If Not (Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & i & THEATER_TEMP_EXT) = True) Then
-                    Common.SaveWebPageToFileCodePage(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & i & THEATER_TEMP_EXT, "http://www.kino.de/kinoprogramm/" & incomingkg, "ISO-8859-1", False)
+                ' The cache name carries the city, the date and the theater index, so the index
+                ' must refer to the same theater on every run that day.
+                If Not (Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & i & THEATER_TEMP_EXT) = True) Then
+                    Common.SaveWebPageToFileCodePage(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & i & THEATER_TEMP_EXT, "http://www.kino.de/kinoprogramm/" & incomingkg, "ISO-8859-1", False)
                 End If
-                moviehtml = Common.ReadTextFileCodePage(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & i & THEATER_TEMP_EXT, "ISO-8859-1")
+                moviehtml = Common.ReadTextFileCodePage(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & i & THEATER_TEMP_EXT, "ISO-8859-1")
                 moviehtml = Replace(moviehtml, vbCr, "")
                 moviehtml = Replace(moviehtml, vbLf, "")
                 moviesubhtml = moviehtml
@@ -385,11 +385,12 @@ Public Class KinoGermany
 
     ''' <summary>
     ''' Only per-movie pages ending in "-kg.tmp" match this pattern. The dated theater and program
-    ''' files do not.
+    ''' files are removed by the theater list's Dispose, called here too.
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         'Delete the TEMP_FILE_EXT temp files to cleanup the temp directory.
         Common.DeleteFileSpec(sTempFolderPath & "*" & TEMP_FILE_EXT)
+        oTheaterList.Dispose()
     End Sub
 
 End Class

@@ -5,7 +5,7 @@ Imports System.IO
 
 ''' <summary>
 ''' Finds the chosen city's page on kino.de and reads the theater names and codes from its theater
-''' select list. The page is cached in the temp folder per date.
+''' select list. The page is cached in the temp folder per city and date.
 ''' </summary>
 Public Class KinoGermanyTheaterList
     Inherits Kino_Germany_Common_Declarations
@@ -38,19 +38,19 @@ Public Class KinoGermanyTheaterList
     End Sub
 
     ''' <summary>
-    ''' If this date's file already exists, both downloads are skipped and the cached file is
-    ''' parsed.
+    ''' If this city's file for the date already exists, both downloads are skipped and the cached
+    ''' file is parsed.
     ''' </summary>
     Private Sub CreateTheaterList()
         Dim sXTemp1, sTemp1, sTemp5 As Object
 
         '-- Download Web Site Unless it Already Exists
-        If FileExists(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT) = False Then
+        If FileExists(sTempFolderPath & THEATER_TEMP_NAME & CleanUpFileName(sCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT) = False Then
             '-- Save the Web page into a file
-            SaveWebPageToFileCodePage(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "http://www.kino.de/kinoprogramm/", "ISO-8859-1", False)
+            SaveWebPageToFileCodePage(sTempFolderPath & THEATER_TEMP_NAME & CleanUpFileName(sCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "http://www.kino.de/kinoprogramm/", "ISO-8859-1", False)
 
             '-- Read the Current Data File
-            sTemp1 = ReadTextFileCodePage(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "ISO-8859-1")
+            sTemp1 = ReadTextFileCodePage(sTempFolderPath & THEATER_TEMP_NAME & CleanUpFileName(sCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "ISO-8859-1")
             '-- Clean Up the File
             sTemp5 = sTemp1
             sTemp5 = Replace(sTemp5, vbCr, "")
@@ -63,7 +63,7 @@ Public Class KinoGermanyTheaterList
                 ' its href and is relative, which is why the host is added below.
                 sTemp5 = GetSubStringLastFirst(sTemp5, "href=""", """")
                 '-- Save the file again this time go to target theater location on our site
-                SaveWebPageToFileCodePage(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "http://www.kino.de" & sTemp5, "ISO-8859-1", False)
+                SaveWebPageToFileCodePage(sTempFolderPath & THEATER_TEMP_NAME & CleanUpFileName(sCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "http://www.kino.de" & sTemp5, "ISO-8859-1", False)
             Else
                 ' If the city is not found, both theater arrays stay unassigned.
                 Exit Sub
@@ -71,7 +71,7 @@ Public Class KinoGermanyTheaterList
         End If
 
         '-- Read the file into memory
-        sTemp1 = ReadTextFileCodePage(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "ISO-8859-1")
+        sTemp1 = ReadTextFileCodePage(sTempFolderPath & THEATER_TEMP_NAME & CleanUpFileName(sCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "ISO-8859-1")
         ' The theater options lie between the "Bitte Kino" prompt and "</select".
         sTemp1 = GetSubString(sTemp1, "Bitte Kino", "</select")
 
