@@ -32,6 +32,13 @@ Public Class GoogleYahooTests
     End Sub
 
     <Fact>
+    Public Sub ShowtimesUnitedStatesWithRatings()
+        Dim library As MediaLibrary = Showtimes("United States", "10001", "Regal Union Square", "NumberOfDays=1")
+        Assert.Equal(Expected(AddressOf English, "Regal Union Square|{0}|Film Alpha|10:00am 1:00pm 4:00pm", "Regal Union Square|{0}|Film Beta|11:30am 7:45pm"), Rows(library))
+        Assert.Equal({"PG", "PG-13"}, {library.GetMediaValue("Film Alpha", "Rating"), library.GetMediaValue("Film Beta", "Rating")})
+    End Sub
+
+    <Fact>
     Public Sub ShowtimesAustraliaWithFilmDetails()
         Dim library As MediaLibrary = Showtimes("Australia", "Sydney", "Event Cinemas George St|Dendy Newtown", "NumberOfDays=2")
         Assert.Equal(Expected(AddressOf English, "Event Cinemas George St|{0}|Film Alpha|10:00am, 1:00pm", "Event Cinemas George St|{0}|Film Beta|3:30pm, 8:00pm",
@@ -65,6 +72,14 @@ Public Class GoogleYahooTests
         Dim library As MediaLibrary = Showtimes("Spain", "28013", "Cine Paz", "NumberOfDays=1")
         Assert.InRange(watch.Elapsed.TotalSeconds, 0, 15)
         Assert.Equal(Expected(AddressOf Spanish, "Cine Paz|{0}|Film Gamma|21:00"), Rows(library))
+    End Sub
+
+    ''' <summary>A poster on another host than the one the class looks for: no poster, the rest of the page is read.</summary>
+    <Fact>
+    Public Sub SpainPosterOnAnotherHost()
+        Dim library As MediaLibrary = Showtimes("Spain", "08001", "Cine Verdi", "NumberOfDays=1", "PosterQuality=Low")
+        Assert.Equal(Expected(AddressOf Spanish, "Cine Verdi|{0}|Film Gamma|19:30"), Rows(library))
+        Assert.Equal({"", "Greta Beeld", "Vertigo Films"}, {"image", "Director", "Distributor"}.Select(Function(t) library.GetMediaValue("Film Gamma", t)))
     End Sub
 
     <Fact>

@@ -17,6 +17,14 @@ Public Class SouthAfricaTests
                      String.Join("|", From t In {"Actors", "Director", "Runtime", "Genre", "Rating", "ReleaseDate"} Select library.GetMediaValue("Film Alpha", t)))
     End Sub
 
+    ''' <summary>A cinema page that links its films by site path: the film page is fetched from the site's host.</summary>
+    <Fact>
+    Public Sub FilmDetailsThroughASitePathLink()
+        Dim library As MediaLibrary = Showtimes("South Africa", "Johannesburg", "Rosebank", "NumberOfDays=1")
+        Assert.Equal({"Rosebank|" & Label(0) & "|Film Gamma|19:45"}, Rows(library))
+        Assert.Equal("Greta Beeld|128 mins|R", String.Join("|", From t In {"Director", "Runtime", "Rating"} Select library.GetMediaValue("Film Gamma", t)))
+    End Sub
+
     Private Function Label(offset As Integer) As String
         Return Day(offset, "dd.MM.yyyy") & " - " & Date.Today.AddDays(offset).DayOfWeek.ToString().Substring(0, 3)
     End Function

@@ -26,6 +26,14 @@ Public Class SwedenTests
         Assert.Equal("Yes", library.GetMediaValue("Filmen Beta", "Trailer"))
     End Sub
 
+    ''' <summary>"Filmen Alfa 2" comes first in the listing: "Filmen Alfa" keeps its own times and details.</summary>
+    <Fact>
+    Public Sub TitleThatStartsAnEarlierTitle()
+        Dim library As MediaLibrary = Showtimes("Sweden", "Uppsala", "Fyrisbiografen", "NumberOfDays=1")
+        Assert.Equal({"Fyrisbiografen|" & Label(0) & "|Filmen Alfa 2|20:00", "Fyrisbiografen|" & Label(0) & "|Filmen Alfa|18:00"}, Rows(library))
+        Assert.Equal({"Film Alpha", "Nordlys"}, {library.GetMediaValue("Filmen Alfa", "Alias"), library.GetMediaValue("Filmen Alfa 2", "Alias")})
+    End Sub
+
     Private Function Label(offset As Integer) As String
         Return Day(offset, "dd.MM.yyyy") & " - " & {"Søndag", "Mandag", "Tirsdag", "Onsdag", "Torsdag", "Fredag", "Lørdag"}(Date.Today.AddDays(offset).DayOfWeek)
     End Function

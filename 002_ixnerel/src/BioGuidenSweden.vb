@@ -131,7 +131,9 @@ Public Class BioGuidenSweden
                     For J = 0 To UpBound(asMovieList, 1)
                         sTitle = asMovieList(J)
                         sTheaterHTML = sPostersTXT
-                        sTheaterHTML = GetSubString(sTheaterHTML, "<!-- Start IXNEREL " & sTitle, "<!-- End IXNEREL")
+                        ' The marker is closed with " -->" so a longer title that starts with this one
+                        ' is not matched.
+                        sTheaterHTML = GetSubString(sTheaterHTML, "<!-- Start IXNEREL " & sTitle & " -->", "<!-- End IXNEREL")
                         Dim sMovieTimes As String = GetMovieTimes(sTheaterHTML)
 
                         ' An empty result means no showtimes on the target date at this theater.

@@ -141,13 +141,17 @@ Public Class Channel24ZA
                     If Not oMediaLibrary.MediaExists(sTitle) Then
                         ' Start by getting the info url.
                         ' First we check to see if the web page has been already downloaded
-                        If Not Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & Common.CleanUpFileName(sTitle) & TEMP_FILE_EXT) Then
+                        ' Film pages are cached under "-film-" plus the title, apart from the theater
+                        ' pages cached under their index.
+                        If Not Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-film-" & Common.CleanUpFileName(sTitle) & TEMP_FILE_EXT) Then
                             ' We don't need to save computing timeby downloading it again.
                             sMovieUrl = asMovieUrl(intMovie)
-                            Common.SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & Common.CleanUpFileName(sTitle) & TEMP_FILE_EXT, sMovieUrl, False)
+                            ' A site-relative link is fetched from the site's host.
+                            If sMovieUrl.StartsWith("/") Then sMovieUrl = "http://www.channel24.co.za" & sMovieUrl
+                            Common.SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-film-" & Common.CleanUpFileName(sTitle) & TEMP_FILE_EXT, sMovieUrl, False)
                         End If
                         ' We Will load the formated source for the movie page.
-                        sMovieHtml = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & Common.CleanUpFileName(sTitle) & TEMP_FILE_EXT)
+                        sMovieHtml = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-film-" & Common.CleanUpFileName(sTitle) & TEMP_FILE_EXT)
 
                         ' And we are ready to go.
                         oMediaLibrary.AddMedia(sTitle)

@@ -28,10 +28,11 @@ Public Class Channel24ZATheaterList
         Dim sThreater As String
         Dim sTheater As String
 
-        ' The cache is per date, so a second run for the same day skips both requests.
-        If Not Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT) Then
-            Common.SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "http://www.channel24.co.za/Content/Movies/Showtimes/", True)
-            sDayTheaterListHtml = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+        ' The cache is per area and date, so a second run for the same area and day skips both
+        ' requests.
+        If Not Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT) Then
+            Common.SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "http://www.channel24.co.za/Content/Movies/Showtimes/", True)
+            sDayTheaterListHtml = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
             sDayTheaterListHtml = Replace(sDayTheaterListHtml, vbCr, "")
             sDayTheaterListHtml = Replace(sDayTheaterListHtml, vbLf, "")
             sDayTheaterListHtml = Common.GetSubString(sDayTheaterListHtml, ">Area...</option>", "</select")
@@ -41,11 +42,11 @@ Public Class Channel24ZATheaterList
                 nRGID = Common.GetSubStringLastLast(nRGID, "<option value=""", """")
                 ' The region id is the value of the option just before the area name. The POST
                 ' reply overwrites the cached page in the same file.
-                Common.SaveWebPageToFileWithPost(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "http://www.channel24.co.za/ajaxpro/TwentyFour.Sites.Channel.Code.MovieCinemaManagerAjax,ChannelSite.ashx", "{""RegionId"":""" & nRGID & """}", "", "X-AjaxPro-Method:GetListForRegion")
+                Common.SaveWebPageToFileWithPost(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "http://www.channel24.co.za/ajaxpro/TwentyFour.Sites.Channel.Code.MovieCinemaManagerAjax,ChannelSite.ashx", "{""RegionId"":""" & nRGID & """}", "", "X-AjaxPro-Method:GetListForRegion")
             End If
         End If
 
-        sDayTheaterListHtml = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+        sDayTheaterListHtml = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
         sDayTheaterListHtml = Replace(sDayTheaterListHtml, vbCr, "")
         sDayTheaterListHtml = Replace(sDayTheaterListHtml, vbLf, "")
 

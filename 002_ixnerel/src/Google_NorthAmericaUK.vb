@@ -62,7 +62,7 @@ Implements IDisposable
 
         ' This file name must match the one the theater list writes, which uses the yyyyMMdd date
         ' format.
-        sHTML = ReadTextFile(Me.sTempFolderPath & THEATER_TEMP_NAME & Format(Me.dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+        sHTML = ReadTextFile(Me.sTempFolderPath & THEATER_TEMP_NAME & CleanUpFileName(Me.sCountry & "-" & Me.sPostalOrCityLocation) & "-" & Format(Me.dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
         ' Line breaks are removed so that no tag sequence searched for below is split across
         ' lines.
         sHTML = Replace(sHTML, vbCr, "")
@@ -91,8 +91,8 @@ Implements IDisposable
                 Call GetMovieList(sTheaterHTML)
 
                 For x = 0 To UpBound(asMovieList)
-                    ' Each entry is "title·code·certificate". A title containing Chr(183) would
-                    ' shift the later fields.
+                    ' Each entry is "title·code·times·certificate". A title containing Chr(183)
+                    ' would shift the later fields.
                     m = asMovieList(x).Split(Chr(183))
 
                     Me.sTitle = m(0)
@@ -111,6 +111,7 @@ Implements IDisposable
 
                         ' "N/A" means no film-database link was found for this film.
                         If m(1) <> "N/A" Then oMediaLibrary.AddMediaValue(Me.sTitle, Me.sIMDBTag, m(1))
+                        If m(3) <> "N/A" Then oMediaLibrary.AddMediaValue(Me.sTitle, RATING, m(3))
 
                     End If
 
@@ -135,6 +136,7 @@ Implements IDisposable
 
         Dim sTitle As String
         Dim sCertificateCode As String
+        Dim sTimes As String
         Dim sIMDBCode As String
 
         ' Each "<b dir=ltr>" starts one film. The loop ends when no further marker is found and
@@ -152,12 +154,15 @@ Implements IDisposable
                 sIMDBCode = GetSubString(movieinfo, "www.imdb.com/title/", "/")
                 movieinfo = GetSubString(movieinfo, "<br>", "")
 
-                ' The certificate is the text after the second "<br>" in the film block.
-                sCertificateCode = GetSubString(movieinfo, "<br>", "")
-                sCertificateCode = CleanUpHtmlText(StripAnyHTML(sCertificateCode).Trim())
+                ' The certificate follows "Rated " on the line before the second "<br>", up to
+                ' the next " -"; "N/A" when there is none.
+                sCertificateCode = Split(GetSubString(StripAnyHTML(GetSubString(movieinfo, "", "<br>")), "Rated ", ""), " -")(0).Trim()
+                ' The times are the text after the second "<br>" in the film block.
+                sTimes = GetSubString(movieinfo, "<br>", "")
+                sTimes = CleanUpHtmlText(StripAnyHTML(sTimes).Trim())
 
                 ReDim Preserve Me.asMovieList(UpBound(asMovieList) + 1)
-                Me.asMovieList(UpBound(asMovieList)) = sTitle & Chr(183) & sIMDBCode & Chr(183) & sCertificateCode
+                Me.asMovieList(UpBound(asMovieList)) = sTitle & Chr(183) & sIMDBCode & Chr(183) & sTimes & Chr(183) & sCertificateCode
             End If
         Loop Until moviehtml = "N/A"
 
@@ -224,8 +229,8 @@ Implements IDisposable
         ' Day offset from today. For example, tomorrow gives date=1.
         nDaysBeyond = DateDiff(DateInterval.DayOfYear, Now.Date, Me.dTargetDate.Date)
 
-        ' A cached page is reused and no download is made.
-        If Not FileExists(Me.sTempFolderPath & THEATER_TEMP_NAME & Format(Me.dTargetDate, DATE_URL_FORMAT) & THEATER_TEMP_EXT) Then
+        ' A cached page for this country, location and date is reused and no download is made.
+        If Not FileExists(Me.sTempFolderPath & THEATER_TEMP_NAME & CleanUpFileName(Me.sCountry & "-" & Me.sPostalOrCityLocation) & "-" & Format(Me.dTargetDate, DATE_URL_FORMAT) & THEATER_TEMP_EXT) Then
 
             ' Results come ten at a time (start=0, 10, 20…). Fetching continues while the page
             ' links to the next offset.
@@ -236,10 +241,10 @@ Implements IDisposable
                 iStartParameter = iStartParameter + 10
             Loop Until sData.ToString.IndexOf("&start=" & iStartParameter & """") < 0
 
-            WriteTextFile(Me.sTempFolderPath & THEATER_TEMP_NAME & Format(Me.dTargetDate, DATE_URL_FORMAT) & THEATER_TEMP_EXT, True, sAllData)
+            WriteTextFile(Me.sTempFolderPath & THEATER_TEMP_NAME & CleanUpFileName(Me.sCountry & "-" & Me.sPostalOrCityLocation) & "-" & Format(Me.dTargetDate, DATE_URL_FORMAT) & THEATER_TEMP_EXT, True, sAllData)
             sAllData = ""
         End If
-        sHTML = ReadTextFile(Me.sTempFolderPath & THEATER_TEMP_NAME & Format(Me.dTargetDate, DATE_URL_FORMAT) & THEATER_TEMP_EXT)
+        sHTML = ReadTextFile(Me.sTempFolderPath & THEATER_TEMP_NAME & CleanUpFileName(Me.sCountry & "-" & Me.sPostalOrCityLocation) & "-" & Format(Me.dTargetDate, DATE_URL_FORMAT) & THEATER_TEMP_EXT)
 
         Do
             ' Each theater row starts with this marker. The name is the text before its first

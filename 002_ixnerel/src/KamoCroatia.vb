@@ -326,7 +326,7 @@ Public Class KamoCroatia
 
         ' Genre/Year/Duration
         res = htmltext
-        res = GetSubString(res, "<span class=""txt""> <span class=""btxt"">", ",")
+        res = GetSubString(res, "<span class=""txt""> <span class=""btxt"">", "</span><br/>")
         If res <> "N/A" Then
 
             Dim genreText As String = String.Empty

@@ -50,8 +50,8 @@ Public Class KamoCroatiaTheaterList
                 If currentline.ToString.ToLower.EndsWith(Common.CleanUpHtmlText(sPostalOrCityLocation).ToLower) = True Then
                     theaterURLSuffix = Common.CleanUpHtmlText(Common.GetSubString(theaterURLSuffix, "href=""", """"))
                     ' Only the text before " - " is kept as the name used for selection and
-                    ' duplicate checks.
-                    currentline = Common.GetSubString(currentline, "", " - ") ' Get everything before the first part
+                    ' duplicate checks; a name without " - " is kept whole.
+                    If InStr(currentline, " - ") > 0 Then currentline = Common.GetSubString(currentline, "", " - ") ' Get everything before the first part
                     ' Duplicate names are skipped, and both arrays grow together so one index
                     ' gives a name and its link.
                     If asTheaterList Is Nothing OrElse Common.ArraySearch(asTheaterList, currentline) = -1 Then

@@ -71,7 +71,7 @@ Public Class YahooSpain : Inherits Yahoo_Spain_Common_Declarations : Implements 
         oMediaLibrary.AddMediaTag(DISTRIBUTOR)
         oMediaLibrary.AddMediaTag(PLOT_OUTLINE)
 
-        sList = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+        sList = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
         ' Line breaks are removed so markers such as "</dt><dd>" still match when the page splits
         ' tags across lines.
         sList = Replace(sList, vbCr, "")
@@ -220,11 +220,12 @@ Public Class YahooSpain : Inherits Yahoo_Spain_Common_Declarations : Implements 
                     If sValue <> "N/A" Then
                         sAlt = "http://eur.i1.yimg.com"
                         ' The poster address is the last image-host URL before the title's alt
-                        ' text, cut at the first ".jpg" after it.
+                        ' text, cut at the first ".jpg" after it; without either it stays "N/A".
                         lCount = sValue.LastIndexOf(sAlt)
-                        sValue = sValue.Remove(0, lCount)
+                        If lCount < 0 Then sValue = "N/A" Else sValue = sValue.Remove(0, lCount)
                         sAlt = ".jpg"
-                        sValue = Common.GetSubString(sValue, "", sAlt) & sAlt
+                        sValue = Common.GetSubString(sValue, "", sAlt)
+                        If sValue <> "N/A" Then sValue = sValue & sAlt
                     End If
 
                     If sValue <> "N/A" Then
@@ -309,11 +310,11 @@ Public Class YahooSpain : Inherits Yahoo_Spain_Common_Declarations : Implements 
 
         sMovieLink = moviehtml
         ' The link is the quoted href ending just before the title's anchor text, prefixed with
-        ' the site host; "N/A" means it was not found.
+        ' the site host; "N/A" means it was not found or is not a site path.
         sMovieLink = Common.GetSubString(sMovieLink, "", """>" & stitle)
         sMovieLink = Common.GetSubStringLastFirst(sMovieLink, """", "")
 
-        If sMovieLink = "N/A" Then
+        If sMovieLink = "N/A" OrElse Not sMovieLink.StartsWith("/") Then
             Return "N/A"
         Else
             Return "http://es.movies.yahoo.com" & sMovieLink
@@ -322,9 +323,8 @@ Public Class YahooSpain : Inherits Yahoo_Spain_Common_Declarations : Implements 
     End Function
 
     Public Sub Dispose() Implements System.IDisposable.Dispose
-        ' "*.*" empties the whole temp folder, cached theater and film pages included, so the next
-        ' run downloads them again.
-        Common.DeleteFileSpec(sTempFolderPath & "*.*")
+        ' Only this class's cached film pages are removed; the theater list removes its own file.
+        Common.DeleteFileSpec(sTempFolderPath & "*" & TEMP_FILE_EXT)
         Common.DeleteFileSpec(sTempFolderPath & "*-ys1.tmp")
         Common.DeleteFileSpec(sTempFolderPath & "*-ys2.tmp")
     End Sub

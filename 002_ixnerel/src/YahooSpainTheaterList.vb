@@ -17,12 +17,12 @@ Public Class YahooSpainTheaterList : Inherits Yahoo_Spain_Common_Declarations : 
     Private Sub CreateTheaterList()
         Dim sHTML, sValue, sList As Object
 
-        ' The cache file name carries only the date, so a file cached for another location on the
-        ' same date is reused.
-        If Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT) = False Then
-            Common.SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "http://es.movies.yahoo.com/cinemas/index.html?zip=" & sPostalOrCityLocation & "&sp=sel", True)
+        ' The cache file name carries the location and the date, so each location on a date has
+        ' its own file.
+        If Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT) = False Then
+            Common.SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "http://es.movies.yahoo.com/cinemas/index.html?zip=" & sPostalOrCityLocation & "&sp=sel", True)
 
-            sHTML = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+            sHTML = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
             sHTML = Common.GetSubString(sHTML, "value="""">Todos los cines</option>", "</select>")
             sHTML = Common.GetSubString(sHTML, "value=", "")
             ' "value=" is put back because the previous cut consumed it, and the loop searches for
@@ -35,10 +35,10 @@ Public Class YahooSpainTheaterList : Inherits Yahoo_Spain_Common_Declarations : 
                 If sID <> "N/A" Then
                     ' Each theater's page overwrites the same file; the contents build up in
                     ' sList, which is written back after the loop.
-                    Common.SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, _
+                    Common.SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, _
                     "http://es.movies.yahoo.com/cinemas/index.html?dt=" & Format(dTargetDate, DATE_URL_FORMAT) & _
                     "&cid=" & sID & "&zip=" & sPostalOrCityLocation & "&sp=mov", True)
-                    sValue = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+                    sValue = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
                     sValue = Replace(sValue, vbCr, "")
                     sValue = Replace(sValue, vbLf, "")
                     sList = sList & sValue
@@ -47,10 +47,10 @@ Public Class YahooSpainTheaterList : Inherits Yahoo_Spain_Common_Declarations : 
 
             Loop Until sHTML = "N/A"
 
-            Common.WriteTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, True, sList)
+            Common.WriteTextFile(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, True, sList)
         End If
 
-        sHTML = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+        sHTML = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
 
         Do
             ' Two markers are passed per step, so names come from every second "en <strong>"

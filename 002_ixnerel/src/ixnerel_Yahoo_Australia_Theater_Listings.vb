@@ -70,7 +70,7 @@ Public Class YahooAustralia
 
         ' Reads the same listing file that YahooAustraliaTheaterList saved, so this must run
         ' before oTheaterList is disposed.
-        sTheaterPage = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+        sTheaterPage = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
         ' Line breaks are removed so the HTML markers below still match when a tag spans
         ' lines.
         sTheaterPage = Replace(sTheaterPage, vbCr, "")
@@ -101,10 +101,9 @@ Public Class YahooAustralia
                 sTitlePage = GetSubString(sTitlePage, """>" & sTheater & " ", "</table>")
                 sTitlePage = GetSubString(sTitlePage, "</td>", "")
                 sTitlePage = GetSubString(sTitlePage, "</td>", "")
-                ' When the "- mins" cell is present, it and the cell after it are skipped
-                ' before the first film.
+                ' When the first cell holds "- mins", it is skipped before the first film.
                 sMatinee = "> - mins<"
-                If InStr(sTitlePage, sMatinee) > 0 Then
+                If InStr(GetSubString(sTitlePage, "", "</td>"), sMatinee) > 0 Then
                     sTitlePage = GetSubString(sTitlePage, sMatinee, "")
                     sTitlePage = GetSubString(sTitlePage, "</td>", "")
                 End If
@@ -346,12 +345,13 @@ Public Class YahooAustraliaTheaterList
         Dim arrayCtr As Object
         Dim sTheaterName As Object
 
-        ' The listing is cached per date, so repeat runs for the same day skip the download.
-        If FileExists(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT) = False Then
-            SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "http://au.movies.yahoo.com/Screening+Times/cinemas/?s=" & sPostalOrCityLocation & "&d=" & Format(dTargetDate, DATE_URL_FORMAT), True)
+        ' The listing is cached per location and date, so repeat runs for the same location and day
+        ' skip the download.
+        If FileExists(sTempFolderPath & THEATER_TEMP_NAME & CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT) = False Then
+            SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "http://au.movies.yahoo.com/Screening+Times/cinemas/?s=" & sPostalOrCityLocation & "&d=" & Format(dTargetDate, DATE_URL_FORMAT), True)
         End If
 
-        arrayCtr = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+        arrayCtr = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
         ' Cinema links sit between the "Change Location" link and the next table.
         arrayCtr = GetSubString(arrayCtr, ">Change Location<", "<table")
         Do

@@ -1,6 +1,6 @@
 ' Stand-in for www.channel24.co.za (South Africa): the area list, the AjaxPro call that lists an
 ' area's cinemas, each cinema's showtimes page and each film's review page (Channel24ZATheaterList,
-' Channel24ZA).
+' Channel24ZA). A theater with links="relative" links its films by site path.
 Module Channel24
     Private Const HOST As String = "www.channel24.co.za"
 
@@ -22,7 +22,7 @@ Module Channel24
         If theater IsNot Nothing Then
             Dim page As New StringBuilder("<html><body>" & vbLf)
             For Each group In theater.<show>.GroupBy(Function(s) s.@film)
-                Dim url As String = "http://" & HOST & "/Content/Movies/" & group.Key
+                Dim url As String = If(theater.@links = "relative", "", "http://" & HOST) & "/Content/Movies/" & group.Key
                 page.Append("<div class=""movie""><a href=""" & url & """><img src=""/p.jpg"" /></a>    <h5><a href=""" & url & """>" & ask.Film(group.Key).@title &
                             "</a></h5><span class=""links""><a href=""" & url & "/Review"">Review</a></span><div class=""times"">")
                 For Each s In group

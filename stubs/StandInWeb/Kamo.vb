@@ -1,5 +1,6 @@
 ' Stand-in for www.kamo.hr (Croatia): the list of all cinemas, each cinema's programme for a day
 ' (i_days=1 is today) and each film's page, all in ISO-8859-2 (KamoCroatiaTheaterList, KamoCroatia).
+' A cinema whose name already ends with its city is listed without " - City".
 Module Kamo
     Private Const HOST As String = "www.kamo.hr"
     Private ReadOnly asMonths As String() = {"siječanj", "veljača", "ožujak", "travanj", "svibanj", "lipanj", "srpanj", "kolovoz", "rujan", "listopad", "studeni", "prosinac"}
@@ -11,7 +12,7 @@ Module Kamo
         If ask.IsAt(HOST, "/pls/ci/cinema.cinema") AndAlso ask.Query("i_cinema_id") = "-1" Then
             Dim rows As New StringBuilder()
             For Each t In country...<theater>
-                rows.Append("<br /><span class=""btxt""><a href=""/pls/ci/cinema.cinema_program?i_cinema_id=" & t.@id & """>" & t.@name & " - " & t.Parent.@name & "</a></span>" & vbLf)
+                rows.Append("<br /><span class=""btxt""><a href=""/pls/ci/cinema.cinema_program?i_cinema_id=" & t.@id & """>" & t.@name & If(t.@name.EndsWith(t.Parent.@name), "", " - " & t.Parent.@name) & "</a></span>" & vbLf)
             Next
             Return WebAnswer.Html("<html><body>" & vbLf & rows.ToString() & "</body></html>", latin2)
         End If

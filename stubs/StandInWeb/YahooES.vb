@@ -1,8 +1,8 @@
 ' Stand-in for Yahoo! España Cine (es.movies.yahoo.com): a postal code's cinema list (sp=sel), a
 ' cinema's films and times for one date (sp=mov), the film pages, and the posters they link
 ' (eur.i1.yimg.com) (YahooSpainTheaterList, YahooSpain). A showing with link="no" names its film
-' without a link; a country's <details film=".." distributor=".." critics="n"/> give the
-' distributor and the critics' stars.
+' without a link; a country's <details film=".." distributor=".." critics="n" poster=".."/> give the
+' distributor, the critics' stars and a poster address on another host.
 Module YahooES
     Public Function Answer(ask As WebAsk) As WebAnswer
         If ask.Host = "eur.i1.yimg.com" AndAlso ask.Path.EndsWith(".jpg") Then Return WebAnswer.Jpeg()
@@ -36,7 +36,7 @@ Module YahooES
         If f Is Nothing Then Return Nothing
         Dim d As XElement = If(country.<details>.FirstOrDefault(Function(x) x.@film = f.@id), <details/>)
         Dim page As New StringBuilder("<html><body><dl><dt class='flnone'>" & f.@title & "</dt></dl>" & vbLf)
-        page.Append("<img src=""http://eur.i1.yimg.com/eur.yimg.com/es/" & f.@id & ".jpg"" alt=""" & f.@title & " cartel"">" & vbLf)
+        page.Append("<img src=""" & If(d.@poster, "http://eur.i1.yimg.com/eur.yimg.com/es/" & f.@id & ".jpg") & """ alt=""" & f.@title & " cartel"">" & vbLf)
         page.Append("<p><em>Los críticos dicen:</em> " & If(d.@critics Is Nothing, "-", "<img class=""" & d.@critics & "stars"" src=""/i/s.gif"">") & "</p>" & vbLf)
         page.Append("<dl><dt>Estreno</dt><dd>" & f.@year & "</dd><dt>Distribuidora</dt><dd><a href=""/d/1"">" & d.@distributor & "</a></dd><dt>Duración</dt><dd>" & f.@runtime & " min.</dd>")
         page.Append("<dt>Reparto</dt><dd><a href=""/a/1"">" & f.@actors & "</a></dd><dt>Director</dt><dd>" & f.@director & "</dd></dl>" & vbLf)
