@@ -4,11 +4,11 @@ Module FendeNor
 
     <STAThread()> _
     Sub Main()
-        Dim I As Object
-        Dim cArgs As Object
+        Dim I As Integer
+        Dim cArgs As String
         ' Built from the current directory, not this program's folder, so the shortcut or
         ' task's start-in folder decides which file runs.
-        Dim Cmd As Object = Environment.CurrentDirectory & "\" & IXNEREL_FILENAME
+        Dim Cmd As String = Environment.CurrentDirectory & "\" & IXNEREL_FILENAME
         Dim Params() As String
 
         If Not FileExists(Cmd) Then
