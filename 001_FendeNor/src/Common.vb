@@ -255,7 +255,6 @@ Module Common
 	End Function
 
 	Function CopyFiles_Status(ByVal source_filepaths As String(), ByVal dest_filepath As String, Optional ByVal show_filepaths As Boolean = True) As String
-		CopyFiles_Status = ""
 		CopyFiles_Status = Shell32_FileOperation("C"c, source_filepaths, dest_filepath, show_filepaths)
 	End Function
 
@@ -386,17 +385,17 @@ Module Common
 		Dim pagebytes As Byte()
 		Dim starttime As Date
 		Dim pagetext As String
-		Dim install_id As String
+		Dim bypass_id As String
 		If bypass Then
 			' Appends a random name=value pair so each request URL differs and a cached copy is
 			' not returned. For example, Rnd() = 0.7055475 turns "page?a=1" into
 			' "page?a=1&7055475=7055475".
 			Randomize()
-			install_id = Replace(Rnd(), "0.", "")
+			bypass_id = Replace(Rnd(), "0.", "")
 			If InStr(url, "?") Then
-				If Right(url, 1) <> "&" Then url = url & "&" & install_id & "=" & install_id Else url = url & install_id & "=" & install_id
+				If Right(url, 1) <> "&" Then url = url & "&" & bypass_id & "=" & bypass_id Else url = url & bypass_id & "=" & bypass_id
 			Else
-				url = url & "?" & install_id & "=" & install_id
+				url = url & "?" & bypass_id & "=" & bypass_id
 			End If
 		End If
 		thispageinfo = New WebClient
@@ -464,14 +463,14 @@ tryagain:
 		Dim pagebytes As Byte() = Nothing
 		Dim pagetext As String
 		Dim myobj
-		Dim install_id As String
+		Dim bypass_id As String
 		If bypass Then
 			Randomize()
-			install_id = Replace(Rnd(), "0.", "")
+			bypass_id = Replace(Rnd(), "0.", "")
 			If InStr(url, "?") Then
-				If Right(url, 1) <> "&" Then url = url & "&" & install_id & "=" & install_id Else url = url & install_id & "=" & install_id
+				If Right(url, 1) <> "&" Then url = url & "&" & bypass_id & "=" & bypass_id Else url = url & bypass_id & "=" & bypass_id
 			Else
-				url = url & "?" & install_id & "=" & install_id
+				url = url & "?" & bypass_id & "=" & bypass_id
 			End If
 		End If
 		On Error Resume Next
@@ -591,16 +590,14 @@ tryagain:
 		Dim wmiService, targetservices, targetservice
 		wmiService = GetObject("winmgmts:\\.\root\cimv2")
 		' targetprocess is the performance-counter instance name, without ".exe".
-		Dim targetquery As Object = "Win32_PerfRawData_PerfProc_Process.Name=" & VBQUOTE & targetprocess & VBQUOTE
+		Dim targetquery As String = "Win32_PerfRawData_PerfProc_Process.Name=" & VBQUOTE & targetprocess & VBQUOTE
 		targetservices = wmiService.get(targetquery)
-		' Despite its name, thissamplepercent holds the earlier counter reading and
-		' lastsamplepercent the later one.
-		thissamplepercent = targetservices.PercentProcessorTime
+		lastsamplepercent = targetservices.PercentProcessorTime
 		lastsampletimestamp = targetservices.TimeStamp_Sys100NS 'UTC TimeSpan specified as the number of "100 nanosecond" intervals since 1601-1-1 00:00:00
 		For subsamplecount = 1 To seconds
 			Thread.Sleep(1000)
 			targetservice = wmiService.get(targetquery)
-			lastsamplepercent = targetservice.PercentProcessorTime
+			thissamplepercent = targetservice.PercentProcessorTime
 			thissampletimestamp = targetservice.TimeStamp_Sys100NS 'UTC TimeSpan specified as the number of "100 nanosecond" intervals since 1601-1-1 00:00:00
 			If thissampletimestamp - lastsampletimestamp = 0 Then
 				ProcessCpuUsage = 0
@@ -608,10 +605,10 @@ tryagain:
 				' Both WMI values are raw counters in 100 ns units, so their ratio times 100 is
 				' the share of one CPU. For example, the counter rising 5,000,000 while the
 				' timestamp rises 10,000,000 gives 50. Several cores can push the result past 100.
-				percent = (((lastsamplepercent - thissamplepercent) / (thissampletimestamp - lastsampletimestamp)) * 100)
+				percent = (((thissamplepercent - lastsamplepercent) / (thissampletimestamp - lastsampletimestamp)) * 100)
 				ProcessCpuUsage = percent
 			End If
-			thissamplepercent = lastsamplepercent
+			lastsamplepercent = thissamplepercent
 			lastsampletimestamp = thissampletimestamp
 		Next
 		targetservice = Nothing
