@@ -284,27 +284,27 @@ Module Common
     'this function returns a substring with left and right boundaries
     Public Function GetSubString(ByVal text As String, ByVal leftbound As String, ByVal rightbound As String) As String
         ' Positions are 1-based and bounds match case-insensitively. For "a[bc]d" with "[" and
-        ' "]", indexL is 2, temp is 3 and indexR is 5, so Mid returns the 2 characters "bc". An
-        ' empty bound means the start or the end of text.
-        Dim indexL, indexR As Object
+        ' "]", indexL is 2, indexStart is 3 and indexR is 5, so Mid returns the 2 characters "bc".
+        ' An empty bound means the start or the end of text.
+        Dim indexL, indexR As Integer
         If leftbound = "" Then
             indexL = 1
         Else
             indexL = InStr(text, leftbound, CompareMethod.Text)
         End If
-        Dim temp As Object = indexL + Len(leftbound)
+        Dim indexStart As Integer = indexL + Len(leftbound)
         If rightbound = "" Then
             indexR = Len(text) + 1
         Else
             ' The right bound is searched only after the left one, so an earlier copy of it is not
             ' matched.
-            indexR = InStr(temp, text, rightbound, CompareMethod.Text)
+            indexR = InStr(indexStart, text, rightbound, CompareMethod.Text)
         End If
 
         ' If either bound is missing the result is NA. Callers test against NA, so a real
         ' substring "N/A" cannot be told apart from not found.
         If indexL > 0 And indexR > 0 Then
-            Return (Mid(text, temp, indexR - temp))
+            Return (Mid(text, indexStart, indexR - indexStart))
         Else
             Return (NA)
         End If
@@ -318,11 +318,11 @@ Module Common
     ''' </summary>
     Public Function GetSubStringFirstLast(ByVal text As String, ByVal leftbound As String, ByVal rightbound As String) As String
         text = GetSubString(text, leftbound, "")
-        If text = NA Then GoTo foo
+        If text = NA Then GoTo done
         text = GetSubString(StrReverse(text), StrReverse(rightbound), "")
-        If text = NA Then GoTo foo
+        If text = NA Then GoTo done
         text = StrReverse(text)
-foo:    Return text
+done:   Return text
     End Function
 
     ''' <summary>
@@ -331,10 +331,10 @@ foo:    Return text
     ''' </summary>
     Public Function GetSubStringLastFirst(ByVal text As String, ByVal leftbound As String, ByVal rightbound As String) As String
         text = GetSubString(StrReverse(text), "", StrReverse(leftbound))
-        If text = NA Then GoTo foo
+        If text = NA Then GoTo done
         text = StrReverse(text)
         text = GetSubString(text, "", rightbound)
-foo:    Return text
+done:   Return text
     End Function
 
     ''' <summary>
@@ -343,12 +343,12 @@ foo:    Return text
     ''' </summary>
     Public Function GetSubStringLastLast(ByVal text As String, ByVal leftbound As String, ByVal rightbound As String) As String
         text = GetSubString(StrReverse(text), "", StrReverse(leftbound))
-        If text = NA Then GoTo foo
+        If text = NA Then GoTo done
         text = StrReverse(text)
         text = GetSubString(StrReverse(text), StrReverse(rightbound), "")
-        If text = NA Then GoTo foo
+        If text = NA Then GoTo done
         text = StrReverse(text)
-foo:    Return text
+done:   Return text
     End Function
 
     Public Function SwitchSubString(ByVal text As String, ByVal leftbound As String, ByVal rightbound As String, ByVal value As String) As String
@@ -510,9 +510,7 @@ foo:    Return text
 
     'this function checks house the exception handling
     Public Function CopyFiles_Status(ByVal source_filepaths() As String, ByVal dest_filepath As String, Optional ByVal show_filepaths As Boolean = True) As String
-        Dim retv As String = ""
-        retv = Shell32_FileOperation("C"c, source_filepaths, dest_filepath, show_filepaths)
-        Return (retv)
+        Return (Shell32_FileOperation("C"c, source_filepaths, dest_filepath, show_filepaths))
     End Function
 
     Public Function MoveRenameFile(ByVal before_filepath As String, ByVal after_filepath As String) As String
@@ -529,18 +527,18 @@ foo:    Return text
     'this function checks house the exception handling
     Public Function DeleteFileSpec(ByVal filespec As String) As String
 
-        Dim file As Object
+        Dim file As String
         Dim fileinfo As IO.FileInfo
         ' filespec is split at its last backslash or slash into a folder and a wildcard pattern. For
         ' example, "C:\tmp\*.log" gives the folder "C:\tmp\" and the pattern "*.log".
         Dim nSplit As Integer = Math.Max(InStrRev(filespec, "\"), InStrRev(filespec, "/"))
-        Dim filecollection As Object = IO.Directory.GetFiles(Left(filespec, nSplit), Mid(filespec, nSplit + 1))
+        Dim filecollection As String() = IO.Directory.GetFiles(Left(filespec, nSplit), Mid(filespec, nSplit + 1))
 
         ' retv stays Nothing when every delete succeeds, and otherwise holds only the last
         ' failure's text.
-        Dim retv As Object
+        Dim retv As String
         For Each file In filecollection
-            fileinfo = New IO.FileInfo(CStr(file))
+            fileinfo = New IO.FileInfo(file)
 
             Try
                 fileinfo.Delete()
