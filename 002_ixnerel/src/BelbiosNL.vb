@@ -140,8 +140,7 @@ Public Class BelbiosNL
                     sTempFilePath = sTempFolderPath & CleanUpFileName(sPostalOrCityLocation) & "-" & CleanUpFileName(sTheater) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & TEMP_FILE_EXT
 
                     'Get the Theater Value
-                    Dim sTheaterIndex As String = CStr(-1)
-                    sTheaterIndex = CStr(GetTheaterIndex(CInt(lCityIndex), sPostalOrCityLocation, sTheater))
+                    Dim sTheaterIndex As String = CStr(GetTheaterIndex(CInt(lCityIndex), sPostalOrCityLocation, sTheater))
                     oLogFile.AddEntry("[BelbiosNL] Theater index for """ & sTheater & """ is " & sTheaterIndex)
                     ' -1 means the theater name was not found in the city's cinema dropdown, so no
                     ' listings page is requested.
