@@ -155,7 +155,7 @@ Public Class BelbiosNL
 
                         Dim sHTMLfile As String = ""
                         Dim sRow As String
-                        Dim lStart As String
+                        Dim lStart As Long
                         Dim sAliasInfo As String
                         Dim sMovieAlias As String
 
