@@ -389,27 +389,27 @@ Public Class BelbiosNL
             If Not FileExists(sTempFolderPath & THEATER_TEMP_NAME & sCity & THEATER_TEMP_EXT) Then
                 SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & sCity & THEATER_TEMP_EXT, "http://www.belbios.nl/select.php?city=" & CStr(iCityIndex) & "&itsme=0", True)
             End If
-            Dim vSearch As Object = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & sCity & THEATER_TEMP_EXT)
+            Dim vSearch As String = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & sCity & THEATER_TEMP_EXT)
             If Not vSearch = "" Then
                 'Read in File
                 'Remove any before "<select name="stores""
-                Dim vStart As Object = InStr(CStr(vSearch), "<select name=" & Chr(34) & "cinema" & Chr(34))
+                Dim vStart As Integer = InStr(vSearch, "<select name=" & Chr(34) & "cinema" & Chr(34))
                 If Not vStart = 0 Then
-                    vSearch = GetSubString(CStr(vSearch), "<select name=" & Chr(34) & "cinema" & Chr(34), "</select>")
+                    vSearch = GetSubString(vSearch, "<select name=" & Chr(34) & "cinema" & Chr(34), "</select>")
                     'Remove before and including label for first row (yes ignoring first row)
-                    vStart = InStr(CStr(vSearch), "<option")
+                    vStart = InStr(vSearch, "<option")
                     If Not vStart = 0 Then
-                        vSearch = Mid(CStr(vSearch), CInt(vStart))
+                        vSearch = Mid(vSearch, vStart)
                         ' Starting the search at position 2 finds the second option, skipping the
                         ' first option in the dropdown.
-                        vStart = InStr(2, CStr(vSearch), "<option")
+                        vStart = InStr(2, vSearch, "<option")
                         If Not vStart = 0 Then
-                            vSearch = Mid(CStr(vSearch), CInt(vStart))
-                            vSearch = Replace(CStr(vSearch), vbTab, "")
+                            vSearch = Mid(vSearch, vStart)
+                            vSearch = Replace(vSearch, vbTab, "")
                             'Stores
                             Do While True
                                 Dim vValue As Object = ""
-                                Dim vNumber As Object = CInt(0)
+                                Dim vNumber As Object = 0
                                 'Get next name
                                 BelBiosNLGetOptionValue(vSearch, vValue, vNumber)
                                 If vValue = "" Then Exit Do
@@ -429,14 +429,14 @@ Public Class BelbiosNL
 
     'Extract Movie Times from the Online Page
     Private Function GetMovieTimes(ByVal moviehtml As String) As String
-        Dim searchElement As Object
-        moviehtml = GetSubString(CStr(moviehtml), "</b>", "")
+        Dim searchElement As String
+        moviehtml = GetSubString(moviehtml, "</b>", "")
         searchElement = "<td"
         'Movie Times table data element
-        moviehtml = GetSubString(CStr(moviehtml), CStr(searchElement), "</td>")
+        moviehtml = GetSubString(moviehtml, searchElement, "</td>")
         If Not moviehtml = "N/A" Then
             moviehtml = searchElement & moviehtml
-            moviehtml = StripAnyHTML(CStr(moviehtml))
+            moviehtml = StripAnyHTML(moviehtml)
             GetMovieTimes = moviehtml
         Else
             GetMovieTimes = ""
@@ -483,25 +483,25 @@ Public Class BelbiosNLTheaterList
                 SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & sPostalOrCityLocation & THEATER_TEMP_EXT, "http://www.belbios.nl/select.php?city=" & CStr(vCityIndex) & "&itsme=0", True)
             End If
             ' An unknown city leaves the theater list untouched.
-            Dim vSearch As Object = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & sPostalOrCityLocation & THEATER_TEMP_EXT)
+            Dim vSearch As String = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & sPostalOrCityLocation & THEATER_TEMP_EXT)
             If Not vSearch = "" Then
                 'Read in File
                 'Remove any before "<select name="Stores""
-                Dim vStart As Object = InStr(CStr(vSearch), "<select name=" & Chr(34) & "cinema" & Chr(34))
+                Dim vStart As Integer = InStr(vSearch, "<select name=" & Chr(34) & "cinema" & Chr(34))
                 If Not vStart = 0 Then
-                    vSearch = GetSubString(CStr(vSearch), "<select name=" & Chr(34) & "cinema" & Chr(34), "</select>")
+                    vSearch = GetSubString(vSearch, "<select name=" & Chr(34) & "cinema" & Chr(34), "</select>")
                     'Remove before and including label for first row (yes ignoring first row)
-                    vStart = InStr(CStr(vSearch), "<option")
+                    vStart = InStr(vSearch, "<option")
                     If Not vStart = 0 Then
-                        vSearch = Mid(CStr(vSearch), CInt(vStart))
-                        vStart = InStr(2, CStr(vSearch), "<option")
+                        vSearch = Mid(vSearch, vStart)
+                        vStart = InStr(2, vSearch, "<option")
                         If Not vStart = 0 Then
-                            vSearch = Mid(CStr(vSearch), CInt(vStart))
-                            vSearch = Replace(CStr(vSearch), vbTab, "")
+                            vSearch = Mid(vSearch, vStart)
+                            vSearch = Replace(vSearch, vbTab, "")
                             'Stores
                             Do While True
                                 Dim vValue As Object = ""
-                                Dim vNumber As Object = CInt(0)
+                                Dim vNumber As Object = 0
                                 'Get next name
                                 BelBiosNLGetOptionValue(vSearch, vValue, vNumber)
                                 If vValue = "" Then Exit Do
