@@ -103,7 +103,7 @@ Public Class CinebelBE
 
         '********************************************************
 
-        oLogFile.AddEntry("[CinebelBE] Creating Movie List for """ & CStr(sPostalOrCityLocation) & """ (" & sNumDays & " days)...")
+        oLogFile.AddEntry("[CinebelBE] Creating Movie List for """ & sPostalOrCityLocation & """ (" & sNumDays & " days)...")
 
         '********************************************************
         'determine the last date to include
