@@ -16,7 +16,7 @@ Public Class CinebelBETheaterList
     Private Sub CreateTheaterList()
         Dim strFieldDelimeter As String
         Dim strTemp As String
-        Dim strCode As String
+        Dim strTheater As String
         Dim strLocation As String
 
         If Not FileExists(sTempFolderPath & THEATER_TEMP_NAME & sPostalOrCityLocation & THEATER_TEMP_EXT) Then
@@ -37,7 +37,7 @@ Public Class CinebelBETheaterList
         If InStr(strTemp, strFieldDelimeter) > 0 Then
             Do
                 strTemp = GetSubString(strTemp, strFieldDelimeter, "")
-                strCode = GetSubString(strTemp, ">", "</a")
+                strTheater = GetSubString(strTemp, ">", "</a")
                 ' The city is the text of the cell after the link's cell.
                 strLocation = GetSubString(GetSubString(strTemp, "<td", ""), ">", "<")
 
@@ -46,7 +46,7 @@ Public Class CinebelBETheaterList
                 If InStr(LCase(strLocation), LCase(sCityName)) > 0 Then
                     ' The list grows by one per match and keeps the earlier names.
                     ReDim Preserve asTheaterList(UpBound(asTheaterList, 1) + 1)
-                    asTheaterList(UpBound(asTheaterList, 1)) = strCode
+                    asTheaterList(UpBound(asTheaterList, 1)) = strTheater
                 End If
 
                 strTemp = GetSubString(strTemp, "</a", "")
