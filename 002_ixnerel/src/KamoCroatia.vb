@@ -73,7 +73,7 @@ Public Class KamoCroatia
     Public Sub GetMovieData()
 
         Dim iMovieLoopCounter As Integer
-        Dim sPostData As String
+        Dim sTheaterURL As String
         Dim sMovieURL As String
         Dim sWebText As String
         Dim shtmlpage As String
@@ -97,13 +97,13 @@ Public Class KamoCroatia
             If ArraySearch(asValidTheaters, sTheater) > -1 Then
                 oLogFile.AddEntry("Creating Movie List for """ & sTheater & """")
 
-                sPostData = "http://www.kamo.hr" & asTheaterURLList(itheater) & "&i_days=" & iDayOffSet
+                sTheaterURL = "http://www.kamo.hr" & asTheaterURLList(itheater) & "&i_days=" & iDayOffSet
 
                 ' The cache name uses the day offset and the theater's position, for example
                 ' offset 2 and theater 3 give "...2-3" plus TEMP_FILE_EXT. An existing file is
                 ' reused without downloading again.
                 If FileExists(sTempFolderPath & THEATER_TEMP_NAME & iDayOffSet & "-" & itheater & TEMP_FILE_EXT) = False Then
-                    SaveWebPageToFileCodePage(sTempFolderPath & THEATER_TEMP_NAME & iDayOffSet & "-" & itheater & TEMP_FILE_EXT, sPostData, "iso-8859-2", False)
+                    SaveWebPageToFileCodePage(sTempFolderPath & THEATER_TEMP_NAME & iDayOffSet & "-" & itheater & TEMP_FILE_EXT, sTheaterURL, "iso-8859-2", False)
                 End If
 
                 shtmlpage = ReadTextFileCodePage(sTempFolderPath & THEATER_TEMP_NAME & iDayOffSet & "-" & itheater & TEMP_FILE_EXT, "iso-8859-2")
