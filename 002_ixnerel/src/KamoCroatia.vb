@@ -257,7 +257,7 @@ Public Class KamoCroatia
     ''' </summary>
     Private Function Normalize(ByVal text As String) As String
         'remove all extra spaces
-        Dim rv As String = Trim(text.ToString.Replace(vbCrLf, ""))
+        Dim rv As String = Trim(text.Replace(vbCrLf, ""))
 
         'remove all last dots
         If rv.EndsWith(".") Then rv = rv.Substring(0, rv.Length - 1)
@@ -284,7 +284,7 @@ Public Class KamoCroatia
     ''' </summary>
     Private Sub GetMoreMovieData(ByVal htmltext As String)
 
-        Dim res
+        Dim res As String
         res = htmltext
 
         ' The title of the movie (alias or original title)
@@ -316,7 +316,7 @@ Public Class KamoCroatia
         res = GetSubString(res, "<div class=""separator""></div><span class=""txt"">", "</span")
         If res <> "N/A" Then
             'remove quotes
-            If (res.ToString.StartsWith("""") And res.ToString.EndsWith("""")) Then
+            If (res.StartsWith("""") And res.EndsWith("""")) Then
                 res = GetSubString(res, """", """")
             End If
 
@@ -421,10 +421,10 @@ excludeGenre:
             Loop Until month > 11
 
             ' format the date the way the application wants it
-            If res.ToString.EndsWith(".") Then
-                res = res.ToString.Substring(0, res.ToString.Length - 1)
+            If res.EndsWith(".") Then
+                res = res.Substring(0, res.Length - 1)
             End If
-            Dim result As String = res.ToString.Trim().Replace("  ", " ")
+            Dim result As String = res.Trim().Replace("  ", " ")
             'add leading zero (missing)
             Dim data() As String = result.Split("."c)
             ' Pads every part except the last, so the day becomes "05" and the year is left
@@ -442,8 +442,8 @@ excludeGenre:
         If res <> "N/A" Then
             res = StripAnyHTML(res).Trim()
             ' Drops a leading comma left after stripping, then makes every separator exactly ", ".
-            If res.ToString.StartsWith(",") Then
-                res = res.ToString.Substring(1)
+            If res.StartsWith(",") Then
+                res = res.Substring(1)
             End If
             res = Replace(Replace(res, ",", ", "), ",  ", ", ").Trim().Replace("  ", " ")
             res = Replace(Replace(res, vbCr, ""), vbLf, "")
@@ -458,8 +458,8 @@ excludeGenre:
             ' do not run together.
             res = Replace(res, "<br/>", ", ")
             res = StripAnyHTML(res).Trim()
-            If res.ToString.StartsWith(",") Then
-                res = res.ToString.Substring(1)
+            If res.StartsWith(",") Then
+                res = res.Substring(1)
             End If
             res = Replace(Replace(res, ",", ", "), ",  ", ", ").Trim().Replace("  ", " ")
             res = Replace(Replace(res, vbCr, ""), vbLf, "")
