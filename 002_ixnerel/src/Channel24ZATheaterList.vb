@@ -25,7 +25,7 @@ Public Class Channel24ZATheaterList
     Private Sub CreateTheaterList()
         ' Declare variables.
         Dim sDayTheaterListHtml As String
-        Dim sThreater As String
+        Dim sTheaterCode As String
         Dim sTheater As String
 
         ' The cache is per area and date, so a second run for the same area and day skips both
@@ -61,7 +61,7 @@ Public Class Channel24ZATheaterList
                 str = Common.GetSubString(sDayTheaterListHtml, "", "</option>")
                 If str <> "N/A" Then
                     sTheater = Common.CleanUpHtmlText(Common.GetSubString(str, ">", ""))
-                    sThreater = Common.GetSubString(str, "'", "'>")
+                    sTheaterCode = Common.GetSubString(str, "'", "'>")
 
                     ' Names are kept unique, and both arrays grow together so a name and its code
                     ' share an index.
@@ -72,7 +72,7 @@ Public Class Channel24ZATheaterList
                         ' and add it.
                         asTheaterList(Common.UpBound(asTheaterList, 1)) = sTheater
                         ReDim Preserve asTheaterCodeList(Common.UpBound(asTheaterCodeList, 1) + 1)
-                        asTheaterCodeList(Common.UpBound(asTheaterCodeList, 1)) = sThreater
+                        asTheaterCodeList(Common.UpBound(asTheaterCodeList, 1)) = sTheaterCode
                     End If
                 End If
                 System.Threading.Thread.Sleep(5)
