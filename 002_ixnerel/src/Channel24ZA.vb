@@ -264,7 +264,7 @@ Public Class Channel24ZA
     ''' </summary>
     Private Function Normalize(ByVal text As String) As String
         'Text cleaning
-        Dim stringNew As String = Trim(text.ToString.Replace(vbCrLf, ""))
+        Dim stringNew As String = Trim(text.Replace(vbCrLf, ""))
         If stringNew.EndsWith(".") Then
             stringNew = stringNew.Substring(0, stringNew.Length - 1)
         End If
