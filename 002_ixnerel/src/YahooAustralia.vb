@@ -57,14 +57,14 @@ Public Class YahooAustralia
     End Sub
 
     Public Sub GetMovieData()
-        Dim sMatinee As String
+        Dim sEmptyRuntime As String
 
         Dim iCtr As Integer
         Dim sTheaterPage As String
         Dim sTitlePage As String
 
         Dim iCtr2 As Integer
-        Dim sWhatsOn As String
+        Dim sMovieURL As String
 
         Dim sTempFilePath As String
 
@@ -102,9 +102,9 @@ Public Class YahooAustralia
                 sTitlePage = GetSubString(sTitlePage, "</td>", "")
                 sTitlePage = GetSubString(sTitlePage, "</td>", "")
                 ' When the first cell holds "- mins", it is skipped before the first film.
-                sMatinee = "> - mins<"
-                If InStr(GetSubString(sTitlePage, "", "</td>"), sMatinee) > 0 Then
-                    sTitlePage = GetSubString(sTitlePage, sMatinee, "")
+                sEmptyRuntime = "> - mins<"
+                If InStr(GetSubString(sTitlePage, "", "</td>"), sEmptyRuntime) > 0 Then
+                    sTitlePage = GetSubString(sTitlePage, sEmptyRuntime, "")
                     sTitlePage = GetSubString(sTitlePage, "</td>", "")
                 End If
                 Call GetMovieList(sTitlePage)
@@ -119,15 +119,15 @@ Public Class YahooAustralia
                     ' it.
                     If oMediaLibrary.MediaExists(sTitle) = False Then
                         oMediaLibrary.AddMedia(sTitle)
-                        sWhatsOn = GetNextMovieData(sTitlePage)
+                        sMovieURL = GetNextMovieData(sTitlePage)
                         ' "N/A" is what GetSubString returns on no match; here it means the
                         ' film has no detail link.
-                        If sWhatsOn <> "N/A" Then
+                        If sMovieURL <> "N/A" Then
                             sTempFilePath = sTempFolderPath & CleanUpFileName(sTitle) & TEMP_FILE_EXT
                             ' An existing page file is reused instead of being downloaded
                             ' again.
                             If FileExists(sTempFilePath) = False Then
-                                Call SaveWebPageToFile(sTempFilePath, sWhatsOn, True)
+                                Call SaveWebPageToFile(sTempFilePath, sMovieURL, True)
                             End If
                             Call GetMoreMovieData(sTempFilePath)
                         End If
@@ -152,38 +152,38 @@ Public Class YahooAustralia
     ''' first.
     ''' </summary>
     Private Sub GetMovieList(ByVal moviehtml As String)
-        Dim arrayCtr As Object
+        Dim sHREF As Object
 
         Erase asMovieList
 
         Do
-            arrayCtr = GetSubString(moviehtml, "<a class=", "</a>")
-            If arrayCtr <> "N/A" Then
+            sHREF = GetSubString(moviehtml, "<a class=", "</a>")
+            If sHREF <> "N/A" Then
                 ' Drops everything up to the end of the matched anchor so the next search
                 ' finds the following one.
-                moviehtml = Mid(moviehtml, InStr(moviehtml, arrayCtr) + Len(arrayCtr))
-                arrayCtr = GetSubString(arrayCtr, ">", "")
+                moviehtml = Mid(moviehtml, InStr(moviehtml, sHREF) + Len(sHREF))
+                sHREF = GetSubString(sHREF, ">", "")
                 ' Anchors with no visible text are not added as titles.
-                If arrayCtr <> "" Then
+                If sHREF <> "" Then
                     ReDim Preserve asMovieList(UpBound(asMovieList, 1) + 1)
-                    asMovieList(UpBound(asMovieList, 1)) = arrayCtr
+                    asMovieList(UpBound(asMovieList, 1)) = sHREF
                 End If
             End If
-        Loop Until arrayCtr = "N/A"
+        Loop Until sHREF = "N/A"
     End Sub
 
     ''' <summary>
     ''' Returns the plain text after "Screening Times:" in the first cell, trimmed.
     ''' </summary>
     Private Function GetMovieTimes(ByVal moviehtml As String) As String
-        Dim arrayCtr As Object
+        Dim sMovieTimes As Object
 
         moviehtml = GetSubString(moviehtml, "<td", "</td>")
 
-        arrayCtr = moviehtml
-        arrayCtr = GetSubString(arrayCtr, "Screening Times:", "")
-        arrayCtr = StripAnyHTML(arrayCtr)
-        GetMovieTimes = Trim(arrayCtr)
+        sMovieTimes = moviehtml
+        sMovieTimes = GetSubString(sMovieTimes, "Screening Times:", "")
+        sMovieTimes = StripAnyHTML(sMovieTimes)
+        GetMovieTimes = Trim(sMovieTimes)
     End Function
 
     ''' <summary>
@@ -191,26 +191,26 @@ Public Class YahooAustralia
     ''' returns the detail-page URL or "N/A".
     ''' </summary>
     Private Function GetNextMovieData(ByVal theaterhtml As String) As String
-        Dim sWhatsOn As Object
+        Dim sMovieURL As Object
         Dim scratchpad As Object
 
         theaterhtml = GetSubString(theaterhtml, "<td", "</td>")
 
         scratchpad = theaterhtml
-        Dim s_url As Object = "http://au.movies.yahoo.com/"
-        scratchpad = GetSubString(scratchpad, s_url, """>")
+        Dim sTag As Object = "http://au.movies.yahoo.com/"
+        scratchpad = GetSubString(scratchpad, sTag, """>")
         ' The search strips the prefix, so it is added back to give a full URL.
-        If scratchpad <> "N/A" Then scratchpad = s_url & scratchpad
-        sWhatsOn = scratchpad
+        If scratchpad <> "N/A" Then scratchpad = sTag & scratchpad
+        sMovieURL = scratchpad
 
         scratchpad = theaterhtml
         scratchpad = GetSubString(scratchpad, "<div", "</div>")
         scratchpad = GetSubString(scratchpad, "<small>", "</small>")
-        s_url = " - "
-        oMediaLibrary.AddMediaValue(sTitle, RATING, GetSubString(scratchpad, "", s_url))
-        oMediaLibrary.AddMediaValue(sTitle, DURATION, GetSubString(scratchpad, s_url, ""))
+        sTag = " - "
+        oMediaLibrary.AddMediaValue(sTitle, RATING, GetSubString(scratchpad, "", sTag))
+        oMediaLibrary.AddMediaValue(sTitle, DURATION, GetSubString(scratchpad, sTag, ""))
 
-        GetNextMovieData = sWhatsOn
+        GetNextMovieData = sMovieURL
     End Function
 
     ''' <summary>
@@ -221,7 +221,7 @@ Public Class YahooAustralia
         Dim sMoreMovieData As Object
         Dim scratchpad As Object
         Dim iCtr As Object
-        Dim s_bullet As Object
+        Dim sTag As Object
 
         sMoreMovieData = ReadTextFile(filepath)
         sMoreMovieData = Replace(sMoreMovieData, vbCr, "")
@@ -234,10 +234,10 @@ Public Class YahooAustralia
                 oMediaLibrary.AddMediaValue(sTitle, sPosterImageTag, sPosterFolderPath & CleanUpFileName(sTitle) & ".jpg")
             Else
                 scratchpad = sMoreMovieData
-                s_bullet = "http://movies"
-                scratchpad = GetSubString(scratchpad, s_bullet, ".jpg")
+                sTag = "http://movies"
+                scratchpad = GetSubString(scratchpad, sTag, ".jpg")
                 If scratchpad <> "N/A" Then
-                    scratchpad = s_bullet & scratchpad & ".jpg"
+                    scratchpad = sTag & scratchpad & ".jpg"
                     oMediaLibrary.AddMediaValue(sTitle, sPosterImageTag, scratchpad)
                 End If
             End If
@@ -287,11 +287,11 @@ Public Class YahooAustralia
         scratchpad = GetSubString(scratchpad, "<b>FILMINK</b>", "</table>")
         If scratchpad <> "N/A" Then
             iCtr = 0
-            s_bullet = "s_on.gif"
+            sTag = "s_on.gif"
             ' Each "s_on.gif" is one lit star. For example, three matches give "3/5".
-            Do While InStr(scratchpad, s_bullet) > 0
+            Do While InStr(scratchpad, sTag) > 0
                 iCtr = iCtr + 1
-                scratchpad = GetSubString(scratchpad, s_bullet, "")
+                scratchpad = GetSubString(scratchpad, sTag, "")
             Loop
             ' A zero count records no grade rather than "0/5".
             If iCtr > 0 Then
@@ -303,10 +303,10 @@ Public Class YahooAustralia
         scratchpad = GetSubString(scratchpad, ">User Reviews</td>", "</tr>")
         If scratchpad <> "N/A" Then
             iCtr = 0
-            s_bullet = "s_on.gif"
-            Do While InStr(scratchpad, s_bullet) > 0
+            sTag = "s_on.gif"
+            Do While InStr(scratchpad, sTag) > 0
                 iCtr = iCtr + 1
-                scratchpad = GetSubString(scratchpad, s_bullet, "")
+                scratchpad = GetSubString(scratchpad, sTag, "")
             Loop
             If iCtr > 0 Then
                 oMediaLibrary.AddMediaValue(sTitle, USER_GRADE, iCtr & "/5")
@@ -342,7 +342,7 @@ Public Class YahooAustraliaTheaterList
     End Sub
 
     Private Sub CreateTheaterList()
-        Dim arrayCtr As Object
+        Dim sTheaterHTML As Object
         Dim sTheaterName As Object
 
         ' The listing is cached per location and date, so repeat runs for the same location and day
@@ -351,14 +351,14 @@ Public Class YahooAustraliaTheaterList
             SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "http://au.movies.yahoo.com/Screening+Times/cinemas/?s=" & sPostalOrCityLocation & "&d=" & Format(dTargetDate, DATE_URL_FORMAT), True)
         End If
 
-        arrayCtr = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+        sTheaterHTML = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
         ' Cinema links sit between the "Change Location" link and the next table.
-        arrayCtr = GetSubString(arrayCtr, ">Change Location<", "<table")
+        sTheaterHTML = GetSubString(sTheaterHTML, ">Change Location<", "<table")
         Do
             ' Each cinema name is the link text after an onClick attribute. The loop ends at
             ' the first onClick without one.
-            arrayCtr = GetSubString(arrayCtr, "onClick=", "")
-            sTheaterName = GetSubString(arrayCtr, """>", "</a>")
+            sTheaterHTML = GetSubString(sTheaterHTML, "onClick=", "")
+            sTheaterName = GetSubString(sTheaterHTML, """>", "</a>")
             If sTheaterName <> "N/A" Then
                 ReDim Preserve asTheaterList(UpBound(asTheaterList, 1) + 1)
                 asTheaterList(UpBound(asTheaterList, 1)) = sTheaterName
