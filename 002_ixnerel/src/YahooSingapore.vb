@@ -210,7 +210,6 @@ Public Class YahooSingapore
   End Function
 
   Private Function GetNextMovieData(ByVal theaterhtml As String) As String
-    Dim sNextMovieData
     Dim sSubString
     Dim sTag
 
@@ -222,9 +221,7 @@ Public Class YahooSingapore
     ' A relative link is made absolute, and "N/A" passes through unchanged when no link is found.
     If sSubString <> "N/A" Then sSubString = "http://sg.movies.yahoo.com/" & sSubString
 
-    sNextMovieData = sSubString
-
-    Return sNextMovieData
+    Return sSubString
   End Function
 
   ''' <summary>
