@@ -170,8 +170,6 @@ Public Class YahooSpain : Inherits Yahoo_Spain_Common_Declarations : Implements 
     End Function
 
     Private Function GetMovieTimes(ByVal moviehtml As String) As String
-        Dim sTimes As String
-
         ' The showtimes sit in the second table of the film's block, so two table openings are
         ' passed.
         moviehtml = Common.GetSubString(moviehtml, "<table ", "")
@@ -186,9 +184,7 @@ Public Class YahooSpain : Inherits Yahoo_Spain_Common_Declarations : Implements 
         moviehtml = Trim(moviehtml).Replace("  ", " ")
 
         ' A film with no showtimes table gets an empty string.
-        sTimes = If(moviehtml = "N/A", "", moviehtml)
-
-        Return sTimes
+        Return If(moviehtml = "N/A", "", moviehtml)
     End Function
 
     ''' <summary>
@@ -241,7 +237,7 @@ Public Class YahooSpain : Inherits Yahoo_Spain_Common_Declarations : Implements 
             sValue = Common.GetSubString(sValue, "<dt class='flnone'>" & sTitle, "</dt>").Trim
 
             If sValue <> "N/A" Then
-                If sValue.ToString.StartsWith("(") Then
+                If sValue.StartsWith("(") Then
                     sValue = Common.GetSubString(sValue, "(", ")").Trim
                     If sValue <> "N/A" Then
                         oMediaLibrary.AddMediaAlias(sTitle, sValue)
