@@ -194,7 +194,7 @@ Public Class YahooSpain : Inherits Yahoo_Spain_Common_Declarations : Implements 
     Private Function GetMoreMovieData(ByVal filepath As String) As String
         Dim sValue As String
         Dim sMovieHTML As String
-        Dim lCount As Integer
+        Dim lPos As Integer
 
         sMovieHTML = Common.ReadTextFile(filepath)
 
@@ -211,17 +211,17 @@ Public Class YahooSpain : Inherits Yahoo_Spain_Common_Declarations : Implements 
                 Else
                     sValue = sMovieHTML
 
-                    Dim sAlt = "alt=""" & sTitle & " cartel"""
-                    sValue = Common.GetSubString(sValue, "", sAlt)
+                    Dim sMarker = "alt=""" & sTitle & " cartel"""
+                    sValue = Common.GetSubString(sValue, "", sMarker)
                     If sValue <> "N/A" Then
-                        sAlt = "http://eur.i1.yimg.com"
+                        sMarker = "http://eur.i1.yimg.com"
                         ' The poster address is the last image-host URL before the title's alt
                         ' text, cut at the first ".jpg" after it; without either it stays "N/A".
-                        lCount = sValue.LastIndexOf(sAlt)
-                        If lCount < 0 Then sValue = "N/A" Else sValue = sValue.Remove(0, lCount)
-                        sAlt = ".jpg"
-                        sValue = Common.GetSubString(sValue, "", sAlt)
-                        If sValue <> "N/A" Then sValue = sValue & sAlt
+                        lPos = sValue.LastIndexOf(sMarker)
+                        If lPos < 0 Then sValue = "N/A" Else sValue = sValue.Remove(0, lPos)
+                        sMarker = ".jpg"
+                        sValue = Common.GetSubString(sValue, "", sMarker)
+                        If sValue <> "N/A" Then sValue = sValue & sMarker
                     End If
 
                     If sValue <> "N/A" Then
