@@ -61,7 +61,7 @@ Public Class YahooUK
         Dim sTempMovieData As String
 
         Dim sTempTheaterHTML As String
-        Dim sTempTheaterName As String
+        Dim sTheaterHeading As String
 
         oMediaLibrary.AddLocationTag(MOVIE_TIMES)
         oMediaLibrary.AddMediaTag(sPosterImageTag)
@@ -92,10 +92,10 @@ Public Class YahooUK
                 ' next cinema's heading. The last cinema has no next heading, so it is cut at
                 ' "</table" instead.
                 sTempTheaterHTML = sTempMovieData
-                sTempTheaterName = "at <strong>"
-                sTempTheaterHTML = GetSubString(sTempTheaterHTML, sTempTheaterName & sTheater, "")
-                If (InStr(sTempTheaterHTML, sTempTheaterName) > 0) Then
-                    sTempTheaterHTML = GetSubString(sTempTheaterHTML, "", sTempTheaterName)
+                sTheaterHeading = "at <strong>"
+                sTempTheaterHTML = GetSubString(sTempTheaterHTML, sTheaterHeading & sTheater, "")
+                If (InStr(sTempTheaterHTML, sTheaterHeading) > 0) Then
+                    sTempTheaterHTML = GetSubString(sTempTheaterHTML, "", sTheaterHeading)
                 Else
                     sTempTheaterHTML = GetSubStringFirstLast(sTempTheaterHTML, "", "</table")
                 End If
@@ -211,16 +211,16 @@ Public Class YahooUK
     ''' </summary>
     Private Function GetMovieTimes(ByVal moviehtml As String) As String
 
-        Dim sMovieTimes
+        Dim sSeparator
 
         moviehtml = GetSubString(moviehtml, "<table ", "")
         moviehtml = GetSubString(moviehtml, "<table ", "")
         moviehtml = GetSubString(moviehtml, ">", "</table>")
 
-        sMovieTimes = ", "
+        sSeparator = ", "
 
-        moviehtml = Replace(moviehtml, "</td>", sMovieTimes)
-        moviehtml = GetSubStringFirstLast(moviehtml, "", sMovieTimes)
+        moviehtml = Replace(moviehtml, "</td>", sSeparator)
+        moviehtml = GetSubStringFirstLast(moviehtml, "", sSeparator)
         moviehtml = StripAnyHTML(moviehtml)
         moviehtml = Trim(moviehtml)
 

@@ -22,7 +22,7 @@ Public Class YahooUKTheaterList
 
     Private Sub CreateTheaterList()
 
-        Dim sTempData, sTheaterHTML, sTheaterNames, sTheaterName
+        Dim sTempData, sTheaterHTML, sTheaterID, sTheaterName
 
         ' If the combined file exists, it is reused and no requests are made.
         If Not (FileExists(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)) Then
@@ -41,12 +41,12 @@ Public Class YahooUKTheaterList
             sTheaterHTML = ""
             Do
 
-                sTheaterNames = GetSubString(sTempData, "value=""", """")
-                If (sTheaterNames <> "N/A") Then
+                sTheaterID = GetSubString(sTempData, "value=""", """")
+                If (sTheaterID <> "N/A") Then
 
                     ' Each option value is used as a cinema id, fetched for the date in
                     ' yyyy-MM-dd.
-                    SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "http://uk.movies.yahoo.com/cinemas/index.html?dt=" & Format(dTargetDate, DATE_URL_FORMAT) & "&cid=" & sTheaterNames & "&zip=" & sPostalOrCityLocation & "&sp=mov", True)
+                    SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "http://uk.movies.yahoo.com/cinemas/index.html?dt=" & Format(dTargetDate, DATE_URL_FORMAT) & "&cid=" & sTheaterID & "&zip=" & sPostalOrCityLocation & "&sp=mov", True)
 
                     sTheaterName = ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
                     sTheaterName = Replace(sTheaterName, vbCr, "")
