@@ -60,7 +60,7 @@ Public Class YahooNorthAmerica
 #End Region
 #Region "Class Methods"
   Public Sub GetMovieData()
-    Dim sContent, sTheaterHTML, sMovieHTML, sFilePath As String
+    Dim sContent, sTheaterHTML, sMovieURL, sFilePath As String
     Dim nCount, nMovie As Integer
     sContent = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format$(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
     ' Line breaks are removed so that markers split across lines can still be found on the single
@@ -112,12 +112,12 @@ Public Class YahooNorthAmerica
           If oMediaLibrary.MediaExists(sTitle) = False Then
             oMediaLibrary.AddMedia(sTitle)
             'Get all "more" movie data
-            sMovieHTML = GetNextMovieData(sTheaterHTML)
+            sMovieURL = GetNextMovieData(sTheaterHTML)
             ' "N/A" is the not-found result from GetSubString, which is checked throughout this
             ' class.
-            If sMovieHTML <> "N/A" Then
+            If sMovieURL <> "N/A" Then
               sFilePath = sTempFolderPath & Common.CleanUpFileName(sTitle) & TEMP_FILE_EXT
-              If Common.FileExists(sFilePath) = False Then Common.SaveWebPageToFile(sFilePath, sMovieHTML, True)
+              If Common.FileExists(sFilePath) = False Then Common.SaveWebPageToFile(sFilePath, sMovieURL, True)
               'Obtain movie data from the temp file
               GetMoreMovieData(sFilePath)
             End If
@@ -239,7 +239,7 @@ Public Class YahooNorthAmerica
     End If
   End Function
   Private Sub GetMoreMovieData(ByVal filepath As String)
-    Dim varBuffer, varData, varBackup As Object
+    Dim varBuffer, varData, varMarker As Object
     varBuffer = Common.ReadTextFile(filepath)
     varBuffer = Replace(CStr(varBuffer), Chr(13), "", , , CompareMethod.Binary)
     varBuffer = Replace(CStr(varBuffer), Chr(10), "", , , CompareMethod.Binary)
@@ -253,19 +253,19 @@ Public Class YahooNorthAmerica
         varData = varBuffer
         ' Take the poster URL from the text between the last quote and ".jpg" after the poster
         ' class, then add back ".jpg".
-        varBackup = "class=""posterleft"
-        If InStr(CStr(varData), CStr(varBackup), CompareMethod.Binary) > 0 Then
-          varData = Common.GetSubString(CStr(varData), CStr(varBackup), ".jpg")
+        varMarker = "class=""posterleft"
+        If InStr(CStr(varData), CStr(varMarker), CompareMethod.Binary) > 0 Then
+          varData = Common.GetSubString(CStr(varData), CStr(varMarker), ".jpg")
           varData = Common.GetSubStringLastFirst(CStr(varData), """", "")
           If varData <> "N/A" Then
             varData = varData & ".jpg"
           End If
         Else
-          varBackup = ".jpg"
-          varData = Common.GetSubString(CStr(varData), "", CStr(varBackup)) & varBackup
-          varBackup = "http://"
-          varData = Common.GetSubStringLastFirst(CStr(varData), CStr(varBackup), "")
-          If varData <> "N/A" Then varData = varBackup & varData
+          varMarker = ".jpg"
+          varData = Common.GetSubString(CStr(varData), "", CStr(varMarker)) & varMarker
+          varMarker = "http://"
+          varData = Common.GetSubStringLastFirst(CStr(varData), CStr(varMarker), "")
+          If varData <> "N/A" Then varData = varMarker & varData
         End If
         If varData <> "N/A" Then oMediaLibrary.AddMediaValue(sTitle, sPosterImageTag, CStr(varData))
       End If
@@ -273,9 +273,9 @@ Public Class YahooNorthAmerica
     varData = varBuffer
     varData = Common.GetSubString(CStr(varData), ">The Critics:<", "</table")
     ' A grade is either in a "ratingRating" element or is the first bold text in that section.
-    varBackup = "ratingRating"">"
-    If InStr(CStr(varData), CStr(varBackup), CompareMethod.Binary) > 0 Then
-      varData = Common.GetSubString(CStr(varData), CStr(varBackup), "</")
+    varMarker = "ratingRating"">"
+    If InStr(CStr(varData), CStr(varMarker), CompareMethod.Binary) > 0 Then
+      varData = Common.GetSubString(CStr(varData), CStr(varMarker), "</")
       oMediaLibrary.AddMediaValue(sTitle, CRITICS_GRADE, CStr(varData))
     ElseIf InStr(CStr(varData), "<b>", CompareMethod.Binary) > 0 Then
       varData = Common.GetSubString(CStr(varData), "<b>", "</b>")
@@ -283,9 +283,9 @@ Public Class YahooNorthAmerica
     End If
     varData = varBuffer
     varData = Common.GetSubString(CStr(varData), ">Yahoo! Users:<", "</table")
-    varBackup = "ratingRating"">"
-    If InStr(CStr(varData), CStr(varBackup), CompareMethod.Binary) > 0 Then
-      varData = Common.GetSubString(CStr(varData), CStr(varBackup), "</")
+    varMarker = "ratingRating"">"
+    If InStr(CStr(varData), CStr(varMarker), CompareMethod.Binary) > 0 Then
+      varData = Common.GetSubString(CStr(varData), CStr(varMarker), "</")
       oMediaLibrary.AddMediaValue(sTitle, USER_GRADE, CStr(varData))
     ElseIf InStr(CStr(varData), "<b>", CompareMethod.Binary) > 0 Then
       varData = Common.GetSubString(CStr(varData), "<b>", "</b>")
@@ -312,9 +312,9 @@ Public Class YahooNorthAmerica
     varData = varBuffer
     ' Two page layouts are handled: a "Cast and Credits" table, or upper-case headings ending at
     ' the next "<h".
-    varBackup = "Cast and Credits"
-    If InStr(CStr(varData), CStr(varBackup), CompareMethod.Binary) > 0 Then
-      varData = Common.GetSubString(CStr(varData), CStr(varBackup), "")
+    varMarker = "Cast and Credits"
+    If InStr(CStr(varData), CStr(varMarker), CompareMethod.Binary) > 0 Then
+      varData = Common.GetSubString(CStr(varData), CStr(varMarker), "")
       varData = Common.GetSubString(CStr(varData), "Starring:", "</tr>")
     Else
       varData = Common.GetSubString(CStr(varData), ">STARRING<", "<h")
@@ -334,9 +334,9 @@ Public Class YahooNorthAmerica
       oMediaLibrary.AddMediaValue(sTitle, STARRING, CStr(varData))
     End If
     varData = varBuffer
-    varBackup = "Cast and Credits"
-    If InStr(CStr(varData), CStr(varBackup), CompareMethod.Binary) > 0 Then
-      varData = Common.GetSubString(CStr(varData), CStr(varBackup), "")
+    varMarker = "Cast and Credits"
+    If InStr(CStr(varData), CStr(varMarker), CompareMethod.Binary) > 0 Then
+      varData = Common.GetSubString(CStr(varData), CStr(varMarker), "")
       varData = Common.GetSubString(CStr(varData), "Directed by:", "</tr>")
     Else
       varData = Common.GetSubString(CStr(varData), ">DIRECTED BY<", "<h")
