@@ -133,7 +133,7 @@ Public Class YahooNorthAmerica
   End Sub
   Private Sub GetMovieList(ByVal moviehtml As String)
     'Only one theater is provided via argument at a time.
-    Dim varMovie As Object
+    Dim varMovie As String
     ' Reset, so titles from the previous theater are not carried over.
     asMovieList = Nothing
     ' These labels are bold, and without this they would be listed as titles.
@@ -145,7 +145,7 @@ Public Class YahooNorthAmerica
         ' Take the text after this title, so the next pass finds the following bold text. The loop
         ' ends when no "<b>...</b>" pair is left.
         moviehtml = Mid$(moviehtml, InStr(moviehtml, "<b>" & varMovie & "</b>", CompareMethod.Binary) + Len("<b>" & varMovie & "</b>"))
-        varMovie = Replace(CStr(varMovie), " & ", " and ", , , CompareMethod.Binary)
+        varMovie = Replace(varMovie, " & ", " and ", , , CompareMethod.Binary)
         ReDim Preserve asMovieList(Common.UpBound(asMovieList, 1) + 1)
         asMovieList(Common.UpBound(asMovieList, 1)) = varMovie
       End If
@@ -153,7 +153,7 @@ Public Class YahooNorthAmerica
   End Sub
   Private Function GetMovieTimes(ByVal moviehtml As String) As String
     'Only movie html is provided via an argument at a time.
-    Dim varMovieTimes, varData As Object
+    Dim varMovieTimes, varData As String
     ' Keep only the current cell, ending at whichever comes first, the next "<td" or "</tr>".
     If InStr(moviehtml, "<td", CompareMethod.Text) > 0 And Len(Common.GetSubString(moviehtml, "", "<td")) < Len(Common.GetSubString(moviehtml, "", "</tr>")) Then
       moviehtml = Common.GetSubString(moviehtml, "", "<td")
@@ -161,28 +161,28 @@ Public Class YahooNorthAmerica
       moviehtml = Common.GetSubString(moviehtml, "", "</tr>")
     End If
     varMovieTimes = moviehtml
-    varMovieTimes = Replace(CStr(varMovieTimes), "&nbsp;", " ", , , CompareMethod.Binary)
+    varMovieTimes = Replace(varMovieTimes, "&nbsp;", " ", , , CompareMethod.Binary)
     ' Checked in priority order: "Buy Tickets:", then "Showtimes:", then "Starts on ". If none is
     ' found, an empty string is stored.
     varData = "Buy Tickets:"
-    If InStr(CStr(varMovieTimes), CStr(varData), CompareMethod.Binary) > 0 Then
-      varMovieTimes = Common.GetSubString(CStr(varMovieTimes), CStr(varData), "")
-      varMovieTimes = Common.StripAnyHTML(CStr(varMovieTimes))
-      GetMovieTimes = Trim$(CStr(varMovieTimes))
+    If InStr(varMovieTimes, varData, CompareMethod.Binary) > 0 Then
+      varMovieTimes = Common.GetSubString(varMovieTimes, varData, "")
+      varMovieTimes = Common.StripAnyHTML(varMovieTimes)
+      GetMovieTimes = Trim$(varMovieTimes)
       Exit Function
     End If
     varData = "Showtimes:"
-    If InStr(CStr(varMovieTimes), CStr(varData), CompareMethod.Binary) > 0 Then
-      varMovieTimes = Common.GetSubString(CStr(varMovieTimes), CStr(varData), "")
-      varMovieTimes = Common.StripAnyHTML(CStr(varMovieTimes))
-      GetMovieTimes = Trim$(CStr(varMovieTimes))
+    If InStr(varMovieTimes, varData, CompareMethod.Binary) > 0 Then
+      varMovieTimes = Common.GetSubString(varMovieTimes, varData, "")
+      varMovieTimes = Common.StripAnyHTML(varMovieTimes)
+      GetMovieTimes = Trim$(varMovieTimes)
       Exit Function
     End If
     varData = "Starts on "
-    If InStr(CStr(varMovieTimes), CStr(varData), CompareMethod.Binary) > 0 Then
+    If InStr(varMovieTimes, varData, CompareMethod.Binary) > 0 Then
       ' GetSubString drops the start marker, so "Starts on " is added back.
-      varMovieTimes = varData & Common.GetSubString(CStr(varMovieTimes), CStr(varData), "<br>")
-      GetMovieTimes = Trim$(CStr(varMovieTimes))
+      varMovieTimes = varData & Common.GetSubString(varMovieTimes, varData, "<br>")
+      GetMovieTimes = Trim$(varMovieTimes)
       Exit Function
     End If
     GetMovieTimes = ""
@@ -191,7 +191,7 @@ Public Class YahooNorthAmerica
   ''' Returns the film's detail URL and, as a side effect, stores rating and runtime for sTitle.
   ''' </summary>
   Private Function GetNextMovieData(ByVal theaterhtml As String) As String
-    Dim varLink, varData As Object
+    Dim varLink, varData As String
     If InStr(theaterhtml, "<td", CompareMethod.Text) > 0 And Len(Common.GetSubString(theaterhtml, "", "<td")) < Len(Common.GetSubString(theaterhtml, "", "</tr>")) Then
       theaterhtml = Common.GetSubString(theaterhtml, "", "<td")
     Else
@@ -199,52 +199,52 @@ Public Class YahooNorthAmerica
     End If
     varLink = theaterhtml
     ' The link comes before the bold title.
-    varLink = Common.GetSubString(CStr(varLink), "", "<b>")
+    varLink = Common.GetSubString(varLink, "", "<b>")
     If sCountry = UNITED_STATES Then
-      varLink = "http://movies.yahoo.com/movie/" & Common.GetSubString(CStr(varLink), "http://movies.yahoo.com/movie/", "")
+      varLink = "http://movies.yahoo.com/movie/" & Common.GetSubString(varLink, "http://movies.yahoo.com/movie/", "")
     Else
-      varLink = "http://ca.movies.yahoo.com/movie/" & Common.GetSubString(CStr(varLink), "http://ca.movies.yahoo.com/movie/", "")
+      varLink = "http://ca.movies.yahoo.com/movie/" & Common.GetSubString(varLink, "http://ca.movies.yahoo.com/movie/", "")
     End If
     ' Ends the URL at the closing quote of the href.
-    varLink = Common.GetSubString(CStr(varLink), "", """>")
-    GetNextMovieData = CStr(varLink)
+    varLink = Common.GetSubString(varLink, "", """>")
+    GetNextMovieData = varLink
     varData = theaterhtml
     ' The rating and runtime text sits between the first two "<br>". For example, "Rated PG-13, 1
     ' hr 52 min" gives rating "PG-13" and runtime "1 hr 52 min".
-    varData = Common.GetSubString(CStr(varData), "<br>", "<br>")
-    varData = Common.StripAnyHTML(CStr(varData))
-    varData = Replace(CStr(varData), "&nbsp;", " ", , , CompareMethod.Binary)
-    varData = Trim$(CStr(varData))
+    varData = Common.GetSubString(varData, "<br>", "<br>")
+    varData = Common.StripAnyHTML(varData)
+    varData = Replace(varData, "&nbsp;", " ", , , CompareMethod.Binary)
+    varData = Trim$(varData)
     ' Checked before "Rated" because "Not Rated" contains it. Here the whole text before the comma
     ' is kept as the rating.
-    If InStr(CStr(varData), "Not Rated", CompareMethod.Binary) > 0 Then
-      If InStr(CStr(varData), "min", CompareMethod.Binary) > 0 Then
-        oMediaLibrary.AddMediaValue(sTitle, RATING, Common.GetSubString(CStr(varData), "", ","))
-        oMediaLibrary.AddMediaValue(sTitle, DURATION, Common.GetSubString(CStr(varData), ", ", ""))
+    If InStr(varData, "Not Rated", CompareMethod.Binary) > 0 Then
+      If InStr(varData, "min", CompareMethod.Binary) > 0 Then
+        oMediaLibrary.AddMediaValue(sTitle, RATING, Common.GetSubString(varData, "", ","))
+        oMediaLibrary.AddMediaValue(sTitle, DURATION, Common.GetSubString(varData, ", ", ""))
       Else
-        oMediaLibrary.AddMediaValue(sTitle, RATING, CStr(varData))
+        oMediaLibrary.AddMediaValue(sTitle, RATING, varData)
       End If
-    ElseIf InStr(CStr(varData), "Rated", CompareMethod.Binary) > 0 Then
-      If InStr(CStr(varData), "min", CompareMethod.Binary) > 0 Then
-        oMediaLibrary.AddMediaValue(sTitle, DURATION, Common.GetSubString(CStr(varData), ", ", ""))
-        varData = Common.GetSubString(CStr(varData), "", ",")
-        varData = Replace(CStr(varData), "Rated ", "", , , CompareMethod.Binary)
-        oMediaLibrary.AddMediaValue(sTitle, RATING, CStr(varData))
+    ElseIf InStr(varData, "Rated", CompareMethod.Binary) > 0 Then
+      If InStr(varData, "min", CompareMethod.Binary) > 0 Then
+        oMediaLibrary.AddMediaValue(sTitle, DURATION, Common.GetSubString(varData, ", ", ""))
+        varData = Common.GetSubString(varData, "", ",")
+        varData = Replace(varData, "Rated ", "", , , CompareMethod.Binary)
+        oMediaLibrary.AddMediaValue(sTitle, RATING, varData)
       Else
-        varData = Replace(CStr(varData), "Rated ", "", , , CompareMethod.Binary)
-        oMediaLibrary.AddMediaValue(sTitle, RATING, CStr(varData))
+        varData = Replace(varData, "Rated ", "", , , CompareMethod.Binary)
+        oMediaLibrary.AddMediaValue(sTitle, RATING, varData)
       End If
-    ElseIf InStr(CStr(varData), "min", CompareMethod.Binary) > 0 Then
-      oMediaLibrary.AddMediaValue(sTitle, DURATION, CStr(varData))
+    ElseIf InStr(varData, "min", CompareMethod.Binary) > 0 Then
+      oMediaLibrary.AddMediaValue(sTitle, DURATION, varData)
     End If
   End Function
   Private Sub GetMoreMovieData(ByVal filepath As String)
-    Dim varBuffer, varData, varMarker As Object
+    Dim varBuffer, varData, varMarker As String
     varBuffer = Common.ReadTextFile(filepath)
-    varBuffer = Replace(CStr(varBuffer), Chr(13), "", , , CompareMethod.Binary)
-    varBuffer = Replace(CStr(varBuffer), Chr(10), "", , , CompareMethod.Binary)
+    varBuffer = Replace(varBuffer, Chr(13), "", , , CompareMethod.Binary)
+    varBuffer = Replace(varBuffer, Chr(10), "", , , CompareMethod.Binary)
     ' A page that was not found stores nothing for the title.
-    If InStr(CStr(varBuffer), "<b>Document not found</b>", CompareMethod.Binary) Then Exit Sub
+    If InStr(varBuffer, "<b>Document not found</b>", CompareMethod.Binary) Then Exit Sub
     If sDownloadPosters = True Then
       ' A poster that is already saved is used in place of a URL from the page.
       If Common.FileExists(sPosterFolderPath & Common.CleanUpFileName(sTitle) & ".jpg") = True Then
@@ -254,104 +254,104 @@ Public Class YahooNorthAmerica
         ' Take the poster URL from the text between the last quote and ".jpg" after the poster
         ' class, then add back ".jpg".
         varMarker = "class=""posterleft"
-        If InStr(CStr(varData), CStr(varMarker), CompareMethod.Binary) > 0 Then
-          varData = Common.GetSubString(CStr(varData), CStr(varMarker), ".jpg")
-          varData = Common.GetSubStringLastFirst(CStr(varData), """", "")
+        If InStr(varData, varMarker, CompareMethod.Binary) > 0 Then
+          varData = Common.GetSubString(varData, varMarker, ".jpg")
+          varData = Common.GetSubStringLastFirst(varData, """", "")
           If varData <> "N/A" Then
             varData = varData & ".jpg"
           End If
         Else
           varMarker = ".jpg"
-          varData = Common.GetSubString(CStr(varData), "", CStr(varMarker)) & varMarker
+          varData = Common.GetSubString(varData, "", varMarker) & varMarker
           varMarker = "http://"
-          varData = Common.GetSubStringLastFirst(CStr(varData), CStr(varMarker), "")
+          varData = Common.GetSubStringLastFirst(varData, varMarker, "")
           If varData <> "N/A" Then varData = varMarker & varData
         End If
-        If varData <> "N/A" Then oMediaLibrary.AddMediaValue(sTitle, sPosterImageTag, CStr(varData))
+        If varData <> "N/A" Then oMediaLibrary.AddMediaValue(sTitle, sPosterImageTag, varData)
       End If
     End If
     varData = varBuffer
-    varData = Common.GetSubString(CStr(varData), ">The Critics:<", "</table")
+    varData = Common.GetSubString(varData, ">The Critics:<", "</table")
     ' A grade is either in a "ratingRating" element or is the first bold text in that section.
     varMarker = "ratingRating"">"
-    If InStr(CStr(varData), CStr(varMarker), CompareMethod.Binary) > 0 Then
-      varData = Common.GetSubString(CStr(varData), CStr(varMarker), "</")
-      oMediaLibrary.AddMediaValue(sTitle, CRITICS_GRADE, CStr(varData))
-    ElseIf InStr(CStr(varData), "<b>", CompareMethod.Binary) > 0 Then
-      varData = Common.GetSubString(CStr(varData), "<b>", "</b>")
-      oMediaLibrary.AddMediaValue(sTitle, CRITICS_GRADE, CStr(varData))
+    If InStr(varData, varMarker, CompareMethod.Binary) > 0 Then
+      varData = Common.GetSubString(varData, varMarker, "</")
+      oMediaLibrary.AddMediaValue(sTitle, CRITICS_GRADE, varData)
+    ElseIf InStr(varData, "<b>", CompareMethod.Binary) > 0 Then
+      varData = Common.GetSubString(varData, "<b>", "</b>")
+      oMediaLibrary.AddMediaValue(sTitle, CRITICS_GRADE, varData)
     End If
     varData = varBuffer
-    varData = Common.GetSubString(CStr(varData), ">Yahoo! Users:<", "</table")
+    varData = Common.GetSubString(varData, ">Yahoo! Users:<", "</table")
     varMarker = "ratingRating"">"
-    If InStr(CStr(varData), CStr(varMarker), CompareMethod.Binary) > 0 Then
-      varData = Common.GetSubString(CStr(varData), CStr(varMarker), "</")
-      oMediaLibrary.AddMediaValue(sTitle, USER_GRADE, CStr(varData))
-    ElseIf InStr(CStr(varData), "<b>", CompareMethod.Binary) > 0 Then
-      varData = Common.GetSubString(CStr(varData), "<b>", "</b>")
-      oMediaLibrary.AddMediaValue(sTitle, USER_GRADE, CStr(varData))
+    If InStr(varData, varMarker, CompareMethod.Binary) > 0 Then
+      varData = Common.GetSubString(varData, varMarker, "</")
+      oMediaLibrary.AddMediaValue(sTitle, USER_GRADE, varData)
+    ElseIf InStr(varData, "<b>", CompareMethod.Binary) > 0 Then
+      varData = Common.GetSubString(varData, "<b>", "</b>")
+      oMediaLibrary.AddMediaValue(sTitle, USER_GRADE, varData)
     End If
     varData = varBuffer
-    varData = Common.GetSubString(CStr(varData), "<b>Release Date:</b>", "</tr>")
+    varData = Common.GetSubString(varData, "<b>Release Date:</b>", "</tr>")
     If varData <> "N/A" Then
-      varData = Common.StripAnyHTML(CStr(varData))
-      varData = Replace(CStr(varData), "&nbsp;", " ", , , CompareMethod.Binary)
-      varData = Common.CleanUpHtmlText(CStr(varData))
-      varData = Trim$(CStr(varData))
-      oMediaLibrary.AddMediaValue(sTitle, RELEASE_DATE, CStr(varData))
+      varData = Common.StripAnyHTML(varData)
+      varData = Replace(varData, "&nbsp;", " ", , , CompareMethod.Binary)
+      varData = Common.CleanUpHtmlText(varData)
+      varData = Trim$(varData)
+      oMediaLibrary.AddMediaValue(sTitle, RELEASE_DATE, varData)
     End If
     varData = varBuffer
-    varData = Common.GetSubString(CStr(varData), "<b>Distributors:</b>", "</tr>")
+    varData = Common.GetSubString(varData, "<b>Distributors:</b>", "</tr>")
     If varData <> "N/A" Then
-      varData = Common.StripAnyHTML(CStr(varData))
-      varData = Replace(CStr(varData), "&nbsp;", " ", , , CompareMethod.Binary)
-      varData = Common.CleanUpHtmlText(CStr(varData))
-      varData = Trim$(CStr(varData))
-      oMediaLibrary.AddMediaValue(sTitle, DISTRIBUTOR, CStr(varData))
+      varData = Common.StripAnyHTML(varData)
+      varData = Replace(varData, "&nbsp;", " ", , , CompareMethod.Binary)
+      varData = Common.CleanUpHtmlText(varData)
+      varData = Trim$(varData)
+      oMediaLibrary.AddMediaValue(sTitle, DISTRIBUTOR, varData)
     End If
     varData = varBuffer
     ' Two page layouts are handled: a "Cast and Credits" table, or upper-case headings ending at
     ' the next "<h".
     varMarker = "Cast and Credits"
-    If InStr(CStr(varData), CStr(varMarker), CompareMethod.Binary) > 0 Then
-      varData = Common.GetSubString(CStr(varData), CStr(varMarker), "")
-      varData = Common.GetSubString(CStr(varData), "Starring:", "</tr>")
+    If InStr(varData, varMarker, CompareMethod.Binary) > 0 Then
+      varData = Common.GetSubString(varData, varMarker, "")
+      varData = Common.GetSubString(varData, "Starring:", "</tr>")
     Else
-      varData = Common.GetSubString(CStr(varData), ">STARRING<", "<h")
-      varData = Common.GetSubString(CStr(varData), ">", "")
+      varData = Common.GetSubString(varData, ">STARRING<", "<h")
+      varData = Common.GetSubString(varData, ">", "")
       If varData <> "N/A" Then
         ' ", " is collapsed first so that an "and" before the last name is caught as ",and", and
         ' then ", " is restored between names.
-        varData = Replace(CStr(varData), ", ", ",", , , CompareMethod.Binary)
-        varData = Replace(CStr(varData), ",and", ",", , , CompareMethod.Binary)
-        varData = Replace(CStr(varData), ",", ", ", , , CompareMethod.Binary)
+        varData = Replace(varData, ", ", ",", , , CompareMethod.Binary)
+        varData = Replace(varData, ",and", ",", , , CompareMethod.Binary)
+        varData = Replace(varData, ",", ", ", , , CompareMethod.Binary)
       End If
     End If
     If varData <> "N/A" Then
-      varData = Common.StripAnyHTML(CStr(varData))
-      varData = Common.CleanUpHtmlText(CStr(varData))
-      varData = Trim$(CStr(varData))
-      oMediaLibrary.AddMediaValue(sTitle, STARRING, CStr(varData))
+      varData = Common.StripAnyHTML(varData)
+      varData = Common.CleanUpHtmlText(varData)
+      varData = Trim$(varData)
+      oMediaLibrary.AddMediaValue(sTitle, STARRING, varData)
     End If
     varData = varBuffer
     varMarker = "Cast and Credits"
-    If InStr(CStr(varData), CStr(varMarker), CompareMethod.Binary) > 0 Then
-      varData = Common.GetSubString(CStr(varData), CStr(varMarker), "")
-      varData = Common.GetSubString(CStr(varData), "Directed by:", "</tr>")
+    If InStr(varData, varMarker, CompareMethod.Binary) > 0 Then
+      varData = Common.GetSubString(varData, varMarker, "")
+      varData = Common.GetSubString(varData, "Directed by:", "</tr>")
     Else
-      varData = Common.GetSubString(CStr(varData), ">DIRECTED BY<", "<h")
-      varData = Common.GetSubString(CStr(varData), ">", "")
+      varData = Common.GetSubString(varData, ">DIRECTED BY<", "<h")
+      varData = Common.GetSubString(varData, ">", "")
       If varData <> "N/A" Then
-        varData = Replace(CStr(varData), ", ", ",", , , CompareMethod.Binary)
-        varData = Replace(CStr(varData), ",and", ",", , , CompareMethod.Binary)
-        varData = Replace(CStr(varData), ",", ", ", , , CompareMethod.Binary)
+        varData = Replace(varData, ", ", ",", , , CompareMethod.Binary)
+        varData = Replace(varData, ",and", ",", , , CompareMethod.Binary)
+        varData = Replace(varData, ",", ", ", , , CompareMethod.Binary)
       End If
     End If
     If varData <> "N/A" Then
-      varData = Common.StripAnyHTML(CStr(varData))
-      varData = Common.CleanUpHtmlText(CStr(varData))
-      varData = Trim$(CStr(varData))
-      oMediaLibrary.AddMediaValue(sTitle, DIRECTOR, CStr(varData))
+      varData = Common.StripAnyHTML(varData)
+      varData = Common.CleanUpHtmlText(varData)
+      varData = Trim$(varData)
+      oMediaLibrary.AddMediaValue(sTitle, DIRECTOR, varData)
     End If
   End Sub
   ''' <summary>
