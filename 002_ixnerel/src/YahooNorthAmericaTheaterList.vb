@@ -27,9 +27,9 @@ Public Class YahooNorthAmericaTheaterList
         If Not (FileExists(sTempFile)) Then
             ' Every country other than UNITED_STATES is fetched from the ca host.
             If (sCountry = UNITED_STATES) Then
-                SaveWebPageToFile(sTempFile, "http://movies.yahoo.com/showtimes/showtimes.html?z=" & sPostalOrCityLocation & "&date=" & Format(dTargetDate, DATE_URL_FORMAT) & "&nt=" & 15, True)
+                SaveWebPageToFile(sTempFile, "http://movies.yahoo.com/showtimes/showtimes.html?z=" & sPostalOrCityLocation & "&date=" & Format(dTargetDate, DATE_URL_FORMAT) & "&nt=" & THEATER_SAMPLE_SIZE, True)
             Else
-                SaveWebPageToFile(sTempFile, "http://ca.movies.yahoo.com/showtimes/showtimes.html?z=" & sPostalOrCityLocation & "&date=" & Format(dTargetDate, DATE_URL_FORMAT) & "&nt=" & 15, True)
+                SaveWebPageToFile(sTempFile, "http://ca.movies.yahoo.com/showtimes/showtimes.html?z=" & sPostalOrCityLocation & "&date=" & Format(dTargetDate, DATE_URL_FORMAT) & "&nt=" & THEATER_SAMPLE_SIZE, True)
             End If
         End If
 
