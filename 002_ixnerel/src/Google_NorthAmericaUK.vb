@@ -58,7 +58,7 @@ Implements IDisposable
 
         Dim i As Int32
         Dim x As Int32
-        Dim m() As String
+        Dim asMovieFields() As String
 
         ' This file name must match the one the theater list writes, which uses the yyyyMMdd date
         ' format.
@@ -93,13 +93,13 @@ Implements IDisposable
                 For x = 0 To UpBound(asMovieList)
                     ' Each entry is "title·code·times·certificate". A title containing Chr(183)
                     ' would shift the later fields.
-                    m = asMovieList(x).Split(Chr(183))
+                    asMovieFields = asMovieList(x).Split(Chr(183))
 
-                    Me.sTitle = m(0)
+                    Me.sTitle = asMovieFields(0)
 
                     ' The location is keyed by theater, "MM/dd/yyyy - Weekday" and title.
                     oMediaLibrary.AddLocation(Me.sTheater, Format(Me.dTargetDate, DATE_VIEW_FORMAT) & " - " & Me.DaysOfWeek(Me.dTargetDate.DayOfWeek), Me.sTitle)
-                    oMediaLibrary.AddLocationValue(Me.sTheater, Format(Me.dTargetDate, DATE_VIEW_FORMAT) & " - " & Me.DaysOfWeek(Me.dTargetDate.DayOfWeek), Me.sTitle, MOVIE_TIMES, m(2))
+                    oMediaLibrary.AddLocationValue(Me.sTheater, Format(Me.dTargetDate, DATE_VIEW_FORMAT) & " - " & Me.DaysOfWeek(Me.dTargetDate.DayOfWeek), Me.sTitle, MOVIE_TIMES, asMovieFields(2))
 
                     oLogFile.AddEntry(vbTab & """" & Me.sTitle & """")
 
@@ -110,8 +110,8 @@ Implements IDisposable
                         oMediaLibrary.AddMedia(Me.sTitle)
 
                         ' "N/A" means no film-database link was found for this film.
-                        If m(1) <> "N/A" Then oMediaLibrary.AddMediaValue(Me.sTitle, Me.sIMDBTag, m(1))
-                        If m(3) <> "N/A" Then oMediaLibrary.AddMediaValue(Me.sTitle, RATING, m(3))
+                        If asMovieFields(1) <> "N/A" Then oMediaLibrary.AddMediaValue(Me.sTitle, Me.sIMDBTag, asMovieFields(1))
+                        If asMovieFields(3) <> "N/A" Then oMediaLibrary.AddMediaValue(Me.sTitle, RATING, asMovieFields(3))
 
                     End If
 
