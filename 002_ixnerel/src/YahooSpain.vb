@@ -1,454 +1,327 @@
-Option Explicit On
-Imports System.Web
-Public Class Yahoo_Spain_Common_Declarations
+Public Class YahooSpain : Inherits Yahoo_Spain_Common_Declarations : Implements IDisposable
 
-  '********************************************************'
-  'Things you can change, but should be fine as they are...'
-  '********************************************************'
-  Public Const DEBUG_ON As Boolean = False
-  Public Const SOURCE_LABEL As String = "[YahooSpain]"
-  Public Const THEATER_TEMP_NAME As String = "YahooSpain-"
-  Public Const THEATER_TEMP_EXT As String = ".tmp"
+#Region "Constants"
+    Private Const DATE_VIEW_FORMAT As String = "dd/MM/yyyy"
+    Private Const RATING As String = "Rating"
+    Private Const DURATION As String = "Runtime"
+    Private Const MOVIE_TIMES As String = "Times"
+    Private Const RELEASE_DATE As String = "ReleaseDate"
+    Private Const DISTRIBUTOR As String = "Distributor"
+    Private Const STARRING As String = "Actors"
+    Private Const DIRECTOR As String = "Director"
+    Private Const GENRE As String = "Genre"
+    Private Const CRITICS_GRADE As String = "CriticsGrade"
+    Private Const PLOT_OUTLINE As String = "PlotSummary"
+#End Region
 
-  Public Const TEMP_FILE_EXT As String = "-ys.tmp"
-    Public Const TEMP_FILE_EXT1 As String = "-ys1.tmp"
-    Public Const TEMP_FILE_EXT2 As String = "-ys2.tmp"
+#Region "Variables"
+    Private DaysOfWeek() = {"dom", "lun", "mar", "mie", "jue", "vie", "sab"}
+    Private Const TRAILER_AVAILABLE As String = "Trailer"
+    Private oTheaterList As YahooSpainTheaterList
+    Private oMediaLibrary As MediaLibrary
+    Private oLogFile As LogFile
+    Private asValidTheaters() As String
+    Private sPosterImageTag As String
+    Private sPosterFolderPath As String
+    Private sDownloadPosters As Boolean
+    Private asMovieList() As String
+    Private sTitle As String
+    Private sTheater As String
+#End Region
 
-  Public Const DATE_FILE_FORMAT As String = "yyyyMMdd"
-  '***************************
-  Public sPostalOrCityLocation As String
-  Public dTargetDate As Date
-  Public sTempFolderPath As String
+    ''' <summary>
+    ''' Building the theater list here downloads and caches the listings for the date before the
+    ''' constructor returns.
+    ''' </summary>
+    Public Sub New(ByRef newMediaLibrary As MediaLibrary, ByRef newLogFile As LogFile, ByVal PostalOrCityLocation As String, ByVal ValidTheaters() As String, ByVal TargetDate As Date, ByVal PosterImageTag As String, ByVal TempFolderPath As String, ByVal PosterFolderPath As String, ByVal DownloadPosters As Boolean)
+        'our constructor...
+        oMediaLibrary = newMediaLibrary
+        oLogFile = newLogFile
+        sPostalOrCityLocation = Common.CleanUpURL(PostalOrCityLocation, False)
 
-  Public asTheaterList() As String
+        asValidTheaters = ValidTheaters
+        dTargetDate = TargetDate
 
-End Class
+        sPosterImageTag = PosterImageTag
+        sTempFolderPath = TempFolderPath
+        sPosterFolderPath = PosterFolderPath
+        sDownloadPosters = DownloadPosters
 
-Public Class YahooSingapore
-  Inherits Yahoo_Singapore_Common_Declarations
-  Implements IDisposable
+        oLogFile.AddEntry("[YahooSpain] Downloading Theater List for " & Format(dTargetDate, DATE_VIEW_FORMAT) & " ...")
+        oTheaterList = New YahooSpainTheaterList(sPostalOrCityLocation, dTargetDate, sTempFolderPath)
+        asTheaterList = oTheaterList.GetTheaterList()
+        oLogFile.AddEntry("[YahooSpain] Downloaded.")
+        oLogFile.AddEntry("")
+    End Sub
+
+    Public Sub GetMovieData()
+        Dim i, j As Integer
+        Dim sValue As String
+        Dim sMovieHTML, sList As String
+
+        oMediaLibrary.AddLocationTag(MOVIE_TIMES)
+        oMediaLibrary.AddMediaTag(sPosterImageTag)
+        oMediaLibrary.AddMediaTag(CRITICS_GRADE)
+        oMediaLibrary.AddMediaTag(RATING)
+        oMediaLibrary.AddMediaTag(DURATION)
+        oMediaLibrary.AddMediaTag(STARRING)
+        oMediaLibrary.AddMediaTag(DIRECTOR)
+        oMediaLibrary.AddMediaTag(RELEASE_DATE)
+        oMediaLibrary.AddMediaTag(GENRE)
+        oMediaLibrary.AddMediaTag(DISTRIBUTOR)
+        oMediaLibrary.AddMediaTag(PLOT_OUTLINE)
+
+        sList = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sPostalOrCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+        ' Line breaks are removed so markers such as "</dt><dd>" still match when the page splits
+        ' tags across lines.
+        sList = Replace(sList, vbCr, "")
+        sList = Replace(sList, vbLf, "")
+        For i = 0 To UpBound(asTheaterList, 1)
+            ' This 50 ms pause runs once per listed theater, including theaters that are skipped.
+            System.Threading.Thread.Sleep(50)
+
+            sTheater = asTheaterList(i)
+            ' Only theaters named in ValidTheaters are processed; ArraySearch gives -1 when the
+            ' name is absent.
+            If ArraySearch(asValidTheaters, sTheater) > -1 Then
+                oLogFile.AddEntry("Creating Movie List for """ & sTheater & """")
+
+                sMovieHTML = sList
+                sValue = "en <strong>"
+                ' The theater's block runs from its "en <strong>" heading to the next such
+                ' heading, or to the table end for the last theater.
+                sMovieHTML = Common.GetSubString(sMovieHTML, sValue & sTheater, "")
+                If InStr(sMovieHTML, sValue) > 0 Then
+                    sMovieHTML = Common.GetSubString(sMovieHTML, "", sValue)
+                Else
+                    sMovieHTML = Common.GetSubStringFirstLast(sMovieHTML, "", "</table")
+                End If
+
+                asMovieList = GetMovieList(sMovieHTML)
+                For j = 0 To UpBound(asMovieList, 1)
+                    sTitle = asMovieList(j)
+
+                    ' DayOfWeek counts Sunday as 0, so DaysOfWeek must start with "dom"; the label
+                    ' reads like "dd/MM/yyyy - lun".
+                    oMediaLibrary.AddLocation(sTheater, Format(dTargetDate, DATE_VIEW_FORMAT) & " - " & DaysOfWeek(dTargetDate.DayOfWeek), sTitle)
+                    oMediaLibrary.AddLocationValue(sTheater, Format(dTargetDate, DATE_VIEW_FORMAT) & " - " & DaysOfWeek(dTargetDate.DayOfWeek), sTitle, MOVIE_TIMES, GetMovieTimes(sMovieHTML))
+                    oLogFile.AddEntry(vbTab & """" & sTitle & """")
+
+                    ' Showtimes are recorded for every theater, but the film's details are fetched
+                    ' only the first time its title is seen.
+                    If oMediaLibrary.MediaExists(sTitle) = False Then
+                        oMediaLibrary.AddMedia(sTitle)
+
+                        Dim MovieLink As String = GetMovieLink(sTitle, sMovieHTML)
+
+                        If MovieLink <> "N/A" Then
+                            Dim sTempFile As String = sTempFolderPath & Common.CleanUpFileName(sTitle) & TEMP_FILE_EXT
+                            ' A film page already in the temp folder is reused rather than
+                            ' downloaded again.
+                            If Common.FileExists(sTempFile) = False Then Common.SaveWebPageToFile(sTempFile, MovieLink, True)
 
 
-  '***************'
-  'Class Variables'
-  '***************'
-  Private Const DATE_VIEW_FORMAT As String = "MM/dd/yyyy"
+                            GetMoreMovieData(sTempFile)
 
-  Private Const RATING As String = "Rating"
-  Private Const DURATION As String = "Runtime"
-  Private Const MOVIE_TIMES As String = "Times"
-  Private Const RELEASE_DATE As String = "ReleaseDate"
-  Private Const GENRE As String = "Genre"
-  Private Const STARRING As String = "Actors"
-  Private Const DIRECTOR As String = "Director"
-  Private Const DISTRIBUTOR As String = "Distributor"
-  Private Const CRITICS_GRADE As String = "CriticsGrade"
-  Private Const USER_GRADE As String = "YahooUserGrade"
+                        End If
 
-  Private DaysOfWeek() = {"Sunday", "Monday", "Tuesday", "Wednesday", "Thursday", "Friday", "Saturday"}
+                    End If
 
-  Private oTheaterList As YahooSingaporeTheaterList
-  Private oMediaLibrary As MediaLibrary
-  Private oLogFile As LogFile
 
-  Private asValidTheaters() As String
+                    ' GetMovieTimes and GetMovieLink read from the start of sMovieHTML, so two row
+                    ' ends are skipped per film to bring the next film's rows to the front.
+                    sMovieHTML = Common.GetSubString(sMovieHTML, "</tr", "")
+                    sMovieHTML = Common.GetSubString(sMovieHTML, "</tr", "")
+                Next
 
-  Private sPosterImageTag As String
-  Private sPosterFolderPath As String
-  Private sDownloadPosters As Boolean
-
-  Private asMovieList() As String
-
-  Private sTitle As String
-  Private sTheater As String
-
-  Public Sub New(ByRef newMediaLibrary As MediaLibrary, ByRef newLogFile As LogFile, ByVal PostalOrCityLocation As String, ByVal ValidTheaters() As String, ByVal TargetDate As Date, ByVal PosterImageTag As String, ByVal TempFolderPath As String, ByVal PosterFolderPath As String, ByVal DownloadPosters As Boolean)
-
-    oMediaLibrary = newMediaLibrary
-    oLogFile = newLogFile
-
-    sPostalOrCityLocation = Common.CleanUpURL(PostalOrCityLocation, False)
-    asValidTheaters = ValidTheaters
-
-    dTargetDate = TargetDate
-
-    sPosterImageTag = PosterImageTag
-    sTempFolderPath = TempFolderPath
-    sPosterFolderPath = PosterFolderPath
-    sDownloadPosters = DownloadPosters
-
-    oLogFile.AddEntry("[YahooSingapore] Downloading Theater List for " & Format(dTargetDate, DATE_VIEW_FORMAT) & " ...")
-    ' Downloads or reuses the listing page and fills asTheaterList. GetMovieData depends on both.
-    oTheaterList = New YahooSingaporeTheaterList(sPostalOrCityLocation, dTargetDate, sTempFolderPath)
-    asTheaterList = oTheaterList.GetTheaterList
-    oLogFile.AddEntry("[YahooSingapore] Downloaded.")
-    oLogFile.AddEntry("")
-
-  End Sub
-
-  Public Sub GetMovieData()
-
-    Dim i As Integer
-    Dim j As Integer
-    Dim sTheaterHTML As String   'HTML containing Movies showing at the current theater
-    Dim sNextMovieHTML As String
-    Dim sMovieURL As String
-    Dim sFilePath As String
-
-    ' Reads the listing page cached by the theater list in the constructor, so this must run after
-    ' the constructor.
-    sTheaterHTML = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
-
-    ' Line breaks are removed so the markers searched for below match even when the page splits
-    ' them across lines.
-    sTheaterHTML = Replace(sTheaterHTML, vbCr, "")
-    sTheaterHTML = Replace(sTheaterHTML, vbLf, "")
-
-    ' Tags are registered once, before any value that uses them is added.
-    oMediaLibrary.AddLocationTag(MOVIE_TIMES)
-
-    oMediaLibrary.AddMediaTag(RATING)
-    oMediaLibrary.AddMediaTag(DURATION)
-    oMediaLibrary.AddMediaTag(sPosterImageTag)
-    oMediaLibrary.AddMediaTag(RELEASE_DATE)
-    oMediaLibrary.AddMediaTag(GENRE)
-    oMediaLibrary.AddMediaTag(STARRING)
-    oMediaLibrary.AddMediaTag(DIRECTOR)
-    oMediaLibrary.AddMediaTag(DISTRIBUTOR)
-
-    oMediaLibrary.AddMediaTag(CRITICS_GRADE)
-    oMediaLibrary.AddMediaTag(USER_GRADE)
-
-    For i = 0 To Common.UpBound(asTheaterList, 1)
-      sTheater = asTheaterList(i)
-
-      '********************************************
-      'Only bother to get Theaters we want to write'
-      '********************************************
-      If Common.ArraySearch(asValidTheaters, sTheater) > -1 Then
-        oLogFile.AddEntry("Creating Movie List for """ & sTheater & """")
-
-        '******************
-        'Get Theater's HTML'
-        '******************
-        sNextMovieHTML = sTheaterHTML
-        ' Cuts this cinema's block from its heading up to the next anchor, then drops everything
-        ' through the fourth closing cell so the text starts at the first film's cell.
-        sNextMovieHTML = Common.GetSubString(sNextMovieHTML, """>" & sTheater & "</h1>", "<a name=")
-        sNextMovieHTML = Common.GetSubString(sNextMovieHTML, "</td>", "")
-        sNextMovieHTML = Common.GetSubString(sNextMovieHTML, "</td>", "")
-        sNextMovieHTML = Common.GetSubString(sNextMovieHTML, "</td>", "")
-        sNextMovieHTML = Common.GetSubString(sNextMovieHTML, "</td>", "")
-
-        '*****************************
-        'Get all Movie Titles for HTML'
-        '*****************************
-        GetMovieList(sNextMovieHTML)
-
-        ' Titles and cells are read in step: title j pairs with the cell reached after j advances
-        ' below, so this assumes one cell per film in page order.
-        For j = 0 To Common.UpBound(asMovieList, 1)
-          sTitle = asMovieList(j)
-          ' The location key is the date as MM/dd/yyyy, " - ", then the weekday name. DaysOfWeek
-          ' is indexed by DayOfWeek, so it must start with Sunday.
-          oMediaLibrary.AddLocation(sTheater, Format(dTargetDate, DATE_VIEW_FORMAT) & " - " & DaysOfWeek(dTargetDate.DayOfWeek), sTitle)
-          oMediaLibrary.AddLocationValue(sTheater, Format(dTargetDate, DATE_VIEW_FORMAT) & " - " & DaysOfWeek(dTargetDate.DayOfWeek), sTitle, MOVIE_TIMES, GetMovieTimes(sNextMovieHTML))
-
-          oLogFile.AddEntry(vbTab & """" & sTitle & """")
-
-          ' Film details are fetched only the first time a title is seen in this run; the same
-          ' title at another cinema only gets its showtimes added.
-          If oMediaLibrary.MediaExists(sTitle) = False Then
-            oMediaLibrary.AddMedia(sTitle)
-
-            sMovieURL = GetNextMovieData(sNextMovieHTML)
-            If sMovieURL <> "N/A" Then
-
-              '**********************************
-              'Get Movie's Basic Info
-              '**********************************
-              sFilePath = sTempFolderPath & Common.CleanUpFileName(sTitle) & TEMP_FILE_EXT
-              ' An already downloaded film page in the temp folder is reused instead of being
-              ' fetched again.
-              If Common.FileExists(sFilePath) = False Then Common.SaveWebPageToFile(sFilePath, sMovieURL, True)
-
-              GetMoreMovieData(sFilePath)
             End If
-          End If
-
-          '*******************************************
-          'Seems there is no other way to move to the '
-          'next tag, we could be eof, or to the next  '
-          'Movie :(                                   '
-          '*******************************************
-          sNextMovieHTML = Common.GetSubString(sNextMovieHTML, "</td>", "")
-
         Next
 
-      End If
-    Next
+        ' This removes the YahooSpain-*.tmp files only after every theater block has been read
+        ' from sList.
+        oTheaterList.Dispose()
 
-    oTheaterList.Dispose()
-    oLogFile.AddEntry("[YahooSingapore] Completed.")
-    oLogFile.AddEntry("")
+        oLogFile.AddEntry("[YahooSpain] Completed.")
+        oLogFile.AddEntry("")
+    End Sub
 
-  End Sub
+    ''' <summary>
+    ''' Each title is the stripped text between a "cintbl" cell marker and the next "&lt;p&gt;"; the
+    ''' loop ends when no further marker is found.
+    ''' </summary>
+    Private Function GetMovieList(ByVal moviehtml As String) As String()
+        Dim movielist() As String
+        Dim sMovie As Object
 
-  Private Sub GetMovieList(ByVal moviehtml As String)
-    Dim sHREF
+        Do
+            moviehtml = Common.GetSubString(moviehtml, "class=""cintbl"">", "")
 
-    ' Cleared so titles from the previous cinema are not carried into this one.
-    Erase asMovieList
+            sMovie = moviehtml
+            sMovie = Common.GetSubString(sMovie, "", "<p>")
+            sMovie = Common.StripAnyHTML(sMovie)
+            sMovie = Trim(sMovie)
+            If sMovie <> "N/A" Then
+                ReDim Preserve movielist(UpBound(movielist, 1) + 1)
+                movielist(UpBound(movielist, 1)) = Trim(sMovie)
+            End If
+        Loop Until sMovie = "N/A"
 
-    Do
-      sHREF = Common.GetSubString(moviehtml, "mv_st_h3", "</a>")
+        Return movielist
+    End Function
 
-      If sHREF <> "N/A" Then
-        ' Moves past the match so the next search finds the next title.
-        moviehtml = Mid(moviehtml, InStr(moviehtml, sHREF) + Len(sHREF))
+    Private Function GetMovieTimes(ByVal moviehtml As String) As String
+        ' The showtimes sit in the second table of the film's block, so two table openings are
+        ' passed.
+        moviehtml = Common.GetSubString(moviehtml, "<table ", "")
+        moviehtml = Common.GetSubString(moviehtml, "<table ", "")
+        moviehtml = Common.GetSubString(moviehtml, ">", "</table>")
+        Dim sSeparator As Object = ", "
+        ' Each cell end becomes ", " so the stripped text reads as a list, such as "16:00, 18:30".
+        moviehtml = Replace(moviehtml, "</td>", sSeparator)
+        moviehtml = Common.GetSubStringFirstLast(moviehtml, "", sSeparator)
+        moviehtml = Common.StripAnyHTML(moviehtml)
+        ' This is one pass, so a run of four spaces becomes two.
+        moviehtml = Trim(moviehtml).Replace("  ", " ")
 
-        ' Keeps the link text after the closing of the href as the title.
-        sHREF = Common.GetSubString(sHREF, "/"">", "")
+        ' A film with no showtimes table gets an empty string.
+        Return If(moviehtml = "N/A", "", moviehtml)
+    End Function
 
+    ''' <summary>
+    ''' Only pages containing the critics' heading are parsed; GetMovieData ignores the return
+    ''' value.
+    ''' </summary>
+    Private Function GetMoreMovieData(ByVal filepath As String) As String
+        Dim sValue As String
+        Dim sMovieHTML As String
+        Dim lPos As Integer
 
-        ReDim Preserve asMovieList(Common.UpBound(asMovieList, 1) + 1)
-        asMovieList(Common.UpBound(asMovieList, 1)) = sHREF
-      End If
-    Loop While sHREF <> "N/A"
+        sMovieHTML = Common.ReadTextFile(filepath)
 
-  End Sub
+        sMovieHTML = Replace(sMovieHTML, vbCr, "")
+        sMovieHTML = Replace(sMovieHTML, vbLf, "")
 
-  Private Function GetMovieTimes(ByVal moviehtml As String) As String
-    Dim sMovieTimes
+        If InStr(sMovieHTML, "os críticos dicen") > 0 Then
 
-    moviehtml = Common.GetSubString(moviehtml, "<td", "</td>")
+            If sDownloadPosters = True Then
+                If Common.FileExists(sPosterFolderPath & Common.CleanUpFileName(sTitle) & ".jpg") = True Then
+                    ' An existing local poster is stored as a file path; otherwise the stored
+                    ' value is the remote image address.
+                    oMediaLibrary.AddMediaValue(sTitle, sPosterImageTag, sPosterFolderPath & Common.CleanUpFileName(sTitle) & ".jpg")
+                Else
+                    sValue = sMovieHTML
 
-    sMovieTimes = moviehtml
-    sMovieTimes = Common.GetSubString(sMovieTimes, "Showtimes:", "")
+                    Dim sMarker = "alt=""" & sTitle & " cartel"""
+                    sValue = Common.GetSubString(sValue, "", sMarker)
+                    If sValue <> "N/A" Then
+                        sMarker = "http://eur.i1.yimg.com"
+                        ' The poster address is the last image-host URL before the title's alt
+                        ' text, cut at the first ".jpg" after it; without either it stays "N/A".
+                        lPos = sValue.LastIndexOf(sMarker)
+                        If lPos < 0 Then sValue = "N/A" Else sValue = sValue.Remove(0, lPos)
+                        sMarker = ".jpg"
+                        sValue = Common.GetSubString(sValue, "", sMarker)
+                        If sValue <> "N/A" Then sValue = sValue & sMarker
+                    End If
 
-    sMovieTimes = Common.StripAnyHTML(sMovieTimes)
+                    If sValue <> "N/A" Then
+                        oMediaLibrary.AddMediaValue(sTitle, sPosterImageTag, sValue)
+                    End If
 
-    Return Trim(sMovieTimes)
+                End If
+            End If
 
-  End Function
+            sValue = sMovieHTML
+            ' Text after the title in the heading that starts with "(" is stored as an alias:
+            ' "Título (Title)" gives "Title".
+            sValue = Common.GetSubString(sValue, "<dt class='flnone'>" & sTitle, "</dt>").Trim
 
-  Private Function GetNextMovieData(ByVal theaterhtml As String) As String
-    Dim sNextMovieData
-    Dim sSubString
-    Dim sTag
+            If sValue <> "N/A" Then
+                If sValue.StartsWith("(") Then
+                    sValue = Common.GetSubString(sValue, "(", ")").Trim
+                    If sValue <> "N/A" Then
+                        oMediaLibrary.AddMediaAlias(sTitle, sValue)
+                    End If
+                End If
+            End If
 
-    theaterhtml = Common.GetSubString(theaterhtml, "<td", "</td>")
+            'get critic's grade...
+            sValue = sMovieHTML
+            sValue = Common.GetSubString(sValue, "<em>Los críticos dicen:", "stars""")
+            ' The grade is the text after the last quote before "stars", so "4stars" is stored as
+            ' "4/5".
+            sValue = Common.GetSubStringLastFirst(sValue, """", "")
+            If sValue <> "N/A" Then
+                oMediaLibrary.AddMediaValue(sTitle, CRITICS_GRADE, Trim(sValue) & "/5")
+            End If
 
-    sSubString = theaterhtml
-    sTag = "<a href="
-    sSubString = Common.GetSubString(sSubString, sTag, """#")
-    ' A relative link is made absolute, and "N/A" passes through unchanged when no link is found.
-    If sSubString <> "N/A" Then sSubString = "http://sg.movies.yahoo.com/" & sSubString
+            'get release date
+            sValue = sMovieHTML
+            sValue = Common.GetSubString(sValue, "<dt>Estreno</dt><dd>", "</dd>")
+            ' Release date, distributor, runtime, synopsis and director are stored unchecked, so a
+            ' missing field is stored as "N/A"; only the grade and the actors are skipped when
+            ' missing.
+            oMediaLibrary.AddMediaValue(sTitle, RELEASE_DATE, Trim(sValue))
 
-    sNextMovieData = sSubString
+            'get distributor
+            sValue = sMovieHTML
+            sValue = Common.GetSubString(sValue, "<dt>Distribuidora</dt><dd>", "</dd>")
+            sValue = Common.StripAnyHTML(sValue)
+            oMediaLibrary.AddMediaValue(sTitle, DISTRIBUTOR, Trim(sValue))
 
-    Return sNextMovieData
-  End Function
+            'get running times
+            sValue = sMovieHTML
+            sValue = Common.GetSubString(sValue, "<dt>Duración</dt><dd>", "</dd>")
+            sValue = Common.StripAnyHTML(sValue)
+            oMediaLibrary.AddMediaValue(sTitle, DURATION, Trim(sValue))
 
-  ''' <summary>
-  ''' Fills in details for the current sTitle, so sTitle must be set before the call. Any field not
-  ''' found on the page is simply not stored.
-  ''' </summary>
-  Private Sub GetMoreMovieData(ByVal filepath As String)
-    Dim sMovieHTML
-    Dim sSubString
-    Dim iCounter
-    Dim sTag
+            'get plot outline
+            sValue = sMovieHTML
+            sValue = Common.GetSubString(sValue, "<h3>Sinopsis</h3>", "</p></div>")
+            sValue = Common.StripAnyHTML(sValue)
+            oMediaLibrary.AddMediaValue(sTitle, PLOT_OUTLINE, Trim(sValue))
 
-    sMovieHTML = Common.ReadTextFile(filepath)
-    sMovieHTML = Replace(sMovieHTML, vbCr, "")
-    sMovieHTML = Replace(sMovieHTML, vbLf, "")
+            'get actors
+            sValue = sMovieHTML
+            sValue = Common.GetSubString(sValue, "<dt>Reparto</dt><dd>", "</dd>")
+            If sValue <> "N/A" Then
+                sValue = Common.StripAnyHTML(sValue)
+                oMediaLibrary.AddMediaValue(sTitle, STARRING, Trim(sValue))
+            End If
 
-    If sDownloadPosters = True Then
-      'Poster Image
-      If Common.FileExists(sPosterFolderPath & Common.CleanUpFileName(sTitle) & ".jpg") = True Then
-        oMediaLibrary.AddMediaValue(sTitle, sPosterImageTag, sPosterFolderPath & Common.CleanUpFileName(sTitle) & ".jpg")
+            'get director
+            sValue = sMovieHTML
+            sValue = Common.GetSubString(sValue, "<dt>Director</dt><dd>", "</dd>")
+            sValue = Common.StripAnyHTML(sValue)
+            oMediaLibrary.AddMediaValue(sTitle, DIRECTOR, Trim(sValue))
 
-      Else
-        sSubString = sMovieHTML
-        sTag = "http://movies"
-
-        'Image
-        sSubString = Common.GetSubString(sSubString, sTag, ".jpg")
-        If sSubString <> "N/A" Then
-          ' Puts back the start marker and extension that the substring search removed, giving the
-          ' full image address.
-          sSubString = sTag & sSubString & ".jpg"
-          oMediaLibrary.AddMediaValue(sTitle, sPosterImageTag, sSubString)
-
+        Else
+            Return "N/A"
         End If
 
-      End If
+    End Function
 
-    End If
+    Private Function GetMovieLink(ByVal stitle As String, ByVal moviehtml As String) As String
+        Dim sMovieLink As Object
 
-    'Release Date
-    sSubString = sMovieHTML
-    sSubString = Common.GetSubString(sSubString, "<b>Release Date:</b>", "</tr>")
-    If sSubString <> "N/A" Then
-      sSubString = Common.StripAnyHTML(sSubString)
+        sMovieLink = moviehtml
+        ' The link is the quoted href ending just before the title's anchor text, prefixed with
+        ' the site host; "N/A" means it was not found or is not a site path.
+        sMovieLink = Common.GetSubString(sMovieLink, "", """>" & stitle)
+        sMovieLink = Common.GetSubStringLastFirst(sMovieLink, """", "")
 
-      oMediaLibrary.AddMediaValue(sTitle, RELEASE_DATE, Trim(sSubString))
-    End If
+        If sMovieLink = "N/A" OrElse Not sMovieLink.StartsWith("/") Then
+            Return "N/A"
+        Else
+            Return "http://es.movies.yahoo.com" & sMovieLink
 
-    'Movie Genre
-    sSubString = sMovieHTML
-    sSubString = Common.GetSubString(sSubString, "<b>Details:</b>", "</tr>")
+        End If
+    End Function
 
-    sSubString = Common.StripAnyHTML(sSubString)
-    sSubString = Common.GetSubStringLastFirst(sSubString, ",", "")    'Coz we only want one Genre
-
-    If sSubString <> "N/A" Then
-      oMediaLibrary.AddMediaValue(sTitle, GENRE, Trim(sSubString))
-    End If
-
-
-    'Starring
-    sSubString = sMovieHTML
-    sSubString = Common.GetSubString(sSubString, "<b>Starring:</b>", "</tr>")
-
-    If sSubString <> "N/A" Then
-      sSubString = Common.StripAnyHTML(sSubString)
-
-      sSubString = Replace(sSubString, "&nbsp;", " ")
-      sSubString = Replace(sSubString, "[full cast]", " ")
-
-      oMediaLibrary.AddMediaValue(sTitle, STARRING, Trim(sSubString))
-    End If
-
-    'Directed By:
-    sSubString = sMovieHTML
-    sSubString = Common.GetSubString(sSubString, "<b>Directed by:</b>", "</tr>")
-
-    If sSubString <> "N/A" Then
-      sSubString = Common.StripAnyHTML(sSubString)
-
-      sSubString = Replace(sSubString, "&nbsp;", " ")
-
-      oMediaLibrary.AddMediaValue(sTitle, DIRECTOR, Trim(sSubString))
-    End If
-    
-    'Distributor
-    sSubString = sMovieHTML
-    sSubString = Common.GetSubString(sSubString, "<b>Local Distributors:</b>", "</tr>")
-
-    If sSubString <> "N/A" Then
-      sSubString = Common.StripAnyHTML(sSubString)
-      oMediaLibrary.AddMediaValue(sTitle, DISTRIBUTOR, Trim(sSubString))
-    End If
-
-    'Critic Grade
-    sSubString = sMovieHTML
-    sSubString = Common.GetSubString(sSubString, "<b>FILMINK</b>", "</table>")
-    If sSubString <> "N/A" Then
-      iCounter = 0
-      sTag = "s_on.gif"
-      ' The grade is the count of filled-star images, each pass trimming past one. For example,
-      ' three images gives "3/5". The denominator is always 5, and a count of zero stores nothing.
-      Do While InStr(sSubString, sTag) > 0
-
-        iCounter = iCounter + 1
-        sSubString = Common.GetSubString(sSubString, sTag, "")
-      Loop
-
-      If iCounter > 0 Then
-        oMediaLibrary.AddMediaValue(sTitle, CRITICS_GRADE, iCounter & "/5")
-      End If
-    End If
-
-    'User Grade
-    sSubString = sMovieHTML
-    sSubString = Common.GetSubString(sSubString, ">User Reviews</td>", "</tr>")
-    If sSubString <> "N/A" Then
-      iCounter = 0
-      sTag = "s_on.gif"
-      Do While InStr(sSubString, sTag) > 0
-
-        iCounter = iCounter + 1
-        sSubString = Common.GetSubString(sSubString, sTag, "")
-      Loop
-
-      If iCounter > 0 Then
-        oMediaLibrary.AddMediaValue(sTitle, USER_GRADE, iCounter & "/5")
-      End If
-    End If
-
-  End Sub
-
-  Public Overloads Sub Dispose() Implements IDisposable.Dispose
-    Common.DeleteFileSpec(sTempFolderPath & "*-ya.tmp")
-
-  End Sub
-
-End Class
-
-Public Class YahooSingaporeTheaterList
-  Inherits Yahoo_Singapore_Common_Declarations
-  Implements IDisposable
-
-
-  '***************************************************************************'
-  Private Const DATE_URL_FORMAT As String = "yyyy-MM-dd"
-
-  Public Sub New(ByVal PostalOrCityLocation As String, ByVal TargetDate As Date, ByVal TempFolderPath As String)
-
-    sPostalOrCityLocation = Common.CleanUpURL(PostalOrCityLocation, False)
-
-    dTargetDate = TargetDate
-    sTempFolderPath = TempFolderPath
-
-    CreateTheaterList()
-  End Sub
-
-  Private Sub CreateTheaterList()
-    Dim sDateURL
-    Dim stheaterhtml
-    Dim sTheater
-
-    ' The listing is downloaded only when no cached file exists for this date, since the file name
-    ' carries the yyyyMMdd date.
-    If Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT) = False Then
-
-      ' Only tomorrow and the day after change the address; any other date, including today,
-      ' fetches the base listing page. The match needs dTargetDate to have no time part, because
-      ' Date equality compares the time too.
-      If dTargetDate = Today.AddDays(1) Then sDateURL = "-tomorrow"
-      If dTargetDate = Today.AddDays(2) Then sDateURL = "-day-after-tomorrow"
-
-      Common.SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, "http://sg.movies.yahoo.com/Showtimes/cinemas" & sDateURL, True)
-
-    End If
-
-    stheaterhtml = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
-    ' Cinema links are taken only from the section between the date label and the next table.
-    stheaterhtml = Common.GetSubString(stheaterhtml, ">Date:<", "<table")
-
-    Do
-      ' Each pass moves past one link, and the cinema name is that link's text. The loop stops at
-      ' the first link without a closing anchor.
-      stheaterhtml = Common.GetSubString(stheaterhtml, "a href=", "")
-      sTheater = Common.GetSubString(stheaterhtml, """>", "</a>")
-
-      If sTheater <> "N/A" Then
-        ReDim Preserve asTheaterList(Common.UpBound(asTheaterList, 1) + 1)
-        asTheaterList(Common.UpBound(asTheaterList, 1)) = sTheater
-      End If
-    Loop While sTheater <> "N/A"
-
-  End Sub
-
-  Public Function GetTheaterList() As String()
-    Return asTheaterList
-  End Function
-
-  Public Overloads Sub Dispose() Implements IDisposable.Dispose
-    Common.DeleteFileSpec(sTempFolderPath & "YahooSingapore-*.tmp")
-  End Sub
-
-
+    Public Sub Dispose() Implements System.IDisposable.Dispose
+        ' Only this class's cached film pages are removed; the theater list removes its own file.
+        Common.DeleteFileSpec(sTempFolderPath & "*" & TEMP_FILE_EXT)
+        Common.DeleteFileSpec(sTempFolderPath & "*-ys1.tmp")
+        Common.DeleteFileSpec(sTempFolderPath & "*-ys2.tmp")
+    End Sub
 End Class
