@@ -197,21 +197,21 @@ Public Class IMDB
         ' A page without the search heading yields "N/A" and no link is extracted.
         If InStr(fileinfo, SearchResultsText) > 0 Then
             'First find the area that holds the links to the movies (popular titles)
-            Dim originaltitle As Object
-            Dim tmpstr As Object
+            Dim originaltitle As String
+            Dim tmpstr As String
             ' Headings are tried in the order popular, exact, then partial. Only the first one
             ' found narrows fileinfo.
             tmpstr = "<b>Popular Titles</b>"
             If InStr(fileinfo, tmpstr) > 0 Then
-                fileinfo = GetSubString(fileinfo, CStr(tmpstr), "")
+                fileinfo = GetSubString(fileinfo, tmpstr, "")
             Else
                 tmpstr = "<b>Titles (Exact Matches)</b>"
                 If InStr(fileinfo, tmpstr) > 0 Then
-                    fileinfo = GetSubString(fileinfo, CStr(tmpstr), "")
+                    fileinfo = GetSubString(fileinfo, tmpstr, "")
                 Else
                     tmpstr = "<b>Titles (Partial Matches)</b>"
                     If InStr(fileinfo, tmpstr) > 0 Then
-                        fileinfo = GetSubString(fileinfo, CStr(tmpstr), "")
+                        fileinfo = GetSubString(fileinfo, tmpstr, "")
                     End If
                 End If
             End If
@@ -228,17 +228,17 @@ Public Class IMDB
                 datalink = GetSubString(fileinfo, "", """>" & fixedtitle)
             End If
             ' Only the colon substitution is undone; later changes to fixedtitle persist.
-            fixedtitle = CStr(originaltitle)
+            fixedtitle = originaltitle
 
             'Not Found, Try Last Pass
             If datalink = "N/A" Then
                 'If movie title ends with " 2", change to "II" and search again
                 'e.g. Evolution 2
                 'Special case is for movie title ending with 2
-                Dim tmp1 As String
-                tmp1 = " 2"
-                If Right(fixedtitle, 2) = tmp1 Then
-                    fixedtitle = GetSubStringFirstLast(fixedtitle, "", CStr(tmp1)) & " II"
+                Dim sequelsuffix As String
+                sequelsuffix = " 2"
+                If Right(fixedtitle, 2) = sequelsuffix Then
+                    fixedtitle = GetSubStringFirstLast(fixedtitle, "", sequelsuffix) & " II"
                     datalink = GetSubString(fileinfo, "", """>" & fixedtitle)
                 End If
             End If
@@ -313,14 +313,14 @@ Public Class IMDB
             If datalink = "N/A" Then
                 tmpstr = "the "
                 If InStr(fixedtitle, tmpstr) <> 1 Then
-                    fixedtitle = CStr(tmpstr) & fixedtitle
+                    fixedtitle = tmpstr & fixedtitle
                     datalink = GetSubString(fileinfo, "", """>" & fixedtitle)
                 End If
             End If
 
             If datalink <> "N/A" Then
                 tmpstr = "<a href="""
-                datalink = Mid(fileinfo, InStrRev(datalink, CStr(tmpstr), -1, CompareMethod.Binary) + Len(tmpstr), Len(datalink)) & """"
+                datalink = Mid(fileinfo, InStrRev(datalink, tmpstr, -1, CompareMethod.Binary) + Len(tmpstr), Len(datalink)) & """"
                 datalink = GetSubString(datalink, "", """")
                 datalink = "http://www.imdb.com" & datalink
             Else
@@ -344,7 +344,7 @@ Public Class IMDB
         '------------------------------------------------------------------
 
         Dim IMDBInfo
-        Dim TempString
+        Dim TempString As String
 
         'Read the file that has the links to the movies in it.
         IMDBInfo = ReadTextFile(filepath)
@@ -370,7 +370,7 @@ Public Class IMDB
                     'The folder path might be changed as IMDB is re-organising its web server
                     'http://pic.imdb.com/pics/heat_75x_1.jpg
                     TempString = "" & IMDBInfo 'Convert to string type
-                    If TempString.ToString.IndexOf("intl/en/title_noposter.gif") < 0 Then
+                    If TempString.IndexOf("intl/en/title_noposter.gif") < 0 Then
                         TempString = GetSubString(TempString, "src=""http://ia.media-imdb.com/", """")
                         If TempString <> "N/A" Then
                             ' Everything after "@@" is dropped and ".jpg" added back. For example,
@@ -378,7 +378,7 @@ Public Class IMDB
                             ' without "@@" is kept as it is.
                             If InStr(TempString, "@@") > 0 Then TempString = GetSubString(TempString, "", "@@") & "@@.jpg"
                             TempString = "http://ia.media-imdb.com/" & TempString 'Add "_SX104_SY75_SS25" to resize
-                            oMediaLibrary.AddMediaValue(movietitle, sPosterImageTag, CStr(TempString))
+                            oMediaLibrary.AddMediaValue(movietitle, sPosterImageTag, TempString)
                         End If
                     End If
                 End If
@@ -394,12 +394,12 @@ Public Class IMDB
                 If TempString <> "N/A" Then
                     '<a href="/Name?0662004/">John Sturges</a> <br/>
                     'Replace a comma wit a comma and a space.
-                    TempString = StripAnyHTML(CStr(TempString))
-                    TempString = CleanUpHtmlText(CStr(TempString))
+                    TempString = StripAnyHTML(TempString)
+                    TempString = CleanUpHtmlText(TempString)
                     ' The second Replace undoes the double space created where a comma already had
                     ' one, e.g. "A,B, C" goes to "A, B,  C" and then "A, B, C".
                     TempString = Replace(Replace(TempString, ",", ", "), ",  ", ", ")
-                    oMediaLibrary.AddMediaValue(movietitle, DIRECTOR, Trim(CStr(TempString)))
+                    oMediaLibrary.AddMediaValue(movietitle, DIRECTOR, Trim(TempString))
                 Else
                     'Find the information we need and ignore everything else (name only, not biography)
                     TempString = IMDBInfo
@@ -408,12 +408,12 @@ Public Class IMDB
                     If TempString <> "N/A" Then
                         '<a href="/Name?0662004/">John Sturges</a> <br/>
                         TempString = Replace(TempString, "<br/>", ",")
-                        TempString = StripAnyHTML(CStr(TempString))
-                        TempString = CleanUpHtmlText(CStr(TempString))
-                        If TempString.ToString.EndsWith(",") Then
-                            TempString = TempString.ToString.Substring(0, TempString.ToString.Length - 1)
+                        TempString = StripAnyHTML(TempString)
+                        TempString = CleanUpHtmlText(TempString)
+                        If TempString.EndsWith(",") Then
+                            TempString = TempString.Substring(0, TempString.Length - 1)
                         End If
-                        oMediaLibrary.AddMediaValue(movietitle, DIRECTOR, Trim(CStr(TempString)))
+                        oMediaLibrary.AddMediaValue(movietitle, DIRECTOR, Trim(TempString))
                     End If
                 End If
             End If
@@ -425,16 +425,16 @@ Public Class IMDB
                 TempString = IMDBInfo
                 TempString = GetSubString(TempString, "Genre:</h5>", "</div>")
                 If TempString <> "N/A" Then
-                    TempString = StripAnyHTML(CStr(TempString))
+                    TempString = StripAnyHTML(TempString)
                     'e.g. change from "Drama / Mystery / War) (more) " to "Drama, Mystery, War) (more) "
                     'e.g. Crime, Mystery / Thriller
-                    TempString = Trim(CStr(TempString))
-                    TempString = Replace(CStr(TempString), " / ", ", ")
+                    TempString = Trim(TempString)
+                    TempString = Replace(TempString, " / ", ", ")
                     ' A trailing " more" link label is removed from the genre list.
-                    If Right(CStr(TempString), Len(" more")) = " more" Then
-                        TempString = GetSubStringFirstLast(CStr(TempString), "", " more")
+                    If Right(TempString, Len(" more")) = " more" Then
+                        TempString = GetSubStringFirstLast(TempString, "", " more")
                     End If
-                    oMediaLibrary.AddMediaValue(movietitle, GENRE, CStr(TempString))
+                    oMediaLibrary.AddMediaValue(movietitle, GENRE, TempString)
                 End If
             End If
 
@@ -445,13 +445,13 @@ Public Class IMDB
                 TempString = IMDBInfo
                 TempString = GetSubString(TempString, "Plot:</h5>", "<a ")
                 If TempString <> "N/A" Then
-                    TempString = StripAnyHTML(CStr(TempString))
-                    TempString = Trim(CStr(TempString))
+                    TempString = StripAnyHTML(TempString)
+                    TempString = Trim(TempString)
                     ' A trailing " |" separator is removed from the plot text.
-                    If Right(CStr(TempString), Len(" |")) = " |" Then
-                        TempString = GetSubStringFirstLast(CStr(TempString), "", " |")
+                    If Right(TempString, Len(" |")) = " |" Then
+                        TempString = GetSubStringFirstLast(TempString, "", " |")
                     End If
-                    oMediaLibrary.AddMediaValue(movietitle, PLOT_OUTLINE, CStr(TempString))
+                    oMediaLibrary.AddMediaValue(movietitle, PLOT_OUTLINE, TempString)
                 End If
             End If
 
@@ -469,7 +469,7 @@ Public Class IMDB
                     If TempString <> "N/A" Then
                         ' e.g. "7.8" is stored as "7.8/10".
                         TempString = TempString & "/10"
-                        oMediaLibrary.AddMediaValue(movietitle, USER_REVIEW, CStr(TempString))
+                        oMediaLibrary.AddMediaValue(movietitle, USER_REVIEW, TempString)
                     End If
                 End If
             End If
@@ -490,24 +490,24 @@ Public Class IMDB
                     ' names separated by commas.
                     ' A separator with no row end after it ends the loop. GetSubString finds the
                     ' row end ignoring letter case, so Replace ignores it too.
-                    While InStr(TempString, CStr(castseparator)) > 0
-                        If GetSubString(TempString, CStr(castseparator), "</tr>") = "N/A" Then Exit While
-                        TempString = Replace(TempString, CStr(castseparator & GetSubString(TempString, CStr(castseparator), "</tr>") & "</tr>"), ", ", 1, -1, CompareMethod.Text)
+                    While InStr(TempString, castseparator) > 0
+                        If GetSubString(TempString, castseparator, "</tr>") = "N/A" Then Exit While
+                        TempString = Replace(TempString, castseparator & GetSubString(TempString, castseparator, "</tr>") & "</tr>", ", ", 1, -1, CompareMethod.Text)
                     End While
 
                     'If it's in static IMDB format, all the cast is on the single page.
                     If TempString <> "N/A" Then
                         'Strip and clean up the string
-                        TempString = StripAnyHTML(CStr(TempString))
-                        TempString = CleanUpHtmlText(CStr(TempString))
-                        TempString = Trim(CStr(TempString))
+                        TempString = StripAnyHTML(TempString)
+                        TempString = CleanUpHtmlText(TempString)
+                        TempString = Trim(TempString)
                         ' Everything from ", more" onward is dropped.
-                        If InStr(CStr(TempString), ", more") > 0 Then
-                            TempString = GetSubString(CStr(TempString), "", ", more")
+                        If InStr(TempString, ", more") > 0 Then
+                            TempString = GetSubString(TempString, "", ", more")
                         End If
-                        TempString = Replace(Replace(CStr(TempString), ",", ", "), ",  ", ", ")
+                        TempString = Replace(Replace(TempString, ",", ", "), ",  ", ", ")
 
-                        oMediaLibrary.AddMediaValue(movietitle, STARRING, CStr(TempString))
+                        oMediaLibrary.AddMediaValue(movietitle, STARRING, TempString)
                     End If
                 End If
             End If
@@ -522,22 +522,22 @@ Public Class IMDB
                 'Strip and clean up the string
 
                 If TempString <> "N/A" Then
-                    TempString = StripAnyHTML(CStr(TempString))
+                    TempString = StripAnyHTML(TempString)
                     ' The USA runtime is preferred, otherwise the text after the first colon. Text
                     ' from " / " on is then cut, e.g. "Germany:120 min / USA:118 min" gives "118
                     ' min".
-                    If InStr(CStr(TempString), "USA:") > 0 Then
-                        TempString = GetSubString(CStr(TempString), "USA:", "")
-                    ElseIf InStr(CStr(TempString), ":") > 0 Then
-                        TempString = GetSubString(CStr(TempString), ":", "")
+                    If InStr(TempString, "USA:") > 0 Then
+                        TempString = GetSubString(TempString, "USA:", "")
+                    ElseIf InStr(TempString, ":") > 0 Then
+                        TempString = GetSubString(TempString, ":", "")
                     End If
 
                     'This format used to have a slash after the movie's running time
-                    If InStr(CStr(TempString), " / ") > 0 Then
-                        TempString = GetSubString(CStr(TempString), "", " / ")
+                    If InStr(TempString, " / ") > 0 Then
+                        TempString = GetSubString(TempString, "", " / ")
                     End If
 
-                    oMediaLibrary.AddMediaValue(movietitle, DURATION, Trim(CStr(TempString)))
+                    oMediaLibrary.AddMediaValue(movietitle, DURATION, Trim(TempString))
                 End If
             End If
 
@@ -552,7 +552,7 @@ Public Class IMDB
                 'e.g. "GB:15</a>"
                 TempString = GetSubString(TempString, "", " ")
                 If TempString <> "N/A" Then
-                    oMediaLibrary.AddMediaValue(movietitle, RATING, Trim(CStr(TempString)))
+                    oMediaLibrary.AddMediaValue(movietitle, RATING, Trim(TempString))
                 End If
             End If
 
