@@ -63,11 +63,11 @@ Public Class TMDB
 
         ' All lookups run inside the constructor, one per unique media alias, using any stored
         ' release date to derive the year.
-        Dim mediaalias
+        Dim aliasindex
         Dim mediaaliases As Object = oMediaLibrary.GetUniqueMediaAliases(False)
-        For mediaalias = 0 To UpBound(mediaaliases, 1)
-            oLogFile.AddEntry(vbTab & """" & mediaaliases(mediaalias) & """")
-            GetMovieData(mediaaliases(mediaalias), oMediaLibrary.GetMediaValue(mediaaliases(mediaalias), RELEASE_DATE))
+        For aliasindex = 0 To UpBound(mediaaliases, 1)
+            oLogFile.AddEntry(vbTab & """" & mediaaliases(aliasindex) & """")
+            GetMovieData(mediaaliases(aliasindex), oMediaLibrary.GetMediaValue(mediaaliases(aliasindex), RELEASE_DATE))
         Next
 
         oLogFile.AddEntry(SOURCE_LABEL + " Completed.")
