@@ -82,7 +82,7 @@ Public Class TMDB
     Private Sub GetMovieData(ByVal st_title As String, ByVal st_release As String)
 
         ' Clean the "Movie Title"
-        Dim movie_title As Object = st_title
+        Dim movie_title As String = st_title
         ' remove name attributes that [TMDB] does not like, e.g., (OV)
         If movie_title.EndsWith(" (OV)") Or movie_title.EndsWith(" (NL)") Or movie_title.EndsWith(" (BE)") Then
             ' All three suffixes are five characters long, e.g. "Heat (OV)" becomes "Heat".
@@ -124,11 +124,11 @@ Public Class TMDB
         ' Requires a space after the first character. A trailing number or numeral is dropped from
         ' the search, e.g. "Rocky II" searches "Rocky". CheckTitle still compares against the full
         ' title.
-        If movie_title.ToString.LastIndexOf(" ") > 0 Then
-            Dim nIndex As Integer = movie_title.ToString.LastIndexOf(" ")
-            Dim sLastPart As String = movie_title.ToString.Substring(nIndex + 1, movie_title.ToString.Length - (nIndex + 1))
+        If movie_title.LastIndexOf(" ") > 0 Then
+            Dim nIndex As Integer = movie_title.LastIndexOf(" ")
+            Dim sLastPart As String = movie_title.Substring(nIndex + 1, movie_title.Length - (nIndex + 1))
             If IsNumeric(sLastPart) OrElse Array.IndexOf(Numerals, sLastPart.ToLower) >= 0 Then
-                movie_title = movie_title.ToString.Substring(0, nIndex)
+                movie_title = movie_title.Substring(0, nIndex)
             End If
         End If
 
@@ -266,13 +266,13 @@ Public Class TMDB
         ' check for title that end with i, ii, iii, iv, etc.
         NewTitle = title
         Numerals = New String() {"i", "ii", "iii", "iv", "v", "vi", "vii", "viii", "ix", "x"}
-        If NewTitle.ToString.LastIndexOf(" ") > 0 Then
-            Dim nIndex As Integer = NewTitle.ToString.LastIndexOf(" ")
-            Dim sLastPart As String = NewTitle.ToString.Substring(nIndex + 1, NewTitle.ToString.Length - (nIndex + 1))
+        If NewTitle.LastIndexOf(" ") > 0 Then
+            Dim nIndex As Integer = NewTitle.LastIndexOf(" ")
+            Dim sLastPart As String = NewTitle.Substring(nIndex + 1, NewTitle.Length - (nIndex + 1))
             ' Turns an Arabic number of 10 or less on the returned title into the Roman form used
             ' by the list, e.g. "rocky 2" becomes "rocky ii".
             If IsNumeric(sLastPart) AndAlso CInt(sLastPart) <= 10 Then
-                NewTitle = NewTitle.ToString.Substring(0, nIndex) + " " + Numerals(CInt(sLastPart) - 1)
+                NewTitle = NewTitle.Substring(0, nIndex) + " " + Numerals(CInt(sLastPart) - 1)
             End If
         End If
         If st_title = NewTitle Then Return True
