@@ -32,26 +32,26 @@ Public Class ImpaPosters
 
         'start processing
         oLogFile.AddEntry(SOURCE_LABEL & " Searching for posters ...")
-        Dim s As Object
+        Dim i As Object
         Dim sPosterPath As Object
         Dim arrAliases As Object = oMediaLibrary.GetUniqueMediaAliases(False)
-        For s = 0 To UpBound(arrAliases, 1)
-            oLogFile.AddEntry(vbTab & """" & arrAliases(s) & """")
+        For i = 0 To UpBound(arrAliases, 1)
+            oLogFile.AddEntry(vbTab & """" & arrAliases(i) & """")
             'check for preferred poster first
-            If sPreferred <> "True" AndAlso Not oMediaLibrary.GetMediaValue(arrAliases(s), sPosterImageTag).Trim = "" Then Continue For
+            If sPreferred <> "True" AndAlso Not oMediaLibrary.GetMediaValue(arrAliases(i), sPosterImageTag).Trim = "" Then Continue For
             'if there use it
-            If FileExists(sPosterFolderPath & CleanUpFileName(arrAliases(s)) & ".jpg") Then
+            If FileExists(sPosterFolderPath & CleanUpFileName(arrAliases(i)) & ".jpg") Then
                 'silent
-                oMediaLibrary.AddMediaValue(arrAliases(s), sPosterImageTag, sPosterFolderPath & CleanUpFileName(arrAliases(s)) & ".jpg")
+                oMediaLibrary.AddMediaValue(arrAliases(i), sPosterImageTag, sPosterFolderPath & CleanUpFileName(arrAliases(i)) & ".jpg")
             Else
-                sPosterPath = GetPosterPath(arrAliases(s), PercentComplete(s, UpBound(arrAliases, 1), 0, 0))
+                sPosterPath = GetPosterPath(arrAliases(i), PercentComplete(i, UpBound(arrAliases, 1), 0, 0))
                 ' "N/A" is the no-match result passed up from GetNextLink. In that case the alias
                 ' keeps whatever value it had.
                 If Not sPosterPath = "N/A" Then
-                    oMediaLibrary.AddMediaValue(arrAliases(s), sPosterImageTag, sPosterPath)
+                    oMediaLibrary.AddMediaValue(arrAliases(i), sPosterImageTag, sPosterPath)
                 End If
             End If
-        Next s
+        Next i
         oLogFile.AddEntry(SOURCE_LABEL & " Completed.")
         oLogFile.AddEntry("")
 
@@ -61,123 +61,123 @@ Public Class ImpaPosters
         Dim sLinkToGetPoster As Object
         'remove some words that can be confused
         Dim oldTitle As Object = movietitle
-        Dim s1 As Object
-        Dim s2 As Object
+        Dim sSearchPageFile As Object
+        Dim sPattern As Object
         Dim sMovieToSearchFor As Object
-        s2 = ", The"
+        sPattern = ", The"
         ' Reversing both strings makes a match at position 1 mean the title ends with the suffix.
         ' For example, "Handyman, The" is rebuilt as "The Handyman".
-        If InStr(StrReverse(oldTitle), StrReverse(s2)) = 1 Then
-            oldTitle = "The " & GetSubStringFirstLast(oldTitle, "", s2)
+        If InStr(StrReverse(oldTitle), StrReverse(sPattern)) = 1 Then
+            oldTitle = "The " & GetSubStringFirstLast(oldTitle, "", sPattern)
         End If
-        s2 = ", A"
-        If InStr(StrReverse(oldTitle), StrReverse(s2)) = 1 Then
-            oldTitle = "A " & GetSubStringFirstLast(oldTitle, "", s2)
+        sPattern = ", A"
+        If InStr(StrReverse(oldTitle), StrReverse(sPattern)) = 1 Then
+            oldTitle = "A " & GetSubStringFirstLast(oldTitle, "", sPattern)
         End If
         sMovieToSearchFor = oldTitle
         ' The cache file is named from the unaltered title, so an existing file is reused instead
         ' of downloaded again. Every retry below searches this same saved page; only the text
         ' being matched changes.
-        s1 = sTempFolderPath & IMPA_TEMP_NAME & CleanUpFileName(movietitle) & IMPA_TEMP_EXT
+        sSearchPageFile = sTempFolderPath & IMPA_TEMP_NAME & CleanUpFileName(movietitle) & IMPA_TEMP_EXT
 
         'the temp file name that will be created
-        If Not FileExists(s1) Then
+        If Not FileExists(sSearchPageFile) Then
             'save it if not
-            SaveWebPageToFile(s1, "http://www.google.com/cse?cx=CSE_ID_PLACEHOLDER&cof=FORID%3A9&ie=ISO-8859-1&q=" & CleanUpURL(sMovieToSearchFor, True) & "&sa=Search#850", True)
+            SaveWebPageToFile(sSearchPageFile, "http://www.google.com/cse?cx=CSE_ID_PLACEHOLDER&cof=FORID%3A9&ie=ISO-8859-1&q=" & CleanUpURL(sMovieToSearchFor, True) & "&sa=Search#850", True)
         End If
         oldTitle = sMovieToSearchFor
         'get the page for the initial search
-        sLinkToGetPoster = GetNextLink(s1, oldTitle)
+        sLinkToGetPoster = GetNextLink(sSearchPageFile, oldTitle)
 
         ' The retries run in this order, and each runs only while nothing has matched. Each change
         ' is made to oldTitle and kept, so later steps work on the already altered title.
         If sLinkToGetPoster = "N/A" Then
-            s2 = " 3: "
-            If InStr(oldTitle, s2) > 0 Then
-                oldTitle = Replace(oldTitle, s2, ": ")
+            sPattern = " 3: "
+            If InStr(oldTitle, sPattern) > 0 Then
+                oldTitle = Replace(oldTitle, sPattern, ": ")
             End If
-            sLinkToGetPoster = GetNextLink(s1, oldTitle)
+            sLinkToGetPoster = GetNextLink(sSearchPageFile, oldTitle)
         End If
 
         If sLinkToGetPoster = "N/A" Then
-            s2 = "The "
-            If InStr(oldTitle, s2) = 1 Then
-                oldTitle = GetSubString(oldTitle, s2, "")
-                sLinkToGetPoster = GetNextLink(s1, oldTitle)
-            End If
-        End If
-
-        If sLinkToGetPoster = "N/A" Then
-            s2 = ": Volume "
-            If InStr(oldTitle, s2) > 0 Then
-                oldTitle = Replace(oldTitle, s2, " Vol ")
-                sLinkToGetPoster = GetNextLink(s1, oldTitle)
+            sPattern = "The "
+            If InStr(oldTitle, sPattern) = 1 Then
+                oldTitle = GetSubString(oldTitle, sPattern, "")
+                sLinkToGetPoster = GetNextLink(sSearchPageFile, oldTitle)
             End If
         End If
 
         If sLinkToGetPoster = "N/A" Then
-            s2 = " and "
-            If InStr(oldTitle, s2) > 0 Then
-                oldTitle = Replace(oldTitle, s2, " & ")
-                sLinkToGetPoster = GetNextLink(s1, oldTitle)
+            sPattern = ": Volume "
+            If InStr(oldTitle, sPattern) > 0 Then
+                oldTitle = Replace(oldTitle, sPattern, " Vol ")
+                sLinkToGetPoster = GetNextLink(sSearchPageFile, oldTitle)
             End If
         End If
 
         If sLinkToGetPoster = "N/A" Then
-            s2 = " - "
-            If InStr(oldTitle, s2) > 0 Then
-                oldTitle = Replace(oldTitle, s2, ": ")
-                sLinkToGetPoster = GetNextLink(s1, oldTitle)
+            sPattern = " and "
+            If InStr(oldTitle, sPattern) > 0 Then
+                oldTitle = Replace(oldTitle, sPattern, " & ")
+                sLinkToGetPoster = GetNextLink(sSearchPageFile, oldTitle)
             End If
         End If
 
         If sLinkToGetPoster = "N/A" Then
-            s2 = "-"
-            If InStr(oldTitle, s2) > 0 Then
-                oldTitle = Replace(oldTitle, s2, " ")
-                sLinkToGetPoster = GetNextLink(s1, oldTitle)
+            sPattern = " - "
+            If InStr(oldTitle, sPattern) > 0 Then
+                oldTitle = Replace(oldTitle, sPattern, ": ")
+                sLinkToGetPoster = GetNextLink(sSearchPageFile, oldTitle)
             End If
         End If
 
         If sLinkToGetPoster = "N/A" Then
-            s2 = ","
-            If InStr(oldTitle, s2) > 0 Then
-                oldTitle = Replace(oldTitle, s2, ":")
-                sLinkToGetPoster = GetNextLink(s1, oldTitle)
+            sPattern = "-"
+            If InStr(oldTitle, sPattern) > 0 Then
+                oldTitle = Replace(oldTitle, sPattern, " ")
+                sLinkToGetPoster = GetNextLink(sSearchPageFile, oldTitle)
             End If
         End If
 
         If sLinkToGetPoster = "N/A" Then
-            s2 = ": "
-            If InStr(oldTitle, s2) > 0 Then
-                oldTitle = Replace(oldTitle, s2, ":")
-                sLinkToGetPoster = GetNextLink(s1, oldTitle)
+            sPattern = ","
+            If InStr(oldTitle, sPattern) > 0 Then
+                oldTitle = Replace(oldTitle, sPattern, ":")
+                sLinkToGetPoster = GetNextLink(sSearchPageFile, oldTitle)
+            End If
+        End If
+
+        If sLinkToGetPoster = "N/A" Then
+            sPattern = ": "
+            If InStr(oldTitle, sPattern) > 0 Then
+                oldTitle = Replace(oldTitle, sPattern, ":")
+                sLinkToGetPoster = GetNextLink(sSearchPageFile, oldTitle)
             End If
         End If
 
         ' This keeps only the text before the first colon.
         If sLinkToGetPoster = "N/A" Then
-            s2 = ":"
-            If InStr(oldTitle, s2) > 0 Then
-                oldTitle = GetSubString(oldTitle, "", s2)
-                sLinkToGetPoster = GetNextLink(s1, oldTitle)
+            sPattern = ":"
+            If InStr(oldTitle, sPattern) > 0 Then
+                oldTitle = GetSubString(oldTitle, "", sPattern)
+                sLinkToGetPoster = GetNextLink(sSearchPageFile, oldTitle)
             End If
         End If
 
         ' This keeps only the text after the possessive, e.g. "Someone's Film" becomes "Film".
         If sLinkToGetPoster = "N/A" Then
-            s2 = "'s "
-            If InStr(oldTitle, s2) > 0 Then
-                oldTitle = GetSubString(oldTitle, s2, "")
-                sLinkToGetPoster = GetNextLink(s1, oldTitle)
+            sPattern = "'s "
+            If InStr(oldTitle, sPattern) > 0 Then
+                oldTitle = GetSubString(oldTitle, sPattern, "")
+                sLinkToGetPoster = GetNextLink(sSearchPageFile, oldTitle)
             End If
         End If
 
         If sLinkToGetPoster = "N/A" Then
-            s2 = "' "
-            If InStr(oldTitle, s2) > 0 Then
-                oldTitle = GetSubString(oldTitle, s2, "")
-                sLinkToGetPoster = GetNextLink(s1, oldTitle)
+            sPattern = "' "
+            If InStr(oldTitle, sPattern) > 0 Then
+                oldTitle = GetSubString(oldTitle, sPattern, "")
+                sLinkToGetPoster = GetNextLink(sSearchPageFile, oldTitle)
             End If
         End If
 
