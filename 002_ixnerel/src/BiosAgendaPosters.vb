@@ -65,7 +65,6 @@ Public Class BiosAgendaPosters
 
                 ' "N/A" is the not-found marker, and each fallback below runs only while the
                 ' poster is still "N/A".
-                vntPoster = "N/A"
                 vntPoster = GetBiosAgendaPoster(sMovieName)
 
                 'If poster not found then try to get the poster using the movie alias
