@@ -109,7 +109,7 @@ Public Class BiosAgendaPosters
         'This function downloads and saves the poster and returns the file name
         GetBiosAgendaPoster = "N/A"
 
-        Dim lngString As Long
+        Dim lngPos As Long
 
         Dim sMoviefilmURL As String
 
@@ -131,23 +131,23 @@ Public Class BiosAgendaPosters
             sTempWebString = ReadTextFile(sTempFile)
 
             ' Find image
-            lngString = InStr(LCase(sTempWebString), "http://www.biosagenda.nl/film_image.php?")
+            lngPos = InStr(LCase(sTempWebString), "http://www.biosagenda.nl/film_image.php?")
 
-            If lngString = 0 Then
+            If lngPos = 0 Then
                 oLogFile.AddEntry(SOURCE_LABEL & vbTab & vbTab & "Failed to find posterlink")
             Else
                 'cut before link to picture
-                sMoviefilmURL = Mid(sTempWebString, CInt(lngString))
+                sMoviefilmURL = Mid(sTempWebString, CInt(lngPos))
 
                 'get end link
-                lngString = InStr(sMoviefilmURL, """")
+                lngPos = InStr(sMoviefilmURL, """")
 
-                If lngString = 0 Then
+                If lngPos = 0 Then
                     oLogFile.AddEntry(SOURCE_LABEL & vbTab & vbTab & "Failed to find end of posterlink")
                 Else
                     ' Example: a quote at position 27 keeps the first 26 characters, which is the
                     ' link without the quote.
-                    sMoviefilmURL = Left(sMoviefilmURL, CInt(lngString - 1))
+                    sMoviefilmURL = Left(sMoviefilmURL, CInt(lngPos - 1))
 
                     'save poster image
                     oLogFile.AddEntry(SOURCE_LABEL & vbTab & vbTab & "Downloading poster...")
@@ -265,26 +265,26 @@ Public Class BiosAgendaPosters
                 'First get value
 
                 pstrData = Mid(pstrData, 8)
-                Dim lngString As Integer
+                Dim lngPos As Integer
                 Dim sValue As String
 
-                lngString = InStr(pstrData, """")
-                If lngString <> 0 Then
-                    sValue = Left(pstrData, lngString - 1)
+                lngPos = InStr(pstrData, """")
+                If lngPos <> 0 Then
+                    sValue = Left(pstrData, lngPos - 1)
                     ' Skips the closing quote and the character that follows it.
-                    pstrData = Mid(pstrData, lngString + 2)
+                    pstrData = Mid(pstrData, lngPos + 2)
                     If Left(pstrData, 20) = "selected=""selected"">" Then pstrData = Mid(pstrData, 21)
 
-                    lngString = InStr(pstrData, "</option>")
+                    lngPos = InStr(pstrData, "</option>")
 
-                    If lngString <> 0 Then
-                        pstrString = Left(pstrData, lngString - 1)
+                    If lngPos <> 0 Then
+                        pstrString = Left(pstrData, lngPos - 1)
                         If IsNumeric(sValue) Then
                             plngValue = Val(sValue)
                         End If
 
                         ' Skips "</option>" and one more character after it.
-                        pstrData = Mid(pstrData, lngString + 10)
+                        pstrData = Mid(pstrData, lngPos + 10)
 
                         pstrString = Replace(pstrString, "&#039;", "'")
                         pstrString = Replace(pstrString, "&#233;", "é")
