@@ -65,8 +65,8 @@ Public Class SFPostersTrailers
         ' its select element.
         sList = GetSubString(sList, "filmDirect", "</select")
 
-        Dim sSubString As Object
-        Dim x As Object, strLink As Object, strFileName As Object
+        Dim sFilmId As Object
+        Dim x As Object, strLink As Object, strPosterLink As Object
         Dim sMediaNames() As String = oMediaLibrary.GetMediaNames()
 
         ' Find the movie titles
@@ -78,20 +78,20 @@ Public Class SFPostersTrailers
             If oMediaLibrary.GetMediaValue(sMediaNames(x), sTrailerMovieTag) = "" Then
                 oLogFile.AddEntry(vbTab & """" & sMediaNames(x) & """")
 
-                sSubString = FindMovie(sList, sMediaNames(x))
+                sFilmId = FindMovie(sList, sMediaNames(x))
 
                 ' Try Alias
-                If sSubString = "" Then
-                    sSubString = FindMovie(sList, oMediaLibrary.GetMediaValue(sMediaNames(x), "Alias"))
+                If sFilmId = "" Then
+                    sFilmId = FindMovie(sList, oMediaLibrary.GetMediaValue(sMediaNames(x), "Alias"))
                 End If
 
-                If sSubString <> "" Then
-                    strLink = "http://qstream-down.qbrick.com/00206/" & sSubString & ".swf"
-                    strFileName = "http://www.sf.se/sfmedia/external/mediafiles/bilder/filmer/" & sSubString & "/" & sSubString & "_105_150.jpg"
+                If sFilmId <> "" Then
+                    strLink = "http://qstream-down.qbrick.com/00206/" & sFilmId & ".swf"
+                    strPosterLink = "http://www.sf.se/sfmedia/external/mediafiles/bilder/filmer/" & sFilmId & "/" & sFilmId & "_105_150.jpg"
 
                     ' Fill in Poster
                     If sPosterImageTag <> "" Then
-                        oMediaLibrary.AddMediaValue(sMediaNames(x), sPosterImageTag, strFileName)
+                        oMediaLibrary.AddMediaValue(sMediaNames(x), sPosterImageTag, strPosterLink)
                     End If
 
                     ' Handle trailer
@@ -134,28 +134,28 @@ Public Class SFPostersTrailers
     End Sub
 
     Private Function FindMovie(ByVal movielist As String, ByVal movietitle As String) As String
-        Dim tempstr As String
+        Dim sOptionTitle As String
 
         sMovieTitle = movietitle
 
         Dim strStart As String = "<option"
-        Dim sSubString As Object = GetSubString(movielist, strStart, "</option")
+        Dim sOption As Object = GetSubString(movielist, strStart, "</option")
 
         ' Scans the listing one option element at a time and stops when the option search returns
         ' "N/A". With no match the function returns Nothing, which the caller's "" comparison also
         ' treats as not found.
-        Do Until sSubString = "N/A"
+        Do Until sOption = "N/A"
 
             ' Get the Link
-            Dim strLink As String = GetSubString(sSubString, "value=""", """")
+            Dim strLink As String = GetSubString(sOption, "value=""", """")
             ' Only options with a non-empty value are compared, since the value is the id used to
             ' build both addresses.
             If strLink <> "" Then
 
-                tempstr = GetSubString(sSubString, """>", "")
+                sOptionTitle = GetSubString(sOption, """>", "")
                 ' A case-insensitive exact match is tried first, before any " -", "- " or " ("
                 ' suffix is cut away.
-                If tempstr.ToLower = movietitle.ToLower Then
+                If sOptionTitle.ToLower = movietitle.ToLower Then
 
                     ' *******************
                     ' Return link
@@ -165,39 +165,39 @@ Public Class SFPostersTrailers
                 ' Each later comparison works on text already cut by the earlier steps. movietitle
                 ' keeps its cut form for all following options, so "Alien - Extended" is compared
                 ' as "Alien" from here on.
-                If tempstr.IndexOf(" -") > 0 Then
-                    tempstr = GetSubString(tempstr, "", " -")
+                If sOptionTitle.IndexOf(" -") > 0 Then
+                    sOptionTitle = GetSubString(sOptionTitle, "", " -")
                 End If
                 If movietitle.IndexOf(" -") > 0 Then
                     movietitle = GetSubString(movietitle, "", " -")
                 End If
-                If tempstr.ToLower = movietitle.ToLower Then
+                If sOptionTitle.ToLower = movietitle.ToLower Then
 
                     ' *******************
                     ' Return link
                     Return strLink
                 End If
 
-                If tempstr.IndexOf("- ") > 0 Then
-                    tempstr = GetSubString(tempstr, "", "- ")
+                If sOptionTitle.IndexOf("- ") > 0 Then
+                    sOptionTitle = GetSubString(sOptionTitle, "", "- ")
                 End If
                 If movietitle.IndexOf("- ") > 0 Then
                     movietitle = GetSubString(movietitle, "", "- ")
                 End If
-                If tempstr.ToLower = movietitle.ToLower Then
+                If sOptionTitle.ToLower = movietitle.ToLower Then
 
                     ' *******************
                     ' Return link
                     Return strLink
                 End If
 
-                If tempstr.IndexOf(" (") > 0 Then
-                    tempstr = GetSubString(tempstr, "", " (")
+                If sOptionTitle.IndexOf(" (") > 0 Then
+                    sOptionTitle = GetSubString(sOptionTitle, "", " (")
                 End If
                 If movietitle.IndexOf(" (") > 0 Then
                     movietitle = GetSubString(movietitle, "", " (")
                 End If
-                If tempstr.ToLower = movietitle.ToLower Then
+                If sOptionTitle.ToLower = movietitle.ToLower Then
 
                     ' *******************
                     ' Return link
@@ -208,7 +208,7 @@ Public Class SFPostersTrailers
             ' Drops everything up to the current closing tag, so the next search finds the
             ' following option instead of the same one again.
             movielist = GetSubString(movielist, "</option", "")
-            sSubString = GetSubString(movielist, strStart, "</option")
+            sOption = GetSubString(movielist, strStart, "</option")
         Loop
 
     End Function
