@@ -232,7 +232,7 @@ Implements IDisposable
 
         Dim sNames() As String = Nothing
         Dim sName As Object
-        Dim iCount As Object
+        Dim iLastIndex As Object
 
         Dim sUniqueNames() As String = Nothing
 
@@ -251,11 +251,11 @@ Implements IDisposable
             End If
         Next
 
-        iCount = UpBound(sNames, 1)
+        iLastIndex = UpBound(sNames, 1)
         ' Only arrays with two or more entries need de-duplication. An empty or single-entry
         ' result is returned as it is.
-        If iCount >= 1 Then
-            For i = 0 To iCount
+        If iLastIndex >= 1 Then
+            For i = 0 To iLastIndex
                 ' Only Add new values
                 If ArraySearch(sUniqueNames, sNames(i)) < 0 Then
                     ReDim Preserve sUniqueNames(UpBound(sUniqueNames, 1) + 1)
@@ -556,7 +556,7 @@ Implements IDisposable
         Dim sFilePath As Object
         Dim sName As Object
         Dim i As Object
-        Dim f As Boolean
+        Dim fDownloadRow As Boolean
         Dim sHttpHeader As Object
         Dim sPath As Object
 
@@ -566,16 +566,16 @@ Implements IDisposable
             For i = 0 To dtMediaTable.Rows.Count - 1
                 ' These are reset for each row so that a prefix found on one row does not force or
                 ' name the next one.
-                f = fDownload
+                fDownloadRow = fDownload
                 sExtension = ""
                 If Not dvDataView(i)(sTagName) Is DBNull.Value Then
                     sPath = dvDataView(i)(sTagName)
                     If sPath.ToString().IndexOf("|") = 4 Then
                         sExtension = sPath.ToString().Substring(0, 4)
                         sPath = sPath.ToString().Substring(5)
-                        f = True
+                        fDownloadRow = True
                     End If
-                    If f Then
+                    If fDownloadRow Then
                         sHttpHeader = "http://"
                         If InStr(sPath, sHttpHeader) = 1 Then
                             sName = dvDataView(i)("Name")
@@ -648,13 +648,13 @@ Implements IDisposable
 
     Public Sub DeleteOldMediaFiles(ByRef oLogFile As LogFile, ByVal sTagName As String, ByVal sMediaFolderPath As String)
         Dim dvDataView As DataView
-        Dim sFolderPath As Object
+        Dim sFilePath As Object
         Dim sFolderFiles As Object
         Dim sMediaNames As Object
-        Dim f
+        Dim i
         Dim sHttpHeader
         Dim sMediaPath As Object
-        Dim n As Boolean
+        Dim fReferenced As Boolean
         ' An empty folder path returns before anything is logged.
         If sMediaFolderPath = "" Then Exit Sub
         oLogFile.AddEntry(SOURCE_LABEL & " Searching for non-referenced media in """ & sMediaFolderPath & """")
@@ -662,15 +662,15 @@ Implements IDisposable
         ' An empty catalogue aborts the run, so a blank library never clears the folder.
         If UpBound(sMediaNames, 1) >= 0 Then
             sFolderFiles = Directory.GetFiles(sMediaFolderPath)
-            For Each sFolderPath In sFolderFiles
-                n = False
+            For Each sFilePath In sFolderFiles
+                fReferenced = False
                 ' When the tag column does not exist, no file counts as referenced, and every file
                 ' in the folder is deleted.
                 If dtMediaTable.Columns.Contains(sTagName) Then
                     dvDataView = New DataView(dtMediaTable)
-                    For f = 0 To dtMediaTable.Rows.Count - 1
-                        If Not dvDataView(f)(sTagName) Is DBNull.Value Then
-                            sMediaPath = dvDataView(f)(sTagName)
+                    For i = 0 To dtMediaTable.Rows.Count - 1
+                        If Not dvDataView(i)(sTagName) Is DBNull.Value Then
+                            sMediaPath = dvDataView(i)(sTagName)
                             sHttpHeader = "http://"
                             ' URLs are skipped because only local paths can refer to a file in the
                             ' folder.
@@ -679,21 +679,21 @@ Implements IDisposable
                                 ' full path from GetFiles compare equal.
                                 ' A value that is no local path (e.g. an https link) refers to no file.
                                 Try
-                                    If Path.GetFullPath(sMediaPath) = Path.GetFullPath(sFolderPath) Then
-                                        n = True
+                                    If Path.GetFullPath(sMediaPath) = Path.GetFullPath(sFilePath) Then
+                                        fReferenced = True
                                         Exit For
                                     End If
                                 Catch ex As Exception
                                 End Try
                             End If
                         End If
-                    Next f
+                    Next i
                 End If
-                If Not n Then
-                    oLogFile.AddEntry(vbTab & "Deleting: " & GetSubStringLastFirst(sFolderPath, "\", ""))
-                    DeleteFileSpec(sFolderPath)
+                If Not fReferenced Then
+                    oLogFile.AddEntry(vbTab & "Deleting: " & GetSubStringLastFirst(sFilePath, "\", ""))
+                    DeleteFileSpec(sFilePath)
                 End If
-            Next sFolderPath
+            Next sFilePath
         Else
             oLogFile.AddEntry(vbTab & "Media library empty! Search aborted.")
         End If
