@@ -260,7 +260,7 @@ Module ixnerel
     Public Function ReadConfigFile(sConfigFileName As String) As Boolean
 
         Dim oXmlDataFile As XmlDataFile
-        Dim sData, sXmlPosterQuality As String
+        Dim sData As String
         Dim nData As Byte
         Dim bData As Boolean
 
@@ -285,8 +285,7 @@ Module ixnerel
             sPosterQuality = oXmlDataFile.GetElementValue("/ConfigurationSettings/PosterQuality")
             ' ProperCase alone is enough for poster values, e.g. "high" becomes "High". Trim runs
             ' after the case change.
-            sXmlPosterQuality = StrConv(sPosterQuality, VbStrConv.ProperCase, 0)
-            sPosterQuality = sXmlPosterQuality.Trim()    'Remove leading and trailing spaces just in case
+            sPosterQuality = StrConv(sPosterQuality, VbStrConv.ProperCase, 0).Trim()    'Remove leading and trailing spaces just in case
 
             'Make sure Trailer Quality is match with the one in the array
             sTrailerFolder = oXmlDataFile.GetElementValue("/ConfigurationSettings/TrailerFolder")
