@@ -881,7 +881,7 @@ Module ixnerel
     ''' </summary>
     Public Sub GetGeneralMovieData(ByRef oLogFile As LogFile, ByRef oMovieLibrary As MediaLibrary)
 
-        Dim bResults As Boolean
+        Dim bDownloadTrailers As Boolean
 
         'Get synopsis from IMDB
         '----------------------------------------------------------------------------
@@ -973,15 +973,15 @@ Module ixnerel
         '----------------------------------------------------------------------------
         If sTrailerQuality <> QUALITY_NONE Then
             oLogFile.AddEntry("Check and download (if needed) trailers...")
-            bResults = True
+            bDownloadTrailers = True
 
             ' False tells the library the trailers are streamed and not downloaded.
             Select Case sTrailerQuality
                 Case QUALITY_HIGH_STREAM, QUALITY_LOW_STREAM, QUALITY_MEDIUM_STREAM
-                    bResults = False    'This is for Streaming
+                    bDownloadTrailers = False    'This is for Streaming
             End Select
 
-            oMovieLibrary.CheckAndDownloadTrailers(TRAILER_MOVIE_TAG, sTrailerFolder, bResults)
+            oMovieLibrary.CheckAndDownloadTrailers(TRAILER_MOVIE_TAG, sTrailerFolder, bDownloadTrailers)
 
             oLogFile.AddEntry("Completed")
             oLogFile.AddEntry("")
