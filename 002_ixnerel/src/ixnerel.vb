@@ -260,7 +260,7 @@ Module ixnerel
     Public Function ReadConfigFile(sConfigFileName As String) As Boolean
 
         Dim oXmlDataFile As XmlDataFile
-        Dim sData, sXmlPosterQuality As String
+        Dim sData As String
         Dim nData As Byte
         Dim bData As Boolean
 
@@ -285,8 +285,7 @@ Module ixnerel
             sPosterQuality = oXmlDataFile.GetElementValue("/ConfigurationSettings/PosterQuality")
             ' ProperCase alone is enough for poster values, e.g. "high" becomes "High". Trim runs
             ' after the case change.
-            sXmlPosterQuality = StrConv(sPosterQuality, VbStrConv.ProperCase, 0)
-            sPosterQuality = sXmlPosterQuality.Trim()    'Remove leading and trailing spaces just in case
+            sPosterQuality = StrConv(sPosterQuality, VbStrConv.ProperCase, 0).Trim()    'Remove leading and trailing spaces just in case
 
             'Make sure Trailer Quality is match with the one in the array
             sTrailerFolder = oXmlDataFile.GetElementValue("/ConfigurationSettings/TrailerFolder")
@@ -882,7 +881,7 @@ Module ixnerel
     ''' </summary>
     Public Sub GetGeneralMovieData(ByRef oLogFile As LogFile, ByRef oMovieLibrary As MediaLibrary)
 
-        Dim bResults As Boolean
+        Dim bDownloadTrailers As Boolean
 
         'Get synopsis from IMDB
         '----------------------------------------------------------------------------
@@ -974,15 +973,15 @@ Module ixnerel
         '----------------------------------------------------------------------------
         If sTrailerQuality <> QUALITY_NONE Then
             oLogFile.AddEntry("Check and download (if needed) trailers...")
-            bResults = True
+            bDownloadTrailers = True
 
             ' False tells the library the trailers are streamed and not downloaded.
             Select Case sTrailerQuality
                 Case QUALITY_HIGH_STREAM, QUALITY_LOW_STREAM, QUALITY_MEDIUM_STREAM
-                    bResults = False    'This is for Streaming
+                    bDownloadTrailers = False    'This is for Streaming
             End Select
 
-            oMovieLibrary.CheckAndDownloadTrailers(TRAILER_MOVIE_TAG, sTrailerFolder, bResults)
+            oMovieLibrary.CheckAndDownloadTrailers(TRAILER_MOVIE_TAG, sTrailerFolder, bDownloadTrailers)
 
             oLogFile.AddEntry("Completed")
             oLogFile.AddEntry("")
