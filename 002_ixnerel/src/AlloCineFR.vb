@@ -194,15 +194,15 @@ Public Class AlloCineFR : Inherits AlloCine_FR_Common_Declarations : Implements 
 				If Not Me.oMediaLibrary.MediaExists(Me.sTitle) Then
 					Me.oMediaLibrary.AddMedia(Me.sTitle)
 					
-					Dim sActorHTML As String
+					Dim sMoviePagePath As String
 					sTheaterMovieUrl = ("http://www.allocine.fr/film/fichefilm_gen_cfilm=" & Me.asMovieUrl(j) & ".html")
 					' The film page is cached under the cleaned title, so a file left from an
 					' earlier run is read instead of downloaded.
-					sActorHTML = Me.sTempFolderPath & Common.CleanUpFileName(Me.sTitle) & TEMP_FILE_EXT
-					If Not Common.FileExists(sActorHTML) Then
-						Common.SaveWebPageToFile(sActorHTML, sTheaterMovieUrl, False)
+					sMoviePagePath = Me.sTempFolderPath & Common.CleanUpFileName(Me.sTitle) & TEMP_FILE_EXT
+					If Not Common.FileExists(sMoviePagePath) Then
+						Common.SaveWebPageToFile(sMoviePagePath, sTheaterMovieUrl, False)
 					End If
-					Me.GetMoreMovieData(sActorHTML, Me.asMovieUrl(j))
+					Me.GetMoreMovieData(sMoviePagePath, Me.asMovieUrl(j))
 				End If
 			Next
 		Next
@@ -380,8 +380,8 @@ Public Class AlloCineFR : Inherits AlloCine_FR_Common_Declarations : Implements 
 			Me.oMediaLibrary.AddMediaValue(Me.sTitle, CRITICS_GRADE, Trim(CStr(sValue)) & "/4")
 		End If
 		
-		' Sets trailer tag value based on whether a movie is present or not.
-		Dim sTrailerExist As Object = "N/A"
+		' Holds the image path from block 0, the fallback when no block has a French trailer.
+		Dim sFirstBlockJPG As Object = "N/A"
 		
 		' from options list try to get framed title bloc of french trailer preference.
 		sValue = sMovieHTML
@@ -395,7 +395,7 @@ Public Class AlloCineFR : Inherits AlloCine_FR_Common_Declarations : Implements 
 			sJPG = Common.GetSubString(CStr(sValue), "img5.allocine.fr/acmedia/medias/nmedia/", ".jpg")
 		Else
 			' Get Second bloc if no trailers in French on first
-			sTrailerExist = Common.GetSubString(CStr(sValue), "img5.allocine.fr/acmedia/medias/nmedia/", ".jpg")
+			sFirstBlockJPG = Common.GetSubString(CStr(sValue), "img5.allocine.fr/acmedia/medias/nmedia/", ".jpg")
 			sValue = sMovieHTML
 			sValue = Common.GetSubString(CStr(sValue), "<!-- debut bloc 1 -->", "<!-- fin bloc 1 -->")
 			sJPG = Common.GetSubString(CStr(sValue), "img5.allocine.fr/acmedia/medias/nmedia/", "</a>")
@@ -408,7 +408,7 @@ Public Class AlloCineFR : Inherits AlloCine_FR_Common_Declarations : Implements 
 				If sJPG.ToString().IndexOf("Français") > 0 Then
 					sJPG = Common.GetSubString(CStr(sValue), "img5.allocine.fr/acmedia/medias/nmedia/", ".jpg")
 				Else
-					sJPG = sTrailerExist
+					sJPG = sFirstBlockJPG
 				End If
 			End If
 		End If
