@@ -225,24 +225,24 @@ Public Class AlloCineFR : Inherits AlloCine_FR_Common_Declarations : Implements 
 		moviehtml = Common.GetSubString(moviehtml, _
 			"<tr><td width=""220"" valign=""top"">", "</td></tr></table><script")
 		'Get all movie titles,url
-		Dim sList As Object
+		Dim sList As String
 		Do
 			sList = Common.GetSubString(moviehtml, "<li>", "</a></li>")
 			If sList <> "N/A" Then
 				' title
-				Dim sTitle As Object = sList
-				sTitle = Common.StripAnyHTML(CStr(sTitle)).Trim()
-				sTitle = Common.CleanUpHtmlText(CStr(sTitle))
+				Dim sTitle As String = sList
+				sTitle = Common.StripAnyHTML(sTitle).Trim()
+				sTitle = Common.CleanUpHtmlText(sTitle)
 				' asMovieList and asMovieUrl grow together, so index j in one always matches index
 				' j in the other.
 				ReDim Preserve Me.asMovieList(Common.UpBound(Me.asMovieList, 1) + 1)
-				Me.asMovieList(Common.UpBound(Me.asMovieList, 1)) = CStr(sTitle)
+				Me.asMovieList(Common.UpBound(Me.asMovieList, 1)) = sTitle
 				' Url
 				ReDim Preserve Me.asMovieUrl(Common.UpBound(Me.asMovieUrl, 1) + 1)
-				Me.asMovieUrl(Common.UpBound(Me.asMovieUrl, 1)) = Common.GetSubString(CStr(sList), "<a href=""#", """ class").Trim()
+				Me.asMovieUrl(Common.UpBound(Me.asMovieUrl, 1)) = Common.GetSubString(sList, "<a href=""#", """ class").Trim()
 				' Cutting the page just past the item found makes the next search find the next
 				' item; the loop ends only when GetSubString returns "N/A".
-				moviehtml = Mid(moviehtml, InStr(moviehtml, CStr(sList)) + Len(sList))
+				moviehtml = Mid(moviehtml, InStr(moviehtml, sList) + Len(sList))
 			End If
 		Loop While sList <> "N/A"
 	End Sub
@@ -253,21 +253,21 @@ Public Class AlloCineFR : Inherits AlloCine_FR_Common_Declarations : Implements 
 	''' </summary>
 	Private Function GetMovieTimes(ByVal moviehtml As String, ByVal moviecode As String) As String
 		'============================ Strip unnecessary code
-		Dim sTimes As Object = Common.GetSubString(moviehtml, "&cfilm=" & moviecode & ".html", "</div></td></tr></table></td></tr><tr>")
+		Dim sTimes As String = Common.GetSubString(moviehtml, "&cfilm=" & moviecode & ".html", "</div></td></tr></table></td></tr><tr>")
 		Dim sDay As Object = DayOfWeekFR(Me.dTargetDate.DayOfWeek)
-		sTimes = Common.GetSubString(CStr(sTimes), "_jour" & sDay & """  style=""display:none;padding", "</div></h")
+		sTimes = Common.GetSubString(sTimes, "_jour" & sDay & """  style=""display:none;padding", "</div></h")
 		'Did I reach beyond the menu part? if so, take the whole thing.
-		If sTimes.ToString().IndexOf("div_seance") > 0 Then
-			sTimes = Common.GetSubString(CStr(sTimes), "", "</h5")
+		If sTimes.IndexOf("div_seance") > 0 Then
+			sTimes = Common.GetSubString(sTimes, "", "</h5")
 		End If
 		
-		sTimes = Common.GetSubString(CStr(sTimes), "onMouseOut=""endRollover();""><b>", "")
-		sTimes = Common.StripAnyHTML(CStr(sTimes))
+		sTimes = Common.GetSubString(sTimes, "onMouseOut=""endRollover();""><b>", "")
+		sTimes = Common.StripAnyHTML(sTimes)
 		' Showtimes joined by "&nbsp;|" become comma separated, e.g. "14:00&nbsp;|16:30" gives
 		' "14:00,16:30".
-		sTimes = Replace(CStr(sTimes), "&nbsp;|", ",")
+		sTimes = Replace(sTimes, "&nbsp;|", ",")
 		
-		Return CStr(sTimes)
+		Return sTimes
 	End Function
 	
 	''' <summary>
@@ -297,12 +297,12 @@ Public Class AlloCineFR : Inherits AlloCine_FR_Common_Declarations : Implements 
 	''' Reads Me.sTitle, so the caller must set it to the film being processed before calling.
 	''' </summary>
 	Private Sub GetMoreMovieData(ByVal filepath As String, ByVal moviecode As String)
-		Dim sMovieHTML As Object = Common.ReadTextFile(filepath)
+		Dim sMovieHTML As String = Common.ReadTextFile(filepath)
 		'Remove unnecessary stuff
-		sMovieHTML = Replace(CStr(sMovieHTML), vbCr, "")
-		sMovieHTML = Replace(CStr(sMovieHTML), vbLf, "")
+		sMovieHTML = Replace(sMovieHTML, vbCr, "")
+		sMovieHTML = Replace(sMovieHTML, vbLf, "")
 		
-		Dim sValue As Object
+		Dim sValue As String
 		' poster
 		If Me.sDownloadPosters Then
 			' A poster already saved under the cleaned title is reused; otherwise the remote image
@@ -311,102 +311,102 @@ Public Class AlloCineFR : Inherits AlloCine_FR_Common_Declarations : Implements 
 				Me.oMediaLibrary.AddMediaValue(Me.sTitle, Me.sPosterImageTag, (Me.sPosterFolderPath & Common.CleanUpFileName(Me.sTitle) & ".jpg"))
 			Else
 				sValue = sMovieHTML
-				sValue = Common.GetSubString(CStr(sValue), "<td valign=""top"" width=""120""><img src=""", """ border")
+				sValue = Common.GetSubString(sValue, "<td valign=""top"" width=""120""><img src=""", """ border")
 				If sValue <> "N/A" Then
-					Me.oMediaLibrary.AddMediaValue(Me.sTitle, Me.sPosterImageTag, CStr(sValue))
+					Me.oMediaLibrary.AddMediaValue(Me.sTitle, Me.sPosterImageTag, sValue)
 				End If
 			End If
 		End If
 		' Title alias /aka
 		sValue = sMovieHTML
-		sValue = Common.GetSubString(CStr(sValue), "<h3 class=""SpProse"">Titre original :", "</h3></div>")
+		sValue = Common.GetSubString(sValue, "<h3 class=""SpProse"">Titre original :", "</h3></div>")
 		If sValue <> "N/A" Then
-			sValue = Common.StripAnyHTML(CStr(sValue)).Trim()
-			Me.oMediaLibrary.AddMediaAlias(Me.sTitle, Common.CleanUpHtmlText(Trim(CStr(sValue))))
+			sValue = Common.StripAnyHTML(sValue).Trim()
+			Me.oMediaLibrary.AddMediaAlias(Me.sTitle, Common.CleanUpHtmlText(Trim(sValue)))
 		End If
 		' plot summary
 		sValue = sMovieHTML
-		sValue = Common.GetSubString(CStr(sValue), "Synopsis</h2></td>", "</div></td>")
+		sValue = Common.GetSubString(sValue, "Synopsis</h2></td>", "</div></td>")
 		If sValue <> "N/A" Then
-			sValue = Common.GetSubString(CStr(sValue), "<h4>", "")
-			sValue = Common.StripAnyHTML(CStr(sValue))
-			Me.oMediaLibrary.AddMediaValue(Me.sTitle, PLOT_OUTLINE, Common.CleanUpHtmlText(Trim(CStr(sValue))))
+			sValue = Common.GetSubString(sValue, "<h4>", "")
+			sValue = Common.StripAnyHTML(sValue)
+			Me.oMediaLibrary.AddMediaValue(Me.sTitle, PLOT_OUTLINE, Common.CleanUpHtmlText(Trim(sValue)))
 		End If
 		
 		' director
 		sValue = sMovieHTML
-		sValue = Common.GetSubString(CStr(sValue), "<h3 class=""SpProse"">Réalisé par ", "</h3></div>")
+		sValue = Common.GetSubString(sValue, "<h3 class=""SpProse"">Réalisé par ", "</h3></div>")
 		If sValue <> "N/A" Then
-			sValue = Common.StripAnyHTML(CStr(sValue)).Trim()
-			Me.oMediaLibrary.AddMediaValue(Me.sTitle, DIRECTOR, Common.CleanUpHtmlText(Trim(CStr(sValue))))
+			sValue = Common.StripAnyHTML(sValue).Trim()
+			Me.oMediaLibrary.AddMediaValue(Me.sTitle, DIRECTOR, Common.CleanUpHtmlText(Trim(sValue)))
 		End If
 		' Actors
 		sValue = sMovieHTML
-		sValue = Common.GetSubString(CStr(sValue), "<h3 class=""SpProse"">Avec ", "&nbsp;&nbsp;<img")
+		sValue = Common.GetSubString(sValue, "<h3 class=""SpProse"">Avec ", "&nbsp;&nbsp;<img")
 		If sValue <> "N/A" Then
-			sValue = Common.StripAnyHTML(CStr(sValue)).Trim()
-			Me.oMediaLibrary.AddMediaValue(Me.sTitle, STARRING, Common.CleanUpHtmlText(Trim(CStr(sValue))))
+			sValue = Common.StripAnyHTML(sValue).Trim()
+			Me.oMediaLibrary.AddMediaValue(Me.sTitle, STARRING, Common.CleanUpHtmlText(Trim(sValue)))
 		End If
 		' duration
 		sValue = sMovieHTML
-		sValue = Common.GetSubString(CStr(sValue), "<h3 class=""SpProse"">Durée :", "</h3>")
+		sValue = Common.GetSubString(sValue, "<h3 class=""SpProse"">Durée :", "</h3>")
 		If sValue <> "N/A" Then
-			sValue = Replace(CStr(sValue), "&nbsp;", "")
-			sValue = Common.StripAnyHTML(CStr(sValue)).Trim()
-			Me.oMediaLibrary.AddMediaValue(Me.sTitle, DURATION, Common.CleanUpHtmlText(Trim(CStr(sValue))))
+			sValue = Replace(sValue, "&nbsp;", "")
+			sValue = Common.StripAnyHTML(sValue).Trim()
+			Me.oMediaLibrary.AddMediaValue(Me.sTitle, DURATION, Common.CleanUpHtmlText(Trim(sValue)))
 		End If
 		'genre
 		sValue = sMovieHTML
-		sValue = Common.GetSubString(CStr(sValue), "<h3 class=""SpProse"">Genre :", "</h3>")
+		sValue = Common.GetSubString(sValue, "<h3 class=""SpProse"">Genre :", "</h3>")
 		If sValue <> "N/A" Then
-			sValue = Replace(CStr(sValue), "&nbsp;", "")
-			sValue = Common.StripAnyHTML(CStr(sValue)).Trim()
-			Me.oMediaLibrary.AddMediaValue(Me.sTitle, GENRE, Common.CleanUpHtmlText(Trim(CStr(sValue))))
+			sValue = Replace(sValue, "&nbsp;", "")
+			sValue = Common.StripAnyHTML(sValue).Trim()
+			Me.oMediaLibrary.AddMediaValue(Me.sTitle, GENRE, Common.CleanUpHtmlText(Trim(sValue)))
 		End If
 		' distributor
 		sValue = sMovieHTML
-		sValue = Common.GetSubString(CStr(sValue), "<h3 class=""SpProse"">Distribué par ", "</h3></div>")
+		sValue = Common.GetSubString(sValue, "<h3 class=""SpProse"">Distribué par ", "</h3></div>")
 		If sValue <> "N/A" Then
-			sValue = Common.StripAnyHTML(CStr(sValue)).Trim()
-			Me.oMediaLibrary.AddMediaValue(Me.sTitle, DISTRIBUTOR, Common.CleanUpHtmlText(Trim(CStr(sValue))))
+			sValue = Common.StripAnyHTML(sValue).Trim()
+			Me.oMediaLibrary.AddMediaValue(Me.sTitle, DISTRIBUTOR, Common.CleanUpHtmlText(Trim(sValue)))
 		End If
 		'critics grade
 		sValue = sMovieHTML
-		sValue = Common.GetSubString(CStr(sValue), "Spectateurs</a></h5></td>", "</td></tr>")
+		sValue = Common.GetSubString(sValue, "Spectateurs</a></h5></td>", "</td></tr>")
 		If sValue <> "N/A" Then
-			sValue = Common.GetSubString(CStr(sValue), "class=""etoile_", """")
+			sValue = Common.GetSubString(sValue, "class=""etoile_", """")
 			' The star count comes from the "etoile_" class name and is stored out of four, e.g.
 			' "etoile_3" gives "3/4".
-			Me.oMediaLibrary.AddMediaValue(Me.sTitle, CRITICS_GRADE, Trim(CStr(sValue)) & "/4")
+			Me.oMediaLibrary.AddMediaValue(Me.sTitle, CRITICS_GRADE, Trim(sValue) & "/4")
 		End If
 		
 		' Holds the image path from block 0, the fallback when no block has a French trailer.
-		Dim sFirstBlockJPG As Object = "N/A"
+		Dim sFirstBlockJPG As String = "N/A"
 		
 		' from options list try to get framed title bloc of french trailer preference.
 		sValue = sMovieHTML
 		' Blocks 0, 1 and 2 are tried in turn for a French trailer; if none is French, the image
 		' path from block 0 is used, in any language, or "N/A".
-		sValue = Common.GetSubString(CStr(sValue), "<!-- debut bloc 0 -->", "<!-- fin bloc 0 -->")
-		Dim sJPG As Object = Common.GetSubString(CStr(sValue), "img5.allocine.fr/acmedia/medias/nmedia/", "</a>")
+		sValue = Common.GetSubString(sValue, "<!-- debut bloc 0 -->", "<!-- fin bloc 0 -->")
+		Dim sJPG As String = Common.GetSubString(sValue, "img5.allocine.fr/acmedia/medias/nmedia/", "</a>")
 		' Block 0 is matched on "(Français)" with parentheses; blocks 1 and 2 are matched on
 		' "Français" alone.
-		If sJPG.ToString().IndexOf("(Français)") > 0 Then
-			sJPG = Common.GetSubString(CStr(sValue), "img5.allocine.fr/acmedia/medias/nmedia/", ".jpg")
+		If sJPG.IndexOf("(Français)") > 0 Then
+			sJPG = Common.GetSubString(sValue, "img5.allocine.fr/acmedia/medias/nmedia/", ".jpg")
 		Else
 			' Get Second bloc if no trailers in French on first
-			sFirstBlockJPG = Common.GetSubString(CStr(sValue), "img5.allocine.fr/acmedia/medias/nmedia/", ".jpg")
+			sFirstBlockJPG = Common.GetSubString(sValue, "img5.allocine.fr/acmedia/medias/nmedia/", ".jpg")
 			sValue = sMovieHTML
-			sValue = Common.GetSubString(CStr(sValue), "<!-- debut bloc 1 -->", "<!-- fin bloc 1 -->")
-			sJPG = Common.GetSubString(CStr(sValue), "img5.allocine.fr/acmedia/medias/nmedia/", "</a>")
-			If sJPG.ToString().IndexOf("Français") > 0 Then
-				sJPG = Common.GetSubString(CStr(sValue), "img5.allocine.fr/acmedia/medias/nmedia/", ".jpg")
+			sValue = Common.GetSubString(sValue, "<!-- debut bloc 1 -->", "<!-- fin bloc 1 -->")
+			sJPG = Common.GetSubString(sValue, "img5.allocine.fr/acmedia/medias/nmedia/", "</a>")
+			If sJPG.IndexOf("Français") > 0 Then
+				sJPG = Common.GetSubString(sValue, "img5.allocine.fr/acmedia/medias/nmedia/", ".jpg")
 			Else
 				sValue = sMovieHTML
-				sValue = Common.GetSubString(CStr(sValue), "<!-- debut bloc 2 -->", "<!-- fin bloc 2 -->")
-				sJPG = Common.GetSubString(CStr(sValue), "img5.allocine.fr/acmedia/medias/nmedia/", "</a>")
-				If sJPG.ToString().IndexOf("Français") > 0 Then
-					sJPG = Common.GetSubString(CStr(sValue), "img5.allocine.fr/acmedia/medias/nmedia/", ".jpg")
+				sValue = Common.GetSubString(sValue, "<!-- debut bloc 2 -->", "<!-- fin bloc 2 -->")
+				sJPG = Common.GetSubString(sValue, "img5.allocine.fr/acmedia/medias/nmedia/", "</a>")
+				If sJPG.IndexOf("Français") > 0 Then
+					sJPG = Common.GetSubString(sValue, "img5.allocine.fr/acmedia/medias/nmedia/", ".jpg")
 				Else
 					sJPG = sFirstBlockJPG
 				End If
@@ -421,7 +421,7 @@ Public Class AlloCineFR : Inherits AlloCine_FR_Common_Declarations : Implements 
 					Me.oMediaLibrary.AddMediaValue(Me.sTitle, Me.sTrailerMovieTag, Me.sTrailerFolderPath & Common.CleanUpFileName(Me.sTitle) & ".flv")
 					Me.oMediaLibrary.AddMediaValue(Me.sTitle, TRAILER_AVAILABLE, "Yes")
 				Else
-					Common.SaveWebBinaryToFile (Me.sTrailerFolderPath & Common.CleanUpFileName(Me.sTitle) & ".flv", CStr(sJPG))
+					Common.SaveWebBinaryToFile (Me.sTrailerFolderPath & Common.CleanUpFileName(Me.sTitle) & ".flv", sJPG)
 					' Success is judged only by whether the file now exists, so a failed download
 					' is stored as "No".
 					If Common.FileExists(Me.sTrailerFolderPath & Common.CleanUpFileName(Me.sTitle) & ".flv") Then
@@ -434,7 +434,7 @@ Public Class AlloCineFR : Inherits AlloCine_FR_Common_Declarations : Implements 
 			Else
 				' Without downloading, the trailer tag holds the remote address rather than a
 				' local path.
-				Me.oMediaLibrary.AddMediaValue(Me.sTitle, Me.sTrailerMovieTag, CStr(sJPG))
+				Me.oMediaLibrary.AddMediaValue(Me.sTitle, Me.sTrailerMovieTag, sJPG)
 				Me.oMediaLibrary.AddMediaValue(Me.sTitle, TRAILER_AVAILABLE, "Yes")
 			End If
 		Else
