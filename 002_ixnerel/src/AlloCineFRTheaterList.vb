@@ -16,7 +16,7 @@ Public Class AlloCineFRTheaterList
 
     Private Sub CreateTheaterList()
 
-        Dim lcTemp, lcPageCount, lcPageCurr, lcRes, lcCin As Object
+        Dim lcTemp, lcNextPageLink, lcPageCurr, lcRes, lcCin As Object
 
 
         ' The combined results of all pages are cached under the city's file name, so later
@@ -29,13 +29,13 @@ Public Class AlloCineFRTheaterList
             lcPageCurr = 2
             ' Looks for a link to the next page number. "N/A" means there is no further page and
             ' the loop below is skipped.
-            lcPageCount = GetSubString(lcRes, "/recherche/default.html", "&rub=3&page=" & lcPageCurr)
+            lcNextPageLink = GetSubString(lcRes, "/recherche/default.html", "&rub=3&page=" & lcPageCurr)
 
             ' The first page's cinema block ends at the search form. Later pages are cut at the
             ' arrow image instead.
             lcRes = GetSubString(lcRes, ">Cinémas <h4>", "<h3><b>Rechercher :")
 
-            Do Until lcPageCount = "N/A"
+            Do Until lcNextPageLink = "N/A"
                 ' Each page overwrites the same temp file. Only the extracted text accumulates in
                 ' lcRes.
                 SaveWebPageToFile(sTempFolderPath & "AlloCineFR-TheaterList-" & CleanUpFileName(sCityLocation) & ".tmp", _
@@ -44,7 +44,7 @@ Public Class AlloCineFRTheaterList
 
                 lcPageCurr = lcPageCurr + 1
 
-                lcPageCount = GetSubString(lcTemp, "/recherche/default.html", "&rub=3&page=" & lcPageCurr)
+                lcNextPageLink = GetSubString(lcTemp, "/recherche/default.html", "&rub=3&page=" & lcPageCurr)
                 lcTemp = GetSubString(lcTemp, ">Cinémas <h4>", "class=""flechejauneinv""/>")
                 lcRes = lcRes + lcTemp
             Loop
@@ -73,12 +73,12 @@ Public Class AlloCineFRTheaterList
             If lcTemp <> "N/A" Then
                 lcTemp = StripAnyHTML(lcTemp).Trim()
 
-                Dim lc As String
+                Dim lcLocation As String
                 ' The text after the last " - " holds the location. A row matches when it ends
                 ' with ", <city>" or starts with the city, ignoring case and the listed accents.
-                lc = NormalizeName(GetSubStringLastLast(lcTemp, " - ", ""))
-                If lc.EndsWith(", " & NormalizeName(sCityName)) OrElse _
-                   lc.StartsWith(NormalizeName(sCityName)) Then
+                lcLocation = NormalizeName(GetSubStringLastLast(lcTemp, " - ", ""))
+                If lcLocation.EndsWith(", " & NormalizeName(sCityName)) OrElse _
+                   lcLocation.StartsWith(NormalizeName(sCityName)) Then
                     'Retain only the city and theater name
                     lcTemp = GetSubString(lcTemp, "", " - ")
                     If Not asTheaterList Is Nothing Then
