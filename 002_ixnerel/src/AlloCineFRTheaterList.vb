@@ -98,7 +98,7 @@ Public Class AlloCineFRTheaterList
 
     Private Function NormalizeName(ByVal Name As String) As String
         ' Example: "Orléans" becomes "orleans".
-        Name = Name.ToLower.ToLower()
+        Name = Name.ToLower()
         Name = Replace(Name, "à", "a")
         Name = Replace(Name, "á", "a")
         Name = Replace(Name, "è", "e")
