@@ -72,7 +72,7 @@ Public Class MSNFR : Inherits MSN_FR_Common_Declarations : Implements IDisposabl
     'GetMovieData - Global function that gets the theater list, then calls
     'the function to get the movie times for all the movies in the screens
     Public Sub GetMovieData()
-        Dim sNow As Date
+        Dim dCutoffDate As Date
         Dim sTempFile As String
         Dim sTheaterHtmlContent As String
         Dim iScreenCount As Long
@@ -99,7 +99,7 @@ Public Class MSNFR : Inherits MSN_FR_Common_Declarations : Implements IDisposabl
         oLogFile.AddEntry("[MsnFR] Creating theater list for """ & sPostalOrCityLocation & """ (" & sNumDays & " days)...")
         ' This is the last day of the requested window. Example: NumDays "3" gives two days from
         ' now.
-        sNow = DateAdd(DateInterval.Day, Val(sNumDays) - 1, Now)
+        dCutoffDate = DateAdd(DateInterval.Day, Val(sNumDays) - 1, Now)
 
         'This is a lot of data, keep this in a file
         sTempFile = sTempFolderPath & CleanUpFileName(sPostalOrCityLocation) & TEMP_FILE_EXT
@@ -146,7 +146,7 @@ Public Class MSNFR : Inherits MSN_FR_Common_Declarations : Implements IDisposabl
                     ' bound.
                     vPercentComplete = PercentComplete(iScreenNumber, iScreenCount - 1, 0, 0)
                     oLogFile.AddEntry("[MsnFR] Downloading movie list for """ & sCurrentTheaterName & """...")
-                    GetMovieTimes(sCurrentTheaterName, theaterlink, sNow, vPercentComplete)
+                    GetMovieTimes(sCurrentTheaterName, theaterlink, dCutoffDate, vPercentComplete)
                 Else
                     oLogFile.AddEntry("[MsnFR] Skipping """ & sCurrentTheaterName & """...")
                 End If
@@ -167,15 +167,15 @@ Public Class MSNFR : Inherits MSN_FR_Common_Declarations : Implements IDisposabl
         Dim asTimes() As String
         Dim Infos() As String
         Dim sTempFile As String
-        Dim sNow As Date
+        Dim dShowDate As Date
         Dim lTextPos As Long
         Dim sTheaterContent As String
-        Dim MovieBlock As String
-        Dim MovieURL As String
+        Dim MovieLink As String
+        Dim MovieLinkToken As String
         Dim Poster As String
         Dim Synopsis As String
         Dim MovieTitle As String
-        Dim divisionToken As String
+        Dim timesBlock As String
         Dim movieTimesBlockBegin As String
         Dim informationBlock As String
         Dim sMovieAlias As String
@@ -196,12 +196,12 @@ Public Class MSNFR : Inherits MSN_FR_Common_Declarations : Implements IDisposabl
         If sTheaterContent = "" Then Exit Sub
 
         'Now we have the theater content, analyse it
-        MovieURL = "href=""/film/fichefilm_gen_cfilm="
+        MovieLinkToken = "href=""/film/fichefilm_gen_cfilm="
         movieTimesBlockBegin = "<a name="
 
         Do
             'loop through each movie block
-            lTextPos = InStr(sTheaterContent, MovieURL)
+            lTextPos = InStr(sTheaterContent, MovieLinkToken)
             If lTextPos = 0 Then Exit Do
             ' The block now starts at this film's link, so later searches cannot match an earlier
             ' film.
@@ -220,24 +220,24 @@ Public Class MSNFR : Inherits MSN_FR_Common_Declarations : Implements IDisposabl
             oLogFile.AddEntry("" & vbTab & """" & MovieTitle & """" & "...")
 
             'get the link
-            MovieBlock = GetSubString(informationBlock, "href=""", """ ")
+            MovieLink = GetSubString(informationBlock, "href=""", """ ")
             ' The times markup lies between the first two "<div"s. The "<" is restored so the
             ' fragment begins with a tag again.
-            divisionToken = "<" & Trim(GetSubString(informationBlock, "<div", "<div"))
-            GetTimes(divisionToken, asTimes, Infos)
+            timesBlock = "<" & Trim(GetSubString(informationBlock, "<div", "<div"))
+            GetTimes(timesBlock, asTimes, Infos)
 
             'get the URL of the poster
-            Poster = GetSubString(informationBlock, MovieBlock, "")
-            Poster = GetSubString(Poster, MovieBlock, "")
+            Poster = GetSubString(informationBlock, MovieLink, "")
+            Poster = GetSubString(Poster, MovieLink, "")
             Poster = GetSubString(Poster, "src=""", """")
 
             'add the movie times to the medialibrary
             For lTextPos = 0 To UpBound(asTimes, 1)
                 If asTimes(lTextPos) <> "" Then
-                    sNow = DateAdd(DateInterval.Day, lTextPos, Now)
-                    oMediaLibrary.AddLocation(theater, Format(sNow, DATE_VIEW_FORMAT), MovieTitle)
-                    oMediaLibrary.AddLocationValue(theater, Format(sNow, DATE_VIEW_FORMAT), MovieTitle, MOVIE_TIMES, asTimes(lTextPos))
-                    oMediaLibrary.AddLocationValue(theater, Format(sNow, DATE_VIEW_FORMAT), MovieTitle, MOVIE_INFO, Infos(lTextPos))
+                    dShowDate = DateAdd(DateInterval.Day, lTextPos, Now)
+                    oMediaLibrary.AddLocation(theater, Format(dShowDate, DATE_VIEW_FORMAT), MovieTitle)
+                    oMediaLibrary.AddLocationValue(theater, Format(dShowDate, DATE_VIEW_FORMAT), MovieTitle, MOVIE_TIMES, asTimes(lTextPos))
+                    oMediaLibrary.AddLocationValue(theater, Format(dShowDate, DATE_VIEW_FORMAT), MovieTitle, MOVIE_INFO, Infos(lTextPos))
                 End If
             Next lTextPos
 
@@ -246,7 +246,7 @@ Public Class MSNFR : Inherits MSN_FR_Common_Declarations : Implements IDisposabl
                 oMediaLibrary.AddMedia(MovieTitle)
 
                 'Get and save the other information for this movie
-                Call GetMovieInfo(MovieTitle, MovieBlock, sMovieAlias, sDirector, sActors, sGenre, sLength, sRating, Synopsis)
+                Call GetMovieInfo(MovieTitle, MovieLink, sMovieAlias, sDirector, sActors, sGenre, sLength, sRating, Synopsis)
 
                 'Save the metadata to the library
                 oMediaLibrary.AddMediaValue(MovieTitle, PLOT_OUTLINE, Synopsis)
@@ -386,7 +386,7 @@ Public Class MSNFR : Inherits MSN_FR_Common_Declarations : Implements IDisposabl
         Dim CutoffDayIndex As Object
         Dim i As Object
         Dim temp2 As Object
-        Dim daysarray As Object
+        Dim timesarray As Object
         Dim SearchDayIndex As Object
         Dim TempCurrentDay As Object
         Dim tempindex As Object
@@ -522,11 +522,11 @@ Public Class MSNFR : Inherits MSN_FR_Common_Declarations : Implements IDisposabl
             ' The string always ends in a space, so Split yields empty entries. These sort to the
             ' front and the Trim below removes them. Example: "14:30,00:00 " becomes "14:30 24:00
             ' ", then ["","14:30","24:00"], then "14:30 24:00".
-            daysarray = Split(temp2, " ")
-            Array.Sort(daysarray)
+            timesarray = Split(temp2, " ")
+            Array.Sort(timesarray)
             timesOK(i) = ""
-            For tempindex = 0 To UpBound(daysarray, 1)
-                timesOK(i) = timesOK(i) & daysarray(tempindex) & " "
+            For tempindex = 0 To UpBound(timesarray, 1)
+                timesOK(i) = timesOK(i) & timesarray(tempindex) & " "
             Next tempindex
             timesOK(i) = Trim(timesOK(i))
         Next i
