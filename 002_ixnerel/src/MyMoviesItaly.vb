@@ -106,7 +106,7 @@ Public Class MyMoviesItaly
         sTheatherSetion = Replace(sTheatherSetion, vbCr, "")
         sTheatherSetion = Replace(sTheatherSetion, vbLf, "")
         Dim i As Integer, movie As Integer, sCityHTML As String, sMovie As String, sMovieHTML As String, sMovieLink As String
-        Dim schoice As String
+        Dim sTheaterLink As String
 
         For i = 0 To Common.UpBound(asTheaterList, 1)
 
@@ -121,17 +121,17 @@ Public Class MyMoviesItaly
                 ' Get the city link
 
                 'http://www.mymovies.it/cinema/bologna/            
-                schoice = GetTheaterLink(Common.CleanUpHTMLURL(sPostalOrCityLocation), sTheater, sTheatherSetion)
+                sTheaterLink = GetTheaterLink(Common.CleanUpHTMLURL(sPostalOrCityLocation), sTheater, sTheatherSetion)
                 ' Without its link the theater has no page to read.
-                If schoice = "" Then Continue For
+                If sTheaterLink = "" Then Continue For
 
                 ' Grab City page for from disk or the web
-                If Not Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & schoice & TEMP_FILE_EXT) Then
+                If Not Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & sTheaterLink & TEMP_FILE_EXT) Then
                     'http://www.mymovies.it/cinema/bologna/fg/
-                    Common.SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & schoice & TEMP_FILE_EXT, "http://www.mymovies.it/cinema/" & Common.CleanUpHTMLURL(sPostalOrCityLocation).ToLower & "/" & schoice, True)
+                    Common.SaveWebPageToFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & sTheaterLink & TEMP_FILE_EXT, "http://www.mymovies.it/cinema/" & Common.CleanUpHTMLURL(sPostalOrCityLocation).ToLower & "/" & sTheaterLink, True)
                 End If
 
-                sCityHTML = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & schoice & TEMP_FILE_EXT)
+                sCityHTML = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & sTheaterLink & TEMP_FILE_EXT)
 
                 'get list of movies
                 asMovieList = GetMovieList(sCityHTML)
@@ -240,16 +240,16 @@ ContinueLoop:
 
         moviehtml = Common.GetSubString(moviehtml, "<td colspan=""3""><div style=""height:3px;""></div></td>", "")
 
-        Dim timepos As String
+        Dim timetext As String
         While InStr(moviehtml, after) > 0
             moviehtml = Common.GetSubString(moviehtml, after, "")
             ' Cells that begin with a span tag are skipped and give no times.
             If Not moviehtml.Trim.StartsWith("<span") Then
-                timepos = Common.GetSubString(moviehtml, "", "</td>")
-                timepos = Common.StripAnyHTML(timepos).Replace(vbCrLf, "")
-                timepos = Trim(timepos)
-                If timepos <> "" Then
-                    asTempSplit = timepos.Split(" "c)
+                timetext = Common.GetSubString(moviehtml, "", "</td>")
+                timetext = Common.StripAnyHTML(timetext).Replace(vbCrLf, "")
+                timetext = Trim(timetext)
+                If timetext <> "" Then
+                    asTempSplit = timetext.Split(" "c)
                     Dim j As Integer
                     For j = 0 To asTempSplit.GetUpperBound(0)
                         ReDim Preserve asTempTime(Common.UpBound(asTempTime, 1) + 1)
@@ -301,15 +301,15 @@ ContinueLoop:
 
         'searches the webpage with the city in it for the url to the webpage for the theather page.
         'This has to be done due to bizarre html code.
-        Dim link As Integer
+        Dim namepos As Integer
         GetTheaterLink = ""
         Dim slashpos As Integer
-        link = cityhtml.IndexOf("/"">" & theather & "<font")
+        namepos = cityhtml.IndexOf("/"">" & theather & "<font")
         ' A match at position 0 is treated as not found, since no slash can come before it.
-        If link > 0 Then
-            slashpos = cityhtml.LastIndexOf("/", link - 1) + 1
+        If namepos > 0 Then
+            slashpos = cityhtml.LastIndexOf("/", namepos - 1) + 1
             If slashpos > 0 Then
-                GetTheaterLink = cityhtml.Substring(slashpos, link - slashpos)
+                GetTheaterLink = cityhtml.Substring(slashpos, namepos - slashpos)
             End If
         End If
 
@@ -339,7 +339,7 @@ ContinueLoop:
     ''' </summary>
     Private Sub GetMoreMovieData(ByVal htmltext As String)
 
-        Dim sPoster
+        Dim sValue
         Dim sTemp
 
         ' Add Poster
@@ -349,24 +349,24 @@ ContinueLoop:
                 'Has not changed so don't bother downloading
                 oMediaLibrary.AddMediaValue(sTitle, sPosterImageTag, sPosterFolderPath & Common.CleanUpFileName(sTitle) & ".jpg")
             Else
-                sPoster = htmltext
-                sPoster = Common.GetSubString(sPoster, "<a title=""Locandina", "</a>")
-                If sPoster <> "N/A" Then
-                    sPoster = Common.GetSubString(sPoster, " src=""", """")
-                    If sPoster <> "N/A" Then
+                sValue = htmltext
+                sValue = Common.GetSubString(sValue, "<a title=""Locandina", "</a>")
+                If sValue <> "N/A" Then
+                    sValue = Common.GetSubString(sValue, " src=""", """")
+                    If sValue <> "N/A" Then
                         'only add if we have a value
                         If sPosterQuality = QUALITY_HIGH Then
                             'http://www.mymovies.it/mediDatabase/characters/locandine/1214.jpg ->
                             'http://www.mymovies.it/mediDatabase/characters/locandine/1214_locandina.jpg 
                             'May need to remove last 7 characters first
                             'imm.jpg -> .jpg
-                            If sPoster.ToString.EndsWith("imm.jpg") Then
+                            If sValue.ToString.EndsWith("imm.jpg") Then
                                 'Replace end with
-                                sPoster = sPoster.ToString.Substring(0, sPoster.ToString.Length - 7) & "locandina.jpg"
+                                sValue = sValue.ToString.Substring(0, sValue.ToString.Length - 7) & "locandina.jpg"
                             End If
 
                         End If
-                        oMediaLibrary.AddMediaValue(sTitle, sPosterImageTag, sPoster)
+                        oMediaLibrary.AddMediaValue(sTitle, sPosterImageTag, sValue)
                     End If
                 End If
             End If
@@ -375,43 +375,43 @@ ContinueLoop:
 
         'Ratings entry (required)
         'ratings
-        sPoster = htmltext
-        sPoster = Common.GetSubString(sPoster, "<i>mymonetro</i> ", "stelle")
-        If sPoster <> "N/A" Then
+        sValue = htmltext
+        sValue = Common.GetSubString(sValue, "<i>mymonetro</i> ", "stelle")
+        If sValue <> "N/A" Then
             ' For example, "3 " before "stelle" is stored as "3/5".
-            oMediaLibrary.AddMediaValue(sTitle, CRITICS_GRADE, Trim(sPoster) & "/5")
+            oMediaLibrary.AddMediaValue(sTitle, CRITICS_GRADE, Trim(sValue) & "/5")
         End If
 
         'original name
-        sPoster = htmltext  '<div style="margin:0px" class="linkblu">
+        sValue = htmltext  '<div style="margin:0px" class="linkblu">
         ' Every field below is cut from this one info block. If the block is missing, none of them
         ' is stored.
-        sPoster = Common.GetSubString(sPoster, "<div style=""margin:0px"" class=""linkblu"">", "<div style=""margin:0px 3px 0px 5px; text-align:right;"">")
-        If sPoster <> "N/A" Then
+        sValue = Common.GetSubString(sValue, "<div style=""margin:0px"" class=""linkblu"">", "<div style=""margin:0px 3px 0px 5px; text-align:right;"">")
+        If sValue <> "N/A" Then
             'original name (alias)
-            sTemp = Common.GetSubString(sPoster, "Titolo originale ", "</em>")
+            sTemp = Common.GetSubString(sValue, "Titolo originale ", "</em>")
             sTemp = Common.StripAnyHTML(sTemp)
             If sTemp <> "N/A" Then
                 oMediaLibrary.AddMediaAlias(sTitle, sTemp)
             End If
 
             'director
-            sTemp = Common.GetSubString(sPoster, "Un film di", "Con")
+            sTemp = Common.GetSubString(sValue, "Un film di", "Con")
             sTemp = Common.StripAnyHTML(sTemp)
             oMediaLibrary.AddMediaValue(sTitle, DIRECTOR, Normalize(sTemp))
 
             'starring
-            sTemp = Common.GetSubString(sPoster, "Con ", "continua&raquo;")
+            sTemp = Common.GetSubString(sValue, "Con ", "continua&raquo;")
             sTemp = Common.StripAnyHTML(sTemp)
             oMediaLibrary.AddMediaValue(sTitle, STARRING, Normalize(sTemp))
 
             'Released
-            sTemp = Common.GetSubString(sPoster, "data uscita", "</div")
+            sTemp = Common.GetSubString(sValue, "data uscita", "</div")
             sTemp = Common.StripAnyHTML(sTemp)
             oMediaLibrary.AddMediaValue(sTitle, RELEASE_DATE, Normalize(sTemp))
 
             'genre
-            sTemp = Common.GetSubString(sPoster, "<br />", ",")
+            sTemp = Common.GetSubString(sValue, "<br />", ",")
             ' The first <br /> may start the original-title line, so the genre is read after its
             ' "</em>.".
             If sTemp.trim.ToString.StartsWith("Titolo originale") Then
@@ -422,7 +422,7 @@ ContinueLoop:
             oMediaLibrary.AddMediaValue(sTitle, GENRE, Normalize(sTemp))
 
             'distributor 
-            sTemp = Common.GetSubString(sPoster, "- ", "data uscita")
+            sTemp = Common.GetSubString(sValue, "- ", "data uscita")
             ' Takes the text after the second "- ". For example, "X - Y - Z data uscita" gives "Z
             ' ".
             sTemp = Common.GetSubString(sTemp, "- ", "")
@@ -430,40 +430,40 @@ ContinueLoop:
             oMediaLibrary.AddMediaValue(sTitle, DISTRIBUTOR, Normalize(sTemp))
 
             'duration
-            sTemp = Common.GetSubString(sPoster, "durata ", ".")
+            sTemp = Common.GetSubString(sValue, "durata ", ".")
             sTemp = Common.StripAnyHTML(sTemp)
             oMediaLibrary.AddMediaValue(sTitle, DURATION, Normalize(sTemp))
 
         End If
 
         ' Add Plot Outline
-        sPoster = htmltext
-        sPoster = Common.GetSubString(sPoster, "<p style=""text-align:justify;"">", "</p>")
-        If sPoster <> "N/A" Then
-            sPoster = Common.StripAnyHTML(sPoster)
-            sPoster = Common.CleanUpHtmlText(sPoster)
-            oMediaLibrary.AddMediaValue(sTitle, PLOT_OUTLINE, Trim(sPoster))
+        sValue = htmltext
+        sValue = Common.GetSubString(sValue, "<p style=""text-align:justify;"">", "</p>")
+        If sValue <> "N/A" Then
+            sValue = Common.StripAnyHTML(sValue)
+            sValue = Common.CleanUpHtmlText(sValue)
+            oMediaLibrary.AddMediaValue(sTitle, PLOT_OUTLINE, Trim(sValue))
         End If
 
         ' Add Trailer
         If sTrailerFolderPath <> "" Then
             ' Add trailer
 
-            sPoster = htmltext
+            sValue = htmltext
             '<script type="text/javascript" src="http://www.mymovies.it/v7/ajax/videotrailer_centrale.asp?codicefilm=heartbreak-kid&amp;t=iHhfkI"></script>
 
             'http://trailer.mymovies.it/filmclub/139511/trailer.flv
-            sPoster = Common.GetSubString(sPoster, "http://www.mymovies.it/v7/ajax/videotrailer_centrale.asp?codicefilm=", "&amp")
-            sPoster = Common.StripAnyHTML(sPoster).Trim
-            If sPoster <> "N/A" Then
-                sPoster = "http://trailer.mymovies.it/filmclub/" & sPoster & "/trailer.flv"
+            sValue = Common.GetSubString(sValue, "http://www.mymovies.it/v7/ajax/videotrailer_centrale.asp?codicefilm=", "&amp")
+            sValue = Common.StripAnyHTML(sValue).Trim
+            If sValue <> "N/A" Then
+                sValue = "http://trailer.mymovies.it/filmclub/" & sValue & "/trailer.flv"
 
                 If sDownloadFile Then
 
                     ' A file already on disk is not downloaded again.
                     If Not Common.FileExists(sTrailerFolderPath & Common.CleanUpFileName(sTitle) & ".flv") Then
 
-                        Common.SaveWebBinaryToFile(sTrailerFolderPath & Common.CleanUpFileName(sTitle) & ".flv", sPoster)
+                        Common.SaveWebBinaryToFile(sTrailerFolderPath & Common.CleanUpFileName(sTitle) & ".flv", sValue)
 
                     End If
 
@@ -479,7 +479,7 @@ ContinueLoop:
 
                     ' When not downloading, the remote flv URL is stored and the trailer is marked
                     ' available without checking it.
-                    oMediaLibrary.AddMediaValue(sTitle, TRAILER_TAG, Trim(sPoster))
+                    oMediaLibrary.AddMediaValue(sTitle, TRAILER_TAG, Trim(sValue))
                     oMediaLibrary.AddMediaValue(sTitle, TRAILER_AVAILABLE, "Yes")
                 End If
 
