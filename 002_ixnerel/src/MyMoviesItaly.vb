@@ -327,7 +327,7 @@ ContinueLoop:
         'Trims ends, removes trailing periods.
 
         'Removed linefeeds (sRating)
-        Normalize = Trim(text.ToString.Replace(vbCrLf, ""))
+        Normalize = Trim(text.Replace(vbCrLf, ""))
         If Normalize.EndsWith(".") Then _
         Normalize = Normalize.Substring(0, Normalize.Length - 1)
         Normalize = Normalize.Trim
@@ -339,8 +339,8 @@ ContinueLoop:
     ''' </summary>
     Private Sub GetMoreMovieData(ByVal htmltext As String)
 
-        Dim sValue
-        Dim sTemp
+        Dim sValue As String
+        Dim sTemp As String
 
         ' Add Poster
         If sPosterQuality <> QUALITY_NONE Then
@@ -360,9 +360,9 @@ ContinueLoop:
                             'http://www.mymovies.it/mediDatabase/characters/locandine/1214_locandina.jpg 
                             'May need to remove last 7 characters first
                             'imm.jpg -> .jpg
-                            If sValue.ToString.EndsWith("imm.jpg") Then
+                            If sValue.EndsWith("imm.jpg") Then
                                 'Replace end with
-                                sValue = sValue.ToString.Substring(0, sValue.ToString.Length - 7) & "locandina.jpg"
+                                sValue = sValue.Substring(0, sValue.Length - 7) & "locandina.jpg"
                             End If
 
                         End If
@@ -414,7 +414,7 @@ ContinueLoop:
             sTemp = Common.GetSubString(sValue, "<br />", ",")
             ' The first <br /> may start the original-title line, so the genre is read after its
             ' "</em>.".
-            If sTemp.trim.ToString.StartsWith("Titolo originale") Then
+            If sTemp.trim.StartsWith("Titolo originale") Then
                 'skip the title (has <br /> too)
                 sTemp = Common.GetSubString(sTemp, "</em>.", "")
             End If
