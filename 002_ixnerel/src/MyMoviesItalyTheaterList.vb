@@ -33,7 +33,7 @@ Public Class MyMoviesItalyTheaterList
 
 
         ' Get cities to extract the city page url
-        Dim schoice
+        Dim sTheaterName
         Dim sTheatherSection As Object = Common.ReadTextFile(sTempFolderPath & THEATER_TEMP_NAME & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & Common.CleanUpFileName(sPostalOrCityLocation) & THEATER_TEMP_EXT)
         Dim sTheaterHTML
         ' Each pass moves past the next theater cell marker. When no marker is left, GetSubString
@@ -47,25 +47,25 @@ Public Class MyMoviesItalyTheaterList
             sTheaterHTML = Common.GetSubString(sTheatherSection, "", "</td>")
 
             'Get the link
-            schoice = Common.GetSubString(sTheaterHTML, """>", "<")
+            sTheaterName = Common.GetSubString(sTheaterHTML, """>", "<")
 
-            schoice = Common.StripAnyHTML(schoice).Trim
-            If schoice <> "N/A" And schoice <> "" Then
+            sTheaterName = Common.StripAnyHTML(sTheaterName).Trim
+            If sTheaterName <> "N/A" And sTheaterName <> "" Then
                 ' A cell with this text links to films at other cinemas, so it is not a theater
                 ' name.
-                If schoice.ToString.IndexOf("film in altri cinema") >= 0 Then
+                If sTheaterName.ToString.IndexOf("film in altri cinema") >= 0 Then
                     'skip this
                 Else
                     ' Each theater name is added only once, even if it is listed twice on the
                     ' page.
                     If Not asTheaterList Is Nothing Then
-                        If Common.ArraySearch(asTheaterList, schoice) <> -1 Then
+                        If Common.ArraySearch(asTheaterList, sTheaterName) <> -1 Then
                             GoTo ContinueLoop
                         End If
                     End If
                     ' The array starts as Nothing and grows by one slot for each new name.
                     ReDim Preserve asTheaterList(Common.UpBound(asTheaterList, 1) + 1)
-                    asTheaterList(Common.UpBound(asTheaterList, 1)) = schoice
+                    asTheaterList(Common.UpBound(asTheaterList, 1)) = sTheaterName
 
                 End If
             End If
