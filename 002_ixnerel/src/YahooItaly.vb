@@ -56,9 +56,9 @@ Public Class YahooItaly
 
     Public Sub GetMovieData()
         Dim sWebPage As String
-        Dim sCleanPage As String
+        Dim sMoviePagePath As String
         Dim sMovieTheaterHtml As String
-        Dim sMovieHtml As String
+        Dim sMovieName As String
         Dim sMovieLink As String
         Dim lTheater As Integer
         Dim lMovie As Integer
@@ -111,10 +111,10 @@ Public Class YahooItaly
 
                 'loop thru each movie
                 For lMovie = 0 To UpBound(asMovieList, 1)
-                    sMovieHtml = asMovieList(lMovie)
+                    sMovieName = asMovieList(lMovie)
                     ' This title is the key for the location entry, the media entry and the
                     ' per-movie temp file name.
-                    sTitle = CleanUpHtmlText(sMovieHtml)
+                    sTitle = CleanUpHtmlText(sMovieName)
                     'Add Location/Values
                     oMediaLibrary.AddLocation(sTheater, Format(dTargetDate, _
                         DATE_VIEW_FORMAT) & " - " & DaysOfWeek(dTargetDate.DayOfWeek), sTitle)
@@ -130,16 +130,16 @@ Public Class YahooItaly
                         oMediaLibrary.AddMedia(sTitle)
 
                         'Start Adding Media Values
-                        sMovieLink = GetMovieLink(sMovieHtml, sMovieTheaterHtml)
+                        sMovieLink = GetMovieLink(sMovieName, sMovieTheaterHtml)
                         If sMovieLink <> "N/A" AndAlso sMovieLink <> "" Then
-                            sCleanPage = sTempFolderPath & CleanUpFileName(sTitle) & _
+                            sMoviePagePath = sTempFolderPath & CleanUpFileName(sTitle) & _
                                 TEMP_FILE_EXT
                             ' The movie page is cached under the cleaned title. A rerun reuses it
                             ' until Dispose removes the "-yu.tmp" files.
-                            If Not FileExists(sCleanPage) Then
-                                SaveWebPageToFile(sCleanPage, sMovieLink, True)
+                            If Not FileExists(sMoviePagePath) Then
+                                SaveWebPageToFile(sMoviePagePath, sMovieLink, True)
                             End If
-                            GetMoreMovieData(sCleanPage)
+                            GetMoreMovieData(sMoviePagePath)
                         End If
 
                     End If
@@ -185,7 +185,7 @@ Public Class YahooItaly
     End Function
 
     Private Function GetMovieTimes(ByVal moviehtml As String) As String
-        Dim sTemp As Object
+        Dim sSeparator As Object
         Dim sTimes As String
 
         sTimes = moviehtml
@@ -193,11 +193,11 @@ Public Class YahooItaly
         sTimes = GetSubString(sTimes, "<table ", "")
         sTimes = GetSubString(sTimes, "<table ", "")
         sTimes = GetSubString(sTimes, ">", "</table>")
-        sTemp = ", "
+        sSeparator = ", "
         ' Cells become comma-separated, for example "<td>18:00</td><td>20:30</td>" becomes "18:00,
         ' 20:30". The trailing separator is cut off by the next line.
-        sTimes = Replace(sTimes, "</td>", sTemp)
-        sTimes = GetSubStringFirstLast(sTimes, "", sTemp)
+        sTimes = Replace(sTimes, "</td>", sSeparator)
+        sTimes = GetSubStringFirstLast(sTimes, "", sSeparator)
         sTimes = StripAnyHTML(sTimes)
         sTimes = Trim(sTimes)
 
