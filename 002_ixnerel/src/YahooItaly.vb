@@ -62,7 +62,6 @@ Public Class YahooItaly
         Dim sMovieLink As String
         Dim lTheater As Integer
         Dim lMovie As Integer
-        Dim lTemp As Integer
 
         'Set-up MediaLibrary Tags
         oMediaLibrary.AddLocationTag(MOVIE_TIMES)
@@ -88,8 +87,7 @@ Public Class YahooItaly
             'add theater switch
             sTheater = asTheaterList(lTheater)
             ' Theatres not in the caller's list are skipped entirely.
-            lTemp = ArraySearch(asValidTheaters, sTheater)
-            If lTemp > -1 Then
+            If ArraySearch(asValidTheaters, sTheater) > -1 Then
                 'Theater=Valid
                 oLogFile.AddEntry("Creating Movie List for """ & sTheater & """")
 
