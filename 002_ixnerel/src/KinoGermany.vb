@@ -86,7 +86,7 @@ Public Class KinoGermany
         Dim sMovieURL As String
         Dim i As Integer
         Dim listcounter As Integer
-        Dim incomingkg As String
+        Dim programpath As String
 
         oMediaLibrary.AddLocationTag(MOVIE_TIMES)
         oMediaLibrary.AddMediaTag(sPosterImageTag)
@@ -105,16 +105,16 @@ Public Class KinoGermany
             'Check to see if you want this location's Movie data, if so grab it, if not, skip it.
             If Common.ArraySearch(asValidTheaters, sTheater) > -1 Then
                 oLogFile.AddEntry("Creating Movie List for """ & sTheater & """")
-                incomingkg = asTheaterCodeList(i)
+                programpath = asTheaterCodeList(i)
                 ' Future dates get the first two letters of the German weekday. For Wednesday
                 ' (index 3) "Mittwoch" adds "mi/". Today or past dates use the plain program page.
                 If Fix((dTargetDate - Now.Date).TotalDays) > 0 Then
-                    incomingkg = incomingkg & (DaysOfWeek(dTargetDate.DayOfWeek)).ToString.Substring(0, 2).ToLower & "/"
+                    programpath = programpath & (DaysOfWeek(dTargetDate.DayOfWeek)).ToString.Substring(0, 2).ToLower & "/"
                 End If
                 ' The cache name carries the city, the date and the theater index, so the index
                 ' must refer to the same theater on every run that day.
                 If Not (Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & i & THEATER_TEMP_EXT) = True) Then
-                    Common.SaveWebPageToFileCodePage(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & i & THEATER_TEMP_EXT, "http://www.kino.de/kinoprogramm/" & incomingkg, "ISO-8859-1", False)
+                    Common.SaveWebPageToFileCodePage(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & i & THEATER_TEMP_EXT, "http://www.kino.de/kinoprogramm/" & programpath, "ISO-8859-1", False)
                 End If
                 moviehtml = Common.ReadTextFileCodePage(sTempFolderPath & THEATER_TEMP_NAME & Common.CleanUpFileName(sCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & "-" & i & THEATER_TEMP_EXT, "ISO-8859-1")
                 moviehtml = Replace(moviehtml, vbCr, "")
@@ -289,9 +289,9 @@ Public Class KinoGermany
 
         If moviehtml.ToString.IndexOf("| Cast &amp;amp; Crew zum Film |") <= 0 Then
             'So, gotta make the url. Strip up to the last slash...
-            Dim g As Integer = url.LastIndexOf("/")
-            If g > 0 Then
-                Dim newcreditsurl As String = url.Substring(0, g) + "/credits" + url.Substring(g)
+            Dim lastslash As Integer = url.LastIndexOf("/")
+            If lastslash > 0 Then
+                Dim newcreditsurl As String = url.Substring(0, lastslash) + "/credits" + url.Substring(lastslash)
                 moviehtml = Common.SaveWebPageToStringCodePage(newcreditsurl, "ISO-8859-1", False)
             End If
         End If
@@ -337,10 +337,10 @@ Public Class KinoGermany
         ' From here moviehtml may be the trailer page, so no cast data is read from it afterwards.
         If moviehtml.ToString.IndexOf("| Trailer zum Film |") <= 0 Then
             'So, gotta make the url. Strip up to the last slash...
-            Dim g As Integer = url.LastIndexOf("/")
-            If g > 0 Then
-                Dim newcreditsurl As String = url.Substring(0, g) + "/trailer" + url.Substring(g)
-                moviehtml = Common.SaveWebPageToStringCodePage(newcreditsurl, "ISO-8859-1", False)
+            Dim lastslash As Integer = url.LastIndexOf("/")
+            If lastslash > 0 Then
+                Dim newtrailerurl As String = url.Substring(0, lastslash) + "/trailer" + url.Substring(lastslash)
+                moviehtml = Common.SaveWebPageToStringCodePage(newtrailerurl, "ISO-8859-1", False)
             End If
         End If
         ' The quoted value points to an XML file, and its first <url> is the trailer source.
