@@ -189,7 +189,7 @@ Public Class KinoGermany
     ''' after it. It returns "" when no times are found.
     ''' </summary>
     Private Function GetMovieTimes(ByVal moviehtml As String, ByVal title As String) As String
-        Dim movietimes As String = ""
+        Dim movietimes As String
 
         movietimes = Common.GetSubString(moviehtml, title & "</a>", "")
 
@@ -210,7 +210,7 @@ Public Class KinoGermany
     End Function
 
     Private Sub GetMoreMovieData(ByVal filepath As String, ByVal url As String)
-        Dim moviehtml As Object
+        Dim moviehtml As String
         Dim subhtml As Object
         Dim starringlist As String
         Dim runtime As String
@@ -287,7 +287,7 @@ Public Class KinoGermany
 
         'get the casting page
 
-        If moviehtml.ToString.IndexOf("| Cast &amp;amp; Crew zum Film |") <= 0 Then
+        If moviehtml.IndexOf("| Cast &amp;amp; Crew zum Film |") <= 0 Then
             'So, gotta make the url. Strip up to the last slash...
             Dim lastslash As Integer = url.LastIndexOf("/")
             If lastslash > 0 Then
@@ -335,7 +335,7 @@ Public Class KinoGermany
 
         trailersrc = "N/A"
         ' From here moviehtml may be the trailer page, so no cast data is read from it afterwards.
-        If moviehtml.ToString.IndexOf("| Trailer zum Film |") <= 0 Then
+        If moviehtml.IndexOf("| Trailer zum Film |") <= 0 Then
             'So, gotta make the url. Strip up to the last slash...
             Dim lastslash As Integer = url.LastIndexOf("/")
             If lastslash > 0 Then
