@@ -42,7 +42,7 @@ Public Class KinoGermanyTheaterList
     ''' file is parsed.
     ''' </summary>
     Private Sub CreateTheaterList()
-        Dim sXTemp1, sTemp1, sTemp5 As Object
+        Dim sOption, sTemp1, sTemp5 As Object
 
         '-- Download Web Site Unless it Already Exists
         If FileExists(sTempFolderPath & THEATER_TEMP_NAME & CleanUpFileName(sCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT) = False Then
@@ -83,7 +83,7 @@ Public Class KinoGermanyTheaterList
             sTemp5 = GetSubString(sTemp1, "<option", "</option")
             ' The raw option text is kept so the value attribute can be read after sTemp5 has been
             ' cut down to the name.
-            sXTemp1 = sTemp5
+            sOption = sTemp5
             If sTemp5 <> "N/A" Then
                 ' This removes the option just read, so the next pass finds the next one. Replace
                 ' removes every identical copy, so a duplicated option is listed only once.
@@ -100,11 +100,11 @@ Public Class KinoGermanyTheaterList
                 asTheaterList(UpBound(asTheaterList)) = CleanUpHtmlText(sTemp5).Trim()
 
                 '-- Get the Theater Code
-                sXTemp1 = GetSubString(sXTemp1, "value=""", """")
+                sOption = GetSubString(sOption, "value=""", """")
                 '-- Increase the Theater Array
                 ReDim Preserve asTheaterCodeList(UpBound(asTheaterCodeList) + 1)
                 ' The name and code are appended in the same pass, so their indexes stay aligned.
-                asTheaterCodeList(UpBound(asTheaterCodeList)) = sXTemp1.ToString.Trim()
+                asTheaterCodeList(UpBound(asTheaterCodeList)) = sOption.ToString.Trim()
             End If
         Loop While sTemp5 <> "N/A"
     End Sub
