@@ -42,7 +42,7 @@ Public Class KinoGermanyTheaterList
     ''' file is parsed.
     ''' </summary>
     Private Sub CreateTheaterList()
-        Dim sOption, sTemp1, sTemp5 As Object
+        Dim sOption, sTemp1, sTemp5 As String
 
         '-- Download Web Site Unless it Already Exists
         If FileExists(sTempFolderPath & THEATER_TEMP_NAME & CleanUpFileName(sCityLocation) & "-" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT) = False Then
@@ -104,7 +104,7 @@ Public Class KinoGermanyTheaterList
                 '-- Increase the Theater Array
                 ReDim Preserve asTheaterCodeList(UpBound(asTheaterCodeList) + 1)
                 ' The name and code are appended in the same pass, so their indexes stay aligned.
-                asTheaterCodeList(UpBound(asTheaterCodeList)) = sOption.ToString.Trim()
+                asTheaterCodeList(UpBound(asTheaterCodeList)) = sOption.Trim()
             End If
         Loop While sTemp5 <> "N/A"
     End Sub
