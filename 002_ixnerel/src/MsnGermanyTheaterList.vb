@@ -14,7 +14,7 @@ Public Class MsnGermanyTheaterList
 	End Sub
 
 	Private Sub CreateTheaterList()
-		Dim sTempString, sContents, sNextPageFlag, iPageIndex
+		Dim sTempString, sContents, sNextPageFlag, iPageIndex, sOption
 
 		'Get the list of theaters from the HTML web site
 		If Common.FileExists(sTempFolderPath & THEATER_TEMP_NAME & sCityLocation & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT) = False Then
@@ -55,7 +55,7 @@ Public Class MsnGermanyTheaterList
 		Do
 			sTempString = Common.GetSubString(sContents, "<option", "</option")
 
-			sNextPageFlag = sTempString
+			sOption = sTempString
 
 			If sTempString <> "N/A" Then
 				sContents = Replace(sContents, "<option" & Common.GetSubString(sContents, "<option", "</option") & "</option", "")
@@ -70,10 +70,10 @@ Public Class MsnGermanyTheaterList
 				ReDim Preserve asTheaterList(Common.UpBound(asTheaterList, 1) + 1)
 				asTheaterList(Common.UpBound(asTheaterList, 1)) = Common.CleanUpHtmlText(sTempString)
 
-				sNextPageFlag = Common.GetSubString(sNextPageFlag, "value=""", """")
+				sOption = Common.GetSubString(sOption, "value=""", """")
 
 				ReDim Preserve asTheaterCodeList(Common.UpBound(asTheaterCodeList, 1) + 1)
-				asTheaterCodeList(Common.UpBound(asTheaterCodeList, 1)) = sNextPageFlag
+				asTheaterCodeList(Common.UpBound(asTheaterCodeList, 1)) = sOption
 			End If
 
 		Loop While sTempString <> "N/A"
