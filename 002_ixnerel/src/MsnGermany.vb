@@ -351,12 +351,12 @@ Public Class MsnGermany
         Dim asTempArray() As String             'Temp Array
         Dim sTempVar As String                  'Temp var
         Dim sSearchPattern As String            'Search Pattern
-        Dim sStartTag As String                 'Start Tag
+        Dim sUrlSuffix As String                'Url suffix
 
         '-- Set the Search Pattern
         sSearchPattern = "MSNContentPlayerSmall.swf?phpURL="
         ' This text is appended as it stands to the end of the trailer URL.
-        sStartTag = "&sk=zwfrtz"
+        sUrlSuffix = "&sk=zwfrtz"
 
         '-- Read the Current Data File
         Dim sMsnGermanyHtml As String = ReadTextFileUTF8(filepath)
@@ -451,7 +451,7 @@ Public Class MsnGermany
             sTemp3 = GetSubString(sTemp1, "", "&ISDNVideo")
             sTemp4 = GetSubString(sTemp1, "&DSLVideo=", "")
             '-- Url
-            sTemp2 = CleanUpHTMLURL(sTemp3) & "/?file=" & CleanUpHTMLURL(sTemp4) & sStartTag
+            sTemp2 = CleanUpHTMLURL(sTemp3) & "/?file=" & CleanUpHTMLURL(sTemp4) & sUrlSuffix
             If sTemp3 <> "N/A" And sTemp4 <> "N/A" Then
                 If sDownloadFile Then
                     ' A trailer already saved under the cleaned title is reused without
