@@ -344,7 +344,7 @@ Public Class MsnGermany
         '*************************************************
         '*  Local Variables
         '*************************************************
-        Dim sTemp1 As Object                    'Temp 1
+        Dim sTemp1 As String                    'Temp 1
         Dim sTemp2 As Object                    'Temp 2
         Dim sTemp3 As Object                    'Temp 3
         Dim sTemp4 As Object                    'Temp 4
@@ -392,7 +392,7 @@ Public Class MsnGermany
         sTemp1 = GetSubString(sTemp1, "Inhalt</h2>", "<h2")
         If sTemp1 <> "N/A" Then
             '-- Clean it up
-            asTempArray = Split(sTemp1.ToString, "<p>")
+            asTempArray = Split(sTemp1, "<p>")
             '-- sets up our string as blank to remove junk and pass into our media library
             sTemp1 = ""
             For Each sTempVar In asTempArray
@@ -423,9 +423,9 @@ Public Class MsnGermany
         sTemp1 = GetSubString(sTemp1, "</li>", "</ul")
         If sTemp1 <> "N/A" Then
             '-- Clean it up
-            sTemp1 = sTemp1.ToString.Replace("</li>", ",")
+            sTemp1 = sTemp1.Replace("</li>", ",")
             sTemp1 = StripAnyHTML(sTemp1)
-            asTempArray = sTemp1.ToString.Split(","c)
+            asTempArray = sTemp1.Split(","c)
             '-- sets up our string as blank to remove junk and pass into our media library
             sTemp1 = ""
             For Each sTempVar In asTempArray
@@ -434,10 +434,10 @@ Public Class MsnGermany
                 End If
             Next sTempVar
             '-- Remove the last comma
-            If sTemp1.ToString.EndsWith(",") Then
+            If sTemp1.EndsWith(",") Then
                 ' The EndsWith test also keeps Substring from being given a length of -1 when no
                 ' names were kept.
-                sTemp1 = sTemp1.ToString.Substring(0, sTemp1.ToString.Length - 1)
+                sTemp1 = sTemp1.Substring(0, sTemp1.Length - 1)
             End If
             oMediaLibrary.AddMediaValue(sTitle, STARRING, CleanUpHtmlText(Trim(sTemp1)))
         End If
