@@ -27,16 +27,16 @@ Public Class FlicksNZTheaterList
 
         vTemp1 = ReadTextFile(sTempFolderPath & "FlicksNZ-TheaterList-" & ".tmp")
         ' The city's section starts at its drawer handle and ends at the next "</div".
-        vTemp1 = GetSubString(CStr(vTemp1), "<a class=""drawer-handle "">" & sCityLocation, "</div")
+        vTemp1 = GetSubString(vTemp1, "<a class=""drawer-handle "">" & sCityLocation, "</div")
 
         If vTemp1 <> "N/A" Then
             Do
-                vTemp1 = GetSubString(CStr(vTemp1), "<li", "")
-                vTemp2 = GetSubString(CStr(vTemp1), ">", "</li>")
+                vTemp1 = GetSubString(vTemp1, "<li", "")
+                vTemp2 = GetSubString(vTemp1, ">", "</li>")
 
-                vUrlId = GetSubString(CStr(vTemp2), "<a href=""", """")
+                vUrlId = GetSubString(vTemp2, "<a href=""", """")
 
-                vTemp2 = GetSubString(CStr(vTemp2), """>", "<")
+                vTemp2 = GetSubString(vTemp2, """>", "<")
                 ' "&nbsp;" is replaced before the duplicate check, so names differing only by it
                 ' count as equal.
                 vTemp2 = Replace(vTemp2, "&nbsp;", " ")
