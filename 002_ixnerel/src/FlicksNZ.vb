@@ -63,9 +63,9 @@ Public Class FlicksNZ
     End Sub
 	'---------------------------------------------------------------
 	Public Sub GetMovieData()
-		Dim sTemp1 As String
+		Dim sMovieUrl As String
 		Dim m As Integer, n As Integer
-		Dim sTemp2 As String
+		Dim sTheaterHtml As String
 		Dim sMovieFilePath As String
 
         ' Tags are registered before any value is added under them.
@@ -92,16 +92,16 @@ Public Class FlicksNZ
                     SaveWebPageToFileUTF8(sTempFolderPath & "FlicksNZ-TheaterList--" & Common.CleanUpFileName(sTheater) & TEMP_FILE_EXT, "http://www.flicks.co.nz" & asTheaterCodeList(m), False)
 				End If
 
-                sTemp2 = ReadTextFileUTF8(sTempFolderPath & "FlicksNZ-TheaterList--" & Common.CleanUpFileName(sTheater) & TEMP_FILE_EXT)
+                sTheaterHtml = ReadTextFileUTF8(sTempFolderPath & "FlicksNZ-TheaterList--" & Common.CleanUpFileName(sTheater) & TEMP_FILE_EXT)
                 ' Line breaks are removed so that start and end markers still match when the HTML
                 ' wraps between them.
-                sTemp2 = Replace(sTemp2, Chr(13), "")
-                sTemp2 = Replace(sTemp2, Chr(10), "")
+                sTheaterHtml = Replace(sTheaterHtml, Chr(13), "")
+                sTheaterHtml = Replace(sTheaterHtml, Chr(10), "")
                 ' Keeps only the target day's table. The page labels the current weekday "today"
                 ' instead of by name.
-                sTemp2 = GetSubString(sTemp2, "id=""" & DayOfWeekNZ(dTargetDate.DayOfWeek) & """>", "</table")
+                sTheaterHtml = GetSubString(sTheaterHtml, "id=""" & DayOfWeekNZ(dTargetDate.DayOfWeek) & """>", "</table")
 
-				GetMovieList(sTemp2)
+				GetMovieList(sTheaterHtml)
 
 				' Index n lines up across asMovieList, asMovieUrl and asMovieTime, which
 				' GetMovieList fills together.
@@ -115,12 +115,12 @@ Public Class FlicksNZ
 					' gets another location entry.
 					If Not oMediaLibrary.MediaExists(sTitle) Then
                         oMediaLibrary.AddMedia(sTitle)
-						sTemp1 = "http://www.flicks.co.nz" & asMovieUrl(n)
+						sMovieUrl = "http://www.flicks.co.nz" & asMovieUrl(n)
                         ' The cache file is keyed by the cleaned title, not the URL.
                         sMovieFilePath = sTempFolderPath & CleanUpFileName(sTitle) & TEMP_FILE_EXT
 
 						If Not FileExists(sMovieFilePath) Then
-                            SaveWebPageToFileUTF8(sMovieFilePath, sTemp1, False)
+                            SaveWebPageToFileUTF8(sMovieFilePath, sMovieUrl, False)
 						End If
 
 						GetMoreMovieData(sMovieFilePath)
