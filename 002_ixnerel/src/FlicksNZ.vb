@@ -165,7 +165,7 @@ Public Class FlicksNZ
                 ' These rows hold only a link, so the times come from the linked page.
                 If oTemp4.ToString.IndexOf("Playing today, click for times") > 0 Then
                     Dim oMovieUrl = GetSubString(oTemp4, "<a href=""", """").Trim()
-                    oTemp4 = GetMovieTimes(oMovieUrl, CType(oTemp2, String))
+                    oTemp4 = GetMovieTimes(oMovieUrl, oTemp2)
                 Else
                     oTemp4 = StripAnyHTML(oTemp4).Trim()
                     oTemp4 = CleanUpHtmlText(oTemp4)
@@ -211,17 +211,17 @@ Public Class FlicksNZ
         ' Non-breaking spaces become plain spaces so that the "Sat 5" style day marker below can
         ' match.
         oTemp3 = Replace(oTemp3, Chr(160), " ")
-        oTemp3 = CleanUpHtmlText(CStr(oTemp3))
+        oTemp3 = CleanUpHtmlText(oTemp3)
 
         ' The end marker includes exact whitespace, so any change in the page's indentation breaks
         ' this match.
-        oTemp3 = GetSubString(CStr(oTemp3), """>" & movietitle & "<", "</table>                </td>              </tr>            </table>")
+        oTemp3 = GetSubString(oTemp3, """>" & movietitle & "<", "</table>                </td>              </tr>            </table>")
 
         ' Three-letter day name plus the day number with no leading zero, e.g. a Saturday the 5th
         ' gives "Sat 5".
         Dim sDayOfWeek = DaysOfWeek(dTargetDate.DayOfWeek).ToString.Substring(0, 3) & " " & dTargetDate.Day
 
-        Dim oMovieTimes As Object = GetSubString(CStr(oTemp3), "class=""SessionDay"">" & sDayOfWeek, "</table>")
+        Dim oMovieTimes As Object = GetSubString(oTemp3, "class=""SessionDay"">" & sDayOfWeek, "</table>")
         If oMovieTimes <> "N/A" Then
             oMovieTimes = GetSubString(oMovieTimes, ">", "")
             oMovieTimes = StripAnyHTML(oMovieTimes)
@@ -235,7 +235,7 @@ Public Class FlicksNZ
             oMovieTimes = Replace(oMovieTimes, "*", "")
         End If
 
-        Return CStr(oMovieTimes)
+        Return oMovieTimes
 
     End Function
     '---------------------------------------------------------------
@@ -256,16 +256,16 @@ Public Class FlicksNZ
         Dim oTemp As Object = htmlText
         ' The audience rating is preferred. The Flicks review grade is used only when it is
         ' absent.
-        oTemp = GetSubString(CStr(oTemp), "The People's Reviews</a>", "</span")
+        oTemp = GetSubString(oTemp, "The People's Reviews</a>", "</span")
         If oTemp <> "N/A" Then
             oTemp = StripAnyHTML(oTemp).Trim()
-            oTemp = CleanUpHtmlText(Trim(CStr(oTemp)))
+            oTemp = CleanUpHtmlText(Trim(oTemp))
             ' Val reads the leading number, e.g. "3.5 stars" gives "3.5/5". Text with no leading
             ' number gives "0/5".
             oMediaLibrary.AddMediaValue(sTitle, CRITICS_GRADE, Val(oTemp) & "/5")
         Else
             oTemp = htmlText
-            oTemp = GetSubString(CStr(oTemp), "Flicks Review</a>", "</span")
+            oTemp = GetSubString(oTemp, "Flicks Review</a>", "</span")
             If oTemp <> "N/A" Then
                 oTemp = StripAnyHTML(oTemp).Trim()
                 oTemp = CleanUpHtmlText(Trim(oTemp))
@@ -274,23 +274,23 @@ Public Class FlicksNZ
         End If
 
         oTemp = htmlText
-        oTemp = GetSubString(CStr(oTemp), "<div class=""left"">", "</div")
+        oTemp = GetSubString(oTemp, "<div class=""left"">", "</div")
         If oTemp <> "N/A" Then
             oTemp = StripAnyHTML(oTemp)
-            oTemp = CleanUpHtmlText(Trim(CStr(oTemp))).Trim()
+            oTemp = CleanUpHtmlText(Trim(oTemp)).Trim()
 
             ' Cuts off the trailing " [source: ...]" credit.
             If oTemp.ToString.IndexOf(" [source: ") > 0 Then
                 oTemp = GetSubString(oTemp, "", " [source: ")
             End If
-            oMediaLibrary.AddMediaValue(sTitle, PLOT_OUTLINE, CStr(oTemp))
+            oMediaLibrary.AddMediaValue(sTitle, PLOT_OUTLINE, oTemp)
         End If
 
         oTemp = htmlText
-        oTemp = GetSubString(CStr(oTemp), "<strong>Directed by</strong>", "</p")
+        oTemp = GetSubString(oTemp, "<strong>Directed by</strong>", "</p")
         If oTemp <> "N/A" Then
             oTemp = StripAnyHTML(oTemp).Trim()
-            oTemp = CleanUpHtmlText(Trim(CStr(oTemp))).Trim()
+            oTemp = CleanUpHtmlText(Trim(oTemp)).Trim()
             ' Drops trailing bracketed notes after the names.
             If oTemp.ToString.IndexOf(" (") > 0 Then
                 oTemp = GetSubString(oTemp, "", " (")
@@ -298,28 +298,28 @@ Public Class FlicksNZ
             If oTemp.ToString.IndexOf(" [") > 0 Then
                 oTemp = GetSubString(oTemp, "", " [")
             End If
-            oMediaLibrary.AddMediaValue(sTitle, DIRECTOR, CStr(oTemp))
+            oMediaLibrary.AddMediaValue(sTitle, DIRECTOR, oTemp)
         End If
 
         oTemp = htmlText
-        oTemp = GetSubString(CStr(oTemp), "<strong>Starring</strong>", "</p")
+        oTemp = GetSubString(oTemp, "<strong>Starring</strong>", "</p")
         If oTemp <> "N/A" Then
             oTemp = StripAnyHTML(oTemp).Trim()
-            oTemp = CleanUpHtmlText(Trim(CStr(oTemp))).Trim()
+            oTemp = CleanUpHtmlText(Trim(oTemp)).Trim()
             If oTemp.ToString.IndexOf(" ('") > 0 Then
                 oTemp = GetSubString(oTemp, "", " ('")
             End If
             If oTemp.ToString.IndexOf(" [") > 0 Then
                 oTemp = GetSubString(oTemp, "", " [")
             End If
-            oMediaLibrary.AddMediaValue(sTitle, STARRING, CStr(oTemp))
+            oMediaLibrary.AddMediaValue(sTitle, STARRING, oTemp)
         End If
 
         oTemp = htmlText
-        oTemp = GetSubStringLastFirst(CStr(oTemp), "<p class=""details"">", "</p")
+        oTemp = GetSubStringLastFirst(oTemp, "<p class=""details"">", "</p")
         If oTemp <> "N/A" Then
             oTemp = StripAnyHTML(oTemp).Trim()
-            oTemp = CleanUpHtmlText(Trim(CStr(oTemp))).Trim()
+            oTemp = CleanUpHtmlText(Trim(oTemp)).Trim()
             Dim str() As String = oTemp.ToString.Split("|")
             ' Values are stored only when there are exactly four "|" fields. The third field holds
             ' an origin rather than a rating when it starts with "origin:".
@@ -336,7 +336,7 @@ Public Class FlicksNZ
         oTemp = htmlText
         ' The end marker is excluded, so ".flv" is appended again, e.g. file:"a/b.flv gives
         ' "a/b.flv".
-        oTemp = GetSubString(CStr(oTemp), "[""Trailer""]", ".flv")
+        oTemp = GetSubString(oTemp, "[""Trailer""]", ".flv")
         If oTemp <> "N/A" Then
             Dim oTemp2 = GetSubString(oTemp, "file:""", "") & ".flv"
             oMediaLibrary.AddMediaValue(sTitle, sTrailerMovieTag, oTemp2)
