@@ -338,8 +338,7 @@ Public Class FlicksNZ
         ' "a/b.flv".
         oTemp = GetSubString(oTemp, "[""Trailer""]", ".flv")
         If oTemp <> "N/A" Then
-            Dim oTemp2 = GetSubString(oTemp, "file:""", "") & ".flv"
-            oMediaLibrary.AddMediaValue(sTitle, sTrailerMovieTag, oTemp2)
+            oMediaLibrary.AddMediaValue(sTitle, sTrailerMovieTag, GetSubString(oTemp, "file:""", "") & ".flv")
             oMediaLibrary.AddMediaValue(sTitle, TRAILER_AVAILABLE, "Yes")
         End If
     End Sub
