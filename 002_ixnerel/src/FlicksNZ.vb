@@ -138,10 +138,10 @@ Public Class FlicksNZ
 
     '---------------------------------------------------------------
     Private Sub GetMovieList(ByVal moviehtml As String)
-        Dim oTemp1 As Object
-        Dim oTemp2 As Object
-        Dim oTemp3 As Object
-        Dim oTemp4 As Object
+        Dim oRow As Object
+        Dim oTitle As Object
+        Dim oUrl As Object
+        Dim oTimes As Object
 
         ' Cleared so the previous theater's films don't carry over.
         asMovieList = Nothing
@@ -152,48 +152,48 @@ Public Class FlicksNZ
             ' Each pass moves past the next title cell. "N/A" means no further row was found and
             ' ends the loop.
             moviehtml = GetSubString(moviehtml, "<td class=""title"">", "")
-            oTemp1 = GetSubString(moviehtml, "", "</tr")
+            oRow = GetSubString(moviehtml, "", "</tr")
 
-            If Not oTemp1 = "N/A" Then
-                oTemp2 = GetSubString(oTemp1, "", "</a")
-                oTemp2 = StripAnyHTML(oTemp2).Trim()
-                oTemp2 = CleanUpHtmlText(oTemp2)
+            If Not oRow = "N/A" Then
+                oTitle = GetSubString(oRow, "", "</a")
+                oTitle = StripAnyHTML(oTitle).Trim()
+                oTitle = CleanUpHtmlText(oTitle)
 
-                oTemp3 = GetSubString(oTemp1, "<a href=""", """").Trim()
+                oUrl = GetSubString(oRow, "<a href=""", """").Trim()
 
-                oTemp4 = GetSubString(oTemp1, "<td class=""movie-session-times"">", "")
+                oTimes = GetSubString(oRow, "<td class=""movie-session-times"">", "")
                 ' These rows hold only a link, so the times come from the linked page.
-                If oTemp4.ToString.IndexOf("Playing today, click for times") > 0 Then
-                    Dim oMovieUrl = GetSubString(oTemp4, "<a href=""", """").Trim()
-                    oTemp4 = GetMovieTimes(oMovieUrl, oTemp2)
+                If oTimes.ToString.IndexOf("Playing today, click for times") > 0 Then
+                    Dim oMovieUrl = GetSubString(oTimes, "<a href=""", """").Trim()
+                    oTimes = GetMovieTimes(oMovieUrl, oTitle)
                 Else
-                    oTemp4 = StripAnyHTML(oTemp4).Trim()
-                    oTemp4 = CleanUpHtmlText(oTemp4)
+                    oTimes = StripAnyHTML(oTimes).Trim()
+                    oTimes = CleanUpHtmlText(oTimes)
 
                     ' Joins the comma-separated times with single spaces and drops empty items,
                     ' e.g. "1:00pm, 3:30pm, " becomes "1:00pm 3:30pm".
-                    Dim vals = oTemp4.ToString.Split(",")
-                    oTemp4 = ""
+                    Dim vals = oTimes.ToString.Split(",")
+                    oTimes = ""
                     For Each sVal In vals
                         If sVal.Trim <> "" Then
-                            oTemp4 += sVal.Trim + " "
+                            oTimes += sVal.Trim + " "
                         End If
                     Next
-                    If oTemp4.ToString.EndsWith(" ") Then
-                        oTemp4 = oTemp4.ToString.Substring(0, oTemp4.ToString.Length - 1)
+                    If oTimes.ToString.EndsWith(" ") Then
+                        oTimes = oTimes.ToString.Substring(0, oTimes.ToString.Length - 1)
                     End If
                 End If
 
                 ReDim Preserve asMovieList(UpBound(asMovieList, 1) + 1)
-                asMovieList(UpBound(asMovieList, 1)) = oTemp2
+                asMovieList(UpBound(asMovieList, 1)) = oTitle
 
                 ReDim Preserve asMovieUrl(UpBound(asMovieUrl, 1) + 1)
-                asMovieUrl(UpBound(asMovieUrl, 1)) = oTemp3
+                asMovieUrl(UpBound(asMovieUrl, 1)) = oUrl
 
                 ReDim Preserve asMovieTime(UpBound(asMovieTime, 1) + 1)
-                asMovieTime(UpBound(asMovieTime, 1)) = oTemp4
+                asMovieTime(UpBound(asMovieTime, 1)) = oTimes
             End If
-        Loop Until oTemp1 = "N/A"
+        Loop Until oRow = "N/A"
     End Sub
 
     ''' <summary>
@@ -205,23 +205,23 @@ Public Class FlicksNZ
             SaveWebPageToFileUTF8(sTempFolderPath & "FlicksNZ-TheaterList--" & Common.CleanUpFileName(url) & TEMP_FILE_EXT, "http://www.flicks.co.nz" & url, False)
         End If
 
-        Dim oTemp3 As Object = ReadTextFileUTF8(sTempFolderPath & "FlicksNZ-TheaterList--" & Common.CleanUpFileName(url) & TEMP_FILE_EXT)
-        oTemp3 = Replace(oTemp3, Chr(13), "")
-        oTemp3 = Replace(oTemp3, Chr(10), "")
+        Dim oPage As Object = ReadTextFileUTF8(sTempFolderPath & "FlicksNZ-TheaterList--" & Common.CleanUpFileName(url) & TEMP_FILE_EXT)
+        oPage = Replace(oPage, Chr(13), "")
+        oPage = Replace(oPage, Chr(10), "")
         ' Non-breaking spaces become plain spaces so that the "Sat 5" style day marker below can
         ' match.
-        oTemp3 = Replace(oTemp3, Chr(160), " ")
-        oTemp3 = CleanUpHtmlText(oTemp3)
+        oPage = Replace(oPage, Chr(160), " ")
+        oPage = CleanUpHtmlText(oPage)
 
         ' The end marker includes exact whitespace, so any change in the page's indentation breaks
         ' this match.
-        oTemp3 = GetSubString(oTemp3, """>" & movietitle & "<", "</table>                </td>              </tr>            </table>")
+        oPage = GetSubString(oPage, """>" & movietitle & "<", "</table>                </td>              </tr>            </table>")
 
         ' Three-letter day name plus the day number with no leading zero, e.g. a Saturday the 5th
         ' gives "Sat 5".
         Dim sDayOfWeek = DaysOfWeek(dTargetDate.DayOfWeek).ToString.Substring(0, 3) & " " & dTargetDate.Day
 
-        Dim oMovieTimes As Object = GetSubString(oTemp3, "class=""SessionDay"">" & sDayOfWeek, "</table>")
+        Dim oMovieTimes As Object = GetSubString(oPage, "class=""SessionDay"">" & sDayOfWeek, "</table>")
         If oMovieTimes <> "N/A" Then
             oMovieTimes = GetSubString(oMovieTimes, ">", "")
             oMovieTimes = StripAnyHTML(oMovieTimes)
