@@ -85,6 +85,7 @@ Public Class BioGuidenSweden
                 Dim strStart As String = "<div class=""resultat clearfix"">"
                 Dim strMovieName As String
                 Dim strMovieLink As String
+                Dim strMoviePage As String
 
                 ' The listing loop ends only when GetSubString yields "N/A". Each pass cuts the
                 ' page text to just past the next film result block.
@@ -100,15 +101,14 @@ Public Class BioGuidenSweden
 
                     'Get Movie Link
                     strMovieLink = GetSubString(sHTMLText, "", """")
-                    ' The variable now holds the film page's HTML, not the link.
-                    strMovieLink = SaveWebPageToStringUTF8("http://www.bioguiden.se/" & strMovieLink, True)
+                    strMoviePage = SaveWebPageToStringUTF8("http://www.bioguiden.se/" & strMovieLink, True)
 
                     ' The Start and End markers wrap each film's scraped sections. GetMovieList
                     ' reads the title from the Start marker up to " -->", and later lookups use
                     ' these markers to cut out one film's block.
                     sPostersTXT &= "<!-- Start IXNEREL " & strMovieName & " -->" & vbCrLf
-                    sPostersTXT &= GetSubString(strMovieLink, "<!-- begin imageGallery/Trailer -->", "<!-- end imageGallery -->")
-                    sPostersTXT &= GetSubString(strMovieLink, "<!-- begin oversikt -->", "<!-- end oversikt -->")
+                    sPostersTXT &= GetSubString(strMoviePage, "<!-- begin imageGallery/Trailer -->", "<!-- end imageGallery -->")
+                    sPostersTXT &= GetSubString(strMoviePage, "<!-- begin oversikt -->", "<!-- end oversikt -->")
                     sPostersTXT &= "<!-- End IXNEREL " & strMovieName & " -->" & vbCrLf
 
                     sHTMLText = GetSubString(sHTMLText, strStart, "")
