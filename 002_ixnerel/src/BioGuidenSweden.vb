@@ -59,9 +59,9 @@ Public Class BioGuidenSweden
     End Sub
 
     Public Sub GetMovieData()
-        Dim sPostersTXT As String = ""
+        Dim sListingsTXT As String = ""
         Dim sHTMLText As String
-        Dim sTheaterHTML As String
+        Dim sMovieHTML As String
         Dim I As Integer
         Dim J As Integer
 
@@ -106,20 +106,20 @@ Public Class BioGuidenSweden
                     ' The Start and End markers wrap each film's scraped sections. GetMovieList
                     ' reads the title from the Start marker up to " -->", and later lookups use
                     ' these markers to cut out one film's block.
-                    sPostersTXT &= "<!-- Start IXNEREL " & strMovieName & " -->" & vbCrLf
-                    sPostersTXT &= GetSubString(strMoviePage, "<!-- begin imageGallery/Trailer -->", "<!-- end imageGallery -->")
-                    sPostersTXT &= GetSubString(strMoviePage, "<!-- begin oversikt -->", "<!-- end oversikt -->")
-                    sPostersTXT &= "<!-- End IXNEREL " & strMovieName & " -->" & vbCrLf
+                    sListingsTXT &= "<!-- Start IXNEREL " & strMovieName & " -->" & vbCrLf
+                    sListingsTXT &= GetSubString(strMoviePage, "<!-- begin imageGallery/Trailer -->", "<!-- end imageGallery -->")
+                    sListingsTXT &= GetSubString(strMoviePage, "<!-- begin oversikt -->", "<!-- end oversikt -->")
+                    sListingsTXT &= "<!-- End IXNEREL " & strMovieName & " -->" & vbCrLf
 
                     sHTMLText = GetSubString(sHTMLText, strStart, "")
                 Loop
 
-                WriteTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & CityId & "_" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, True, sPostersTXT)
-                sPostersTXT = ""
+                WriteTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & CityId & "_" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, True, sListingsTXT)
+                sListingsTXT = ""
             End If
-            sPostersTXT = ReadTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & CityId & "_" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+            sListingsTXT = ReadTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & CityId & "_" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
             ' Line breaks are removed so later tag searches run over one continuous string.
-            sPostersTXT = Replace(Replace(sPostersTXT, vbCr, ""), vbLf, "")
+            sListingsTXT = Replace(Replace(sListingsTXT, vbCr, ""), vbLf, "")
 
             For I = 0 To UpBound(asTheaterList, 1)
                 sTheater = asTheaterList(I)
@@ -127,14 +127,14 @@ Public Class BioGuidenSweden
                 ' ignored.
                 If ArraySearch(asValidTheaters, sTheater) > -1 Then
                     oLogFile.AddEntry("Creating Movie List for """ & sTheater & """")
-                    Call GetMovieList(sPostersTXT)
+                    Call GetMovieList(sListingsTXT)
                     For J = 0 To UpBound(asMovieList, 1)
                         sTitle = asMovieList(J)
-                        sTheaterHTML = sPostersTXT
+                        sMovieHTML = sListingsTXT
                         ' The marker is closed with " -->" so a longer title that starts with this one
                         ' is not matched.
-                        sTheaterHTML = GetSubString(sTheaterHTML, "<!-- Start IXNEREL " & sTitle & " -->", "<!-- End IXNEREL")
-                        Dim sMovieTimes As String = GetMovieTimes(sTheaterHTML)
+                        sMovieHTML = GetSubString(sMovieHTML, "<!-- Start IXNEREL " & sTitle & " -->", "<!-- End IXNEREL")
+                        Dim sMovieTimes As String = GetMovieTimes(sMovieHTML)
 
                         ' An empty result means no showtimes on the target date at this theater.
                         ' Such a film is not recorded.
@@ -150,7 +150,7 @@ Public Class BioGuidenSweden
                             ' show it.
                             If oMediaLibrary.MediaExists(sTitle) = False Then
                                 oMediaLibrary.AddMedia(sTitle)
-                                GetMoreMovieData(sTheaterHTML)
+                                GetMoreMovieData(sMovieHTML)
                             End If
                         End If
                     Next
