@@ -115,7 +115,6 @@ Public Class BioGuidenSweden
                 Loop
 
                 WriteTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & CityId & "_" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, True, sListingsTXT)
-                sListingsTXT = ""
             End If
             sListingsTXT = ReadTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & CityId & "_" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
             ' Line breaks are removed so later tag searches run over one continuous string.
@@ -202,7 +201,6 @@ Public Class BioGuidenSweden
     Private Function GetMovieTimes(ByVal moviehtml As String) As String
         Dim sMovieTimes As Object
         Dim sContents As String
-        Dim sTemp As Object
 
         'Pull bill information
         'Start Positions
@@ -217,8 +215,7 @@ Public Class BioGuidenSweden
                     ' Each entry starts with a yyyy-MM-dd date, which is 10 characters. The
                     ' remainder up to the theater name, trimmed, is the time.
                     If sContents.StartsWith(Format(dTargetDate, "yyyy-MM-dd")) = True Then
-                        sTemp = sContents.Substring(10, sContents.Length - 10).Trim
-                        sMovieTimes += sTemp & ","
+                        sMovieTimes += sContents.Substring(10, sContents.Length - 10).Trim & ","
                     End If
                 End If
 
