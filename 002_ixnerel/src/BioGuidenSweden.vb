@@ -238,12 +238,12 @@ Public Class BioGuidenSweden
     ''' skipped.
     ''' </summary>
     Private Sub GetMoreMovieData(ByVal htmltext As String)
-        Dim sTemp As Object
+        Dim sTemp As String
 
         sTemp = htmltext
         sTemp = GetSubString(sTemp, "<strong>Originaltitel</strong> -", "</li")
         If sTemp <> "N/A" Then
-            oMediaLibrary.AddMediaAlias(sTitle, Trim(CStr(sTemp)))
+            oMediaLibrary.AddMediaAlias(sTitle, Trim(sTemp))
         End If
 
         sTemp = htmltext
@@ -251,32 +251,32 @@ Public Class BioGuidenSweden
         If sTemp <> "N/A" Then
             ' The plot is stored with its HTML tags stripped.
             sTemp = StripAnyHTML(sTemp)
-            oMediaLibrary.AddMediaValue(sTitle, PLOT_OUTLINE, Trim(CStr(sTemp)))
+            oMediaLibrary.AddMediaValue(sTitle, PLOT_OUTLINE, Trim(sTemp))
         End If
 
         sTemp = htmltext
         sTemp = GetSubString(sTemp, "<strong>Premiärdatum</strong> -", "</li")
         If sTemp <> "N/A" Then
-            oMediaLibrary.AddMediaValue(sTitle, RELEASE_DATE, Trim(CStr(sTemp)))
+            oMediaLibrary.AddMediaValue(sTitle, RELEASE_DATE, Trim(sTemp))
         End If
 
         sTemp = htmltext
         sTemp = GetSubString(sTemp, "<strong>Regi</strong> -", "</li")
         If sTemp <> "N/A" Then
-            oMediaLibrary.AddMediaValue(sTitle, DIRECTOR, Trim(CStr(sTemp)))
+            oMediaLibrary.AddMediaValue(sTitle, DIRECTOR, Trim(sTemp))
         End If
 
 
         sTemp = htmltext
         sTemp = GetSubString(sTemp, "<strong>Genre</strong> -", "</li")
         If sTemp <> "N/A" Then
-            oMediaLibrary.AddMediaValue(sTitle, GENRE, Trim(CStr(sTemp)))
+            oMediaLibrary.AddMediaValue(sTitle, GENRE, Trim(sTemp))
         End If
 
         sTemp = htmltext
         sTemp = GetSubString(sTemp, "I rollerna:</strong><br />", "</p")
         If sTemp <> "N/A" Then
-            oMediaLibrary.AddMediaValue(sTitle, STARRING, Trim(CStr(sTemp)))
+            oMediaLibrary.AddMediaValue(sTitle, STARRING, Trim(sTemp))
         End If
 
         sTemp = htmltext
@@ -284,20 +284,20 @@ Public Class BioGuidenSweden
         ' min".
         sTemp = GetSubString(sTemp, "<strong>Speltid</strong> -", "min</li")
         If sTemp <> "N/A" Then
-            sTemp = Trim(CStr(sTemp)) + " min"
-            oMediaLibrary.AddMediaValue(sTitle, DURATION, CStr(sTemp))
+            sTemp = Trim(sTemp) + " min"
+            oMediaLibrary.AddMediaValue(sTitle, DURATION, sTemp)
         End If
 
         sTemp = htmltext
         sTemp = GetSubString(sTemp, "<strong>Distributör</strong> -", "</li")
         If sTemp <> "N/A" Then
-            oMediaLibrary.AddMediaValue(sTitle, DISTRIBUTOR, Trim(CStr(sTemp)))
+            oMediaLibrary.AddMediaValue(sTitle, DISTRIBUTOR, Trim(sTemp))
         End If
 
         sTemp = htmltext
         sTemp = GetSubString(sTemp, "<strong>Från</strong>", "</li")
         If sTemp <> "N/A" Then
-            oMediaLibrary.AddMediaValue(sTitle, RATING, Trim(CStr(sTemp)))
+            oMediaLibrary.AddMediaValue(sTitle, RATING, Trim(sTemp))
         End If
 
     End Sub
