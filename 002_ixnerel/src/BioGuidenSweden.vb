@@ -59,9 +59,9 @@ Public Class BioGuidenSweden
     End Sub
 
     Public Sub GetMovieData()
-        Dim sPostersTXT As String = ""
+        Dim sListingsTXT As String = ""
         Dim sHTMLText As String
-        Dim sTheaterHTML As String
+        Dim sMovieHTML As String
         Dim I As Integer
         Dim J As Integer
 
@@ -85,6 +85,7 @@ Public Class BioGuidenSweden
                 Dim strStart As String = "<div class=""resultat clearfix"">"
                 Dim strMovieName As String
                 Dim strMovieLink As String
+                Dim strMoviePage As String
 
                 ' The listing loop ends only when GetSubString yields "N/A". Each pass cuts the
                 ' page text to just past the next film result block.
@@ -100,26 +101,24 @@ Public Class BioGuidenSweden
 
                     'Get Movie Link
                     strMovieLink = GetSubString(sHTMLText, "", """")
-                    ' The variable now holds the film page's HTML, not the link.
-                    strMovieLink = SaveWebPageToStringUTF8("http://www.bioguiden.se/" & strMovieLink, True)
+                    strMoviePage = SaveWebPageToStringUTF8("http://www.bioguiden.se/" & strMovieLink, True)
 
                     ' The Start and End markers wrap each film's scraped sections. GetMovieList
                     ' reads the title from the Start marker up to " -->", and later lookups use
                     ' these markers to cut out one film's block.
-                    sPostersTXT &= "<!-- Start IXNEREL " & strMovieName & " -->" & vbCrLf
-                    sPostersTXT &= GetSubString(strMovieLink, "<!-- begin imageGallery/Trailer -->", "<!-- end imageGallery -->")
-                    sPostersTXT &= GetSubString(strMovieLink, "<!-- begin oversikt -->", "<!-- end oversikt -->")
-                    sPostersTXT &= "<!-- End IXNEREL " & strMovieName & " -->" & vbCrLf
+                    sListingsTXT &= "<!-- Start IXNEREL " & strMovieName & " -->" & vbCrLf
+                    sListingsTXT &= GetSubString(strMoviePage, "<!-- begin imageGallery/Trailer -->", "<!-- end imageGallery -->")
+                    sListingsTXT &= GetSubString(strMoviePage, "<!-- begin oversikt -->", "<!-- end oversikt -->")
+                    sListingsTXT &= "<!-- End IXNEREL " & strMovieName & " -->" & vbCrLf
 
                     sHTMLText = GetSubString(sHTMLText, strStart, "")
                 Loop
 
-                WriteTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & CityId & "_" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, True, sPostersTXT)
-                sPostersTXT = ""
+                WriteTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & CityId & "_" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT, True, sListingsTXT)
             End If
-            sPostersTXT = ReadTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & CityId & "_" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
+            sListingsTXT = ReadTextFileUTF8(sTempFolderPath & THEATER_TEMP_NAME & CityId & "_" & Format(dTargetDate, DATE_FILE_FORMAT) & THEATER_TEMP_EXT)
             ' Line breaks are removed so later tag searches run over one continuous string.
-            sPostersTXT = Replace(Replace(sPostersTXT, vbCr, ""), vbLf, "")
+            sListingsTXT = Replace(Replace(sListingsTXT, vbCr, ""), vbLf, "")
 
             For I = 0 To UpBound(asTheaterList, 1)
                 sTheater = asTheaterList(I)
@@ -127,14 +126,14 @@ Public Class BioGuidenSweden
                 ' ignored.
                 If ArraySearch(asValidTheaters, sTheater) > -1 Then
                     oLogFile.AddEntry("Creating Movie List for """ & sTheater & """")
-                    Call GetMovieList(sPostersTXT)
+                    Call GetMovieList(sListingsTXT)
                     For J = 0 To UpBound(asMovieList, 1)
                         sTitle = asMovieList(J)
-                        sTheaterHTML = sPostersTXT
+                        sMovieHTML = sListingsTXT
                         ' The marker is closed with " -->" so a longer title that starts with this one
                         ' is not matched.
-                        sTheaterHTML = GetSubString(sTheaterHTML, "<!-- Start IXNEREL " & sTitle & " -->", "<!-- End IXNEREL")
-                        Dim sMovieTimes As String = GetMovieTimes(sTheaterHTML)
+                        sMovieHTML = GetSubString(sMovieHTML, "<!-- Start IXNEREL " & sTitle & " -->", "<!-- End IXNEREL")
+                        Dim sMovieTimes As String = GetMovieTimes(sMovieHTML)
 
                         ' An empty result means no showtimes on the target date at this theater.
                         ' Such a film is not recorded.
@@ -150,7 +149,7 @@ Public Class BioGuidenSweden
                             ' show it.
                             If oMediaLibrary.MediaExists(sTitle) = False Then
                                 oMediaLibrary.AddMedia(sTitle)
-                                GetMoreMovieData(sTheaterHTML)
+                                GetMoreMovieData(sMovieHTML)
                             End If
                         End If
                     Next
@@ -202,7 +201,6 @@ Public Class BioGuidenSweden
     Private Function GetMovieTimes(ByVal moviehtml As String) As String
         Dim sMovieTimes As Object
         Dim sContents As String
-        Dim sTemp As Object
 
         'Pull bill information
         'Start Positions
@@ -217,8 +215,7 @@ Public Class BioGuidenSweden
                     ' Each entry starts with a yyyy-MM-dd date, which is 10 characters. The
                     ' remainder up to the theater name, trimmed, is the time.
                     If sContents.StartsWith(Format(dTargetDate, "yyyy-MM-dd")) = True Then
-                        sTemp = sContents.Substring(10, sContents.Length - 10).Trim
-                        sMovieTimes += sTemp & ","
+                        sMovieTimes += sContents.Substring(10, sContents.Length - 10).Trim & ","
                     End If
                 End If
 
@@ -241,12 +238,12 @@ Public Class BioGuidenSweden
     ''' skipped.
     ''' </summary>
     Private Sub GetMoreMovieData(ByVal htmltext As String)
-        Dim sTemp As Object
+        Dim sTemp As String
 
         sTemp = htmltext
         sTemp = GetSubString(sTemp, "<strong>Originaltitel</strong> -", "</li")
         If sTemp <> "N/A" Then
-            oMediaLibrary.AddMediaAlias(sTitle, Trim(CStr(sTemp)))
+            oMediaLibrary.AddMediaAlias(sTitle, Trim(sTemp))
         End If
 
         sTemp = htmltext
@@ -254,32 +251,32 @@ Public Class BioGuidenSweden
         If sTemp <> "N/A" Then
             ' The plot is stored with its HTML tags stripped.
             sTemp = StripAnyHTML(sTemp)
-            oMediaLibrary.AddMediaValue(sTitle, PLOT_OUTLINE, Trim(CStr(sTemp)))
+            oMediaLibrary.AddMediaValue(sTitle, PLOT_OUTLINE, Trim(sTemp))
         End If
 
         sTemp = htmltext
         sTemp = GetSubString(sTemp, "<strong>Premiärdatum</strong> -", "</li")
         If sTemp <> "N/A" Then
-            oMediaLibrary.AddMediaValue(sTitle, RELEASE_DATE, Trim(CStr(sTemp)))
+            oMediaLibrary.AddMediaValue(sTitle, RELEASE_DATE, Trim(sTemp))
         End If
 
         sTemp = htmltext
         sTemp = GetSubString(sTemp, "<strong>Regi</strong> -", "</li")
         If sTemp <> "N/A" Then
-            oMediaLibrary.AddMediaValue(sTitle, DIRECTOR, Trim(CStr(sTemp)))
+            oMediaLibrary.AddMediaValue(sTitle, DIRECTOR, Trim(sTemp))
         End If
 
 
         sTemp = htmltext
         sTemp = GetSubString(sTemp, "<strong>Genre</strong> -", "</li")
         If sTemp <> "N/A" Then
-            oMediaLibrary.AddMediaValue(sTitle, GENRE, Trim(CStr(sTemp)))
+            oMediaLibrary.AddMediaValue(sTitle, GENRE, Trim(sTemp))
         End If
 
         sTemp = htmltext
         sTemp = GetSubString(sTemp, "I rollerna:</strong><br />", "</p")
         If sTemp <> "N/A" Then
-            oMediaLibrary.AddMediaValue(sTitle, STARRING, Trim(CStr(sTemp)))
+            oMediaLibrary.AddMediaValue(sTitle, STARRING, Trim(sTemp))
         End If
 
         sTemp = htmltext
@@ -287,20 +284,20 @@ Public Class BioGuidenSweden
         ' min".
         sTemp = GetSubString(sTemp, "<strong>Speltid</strong> -", "min</li")
         If sTemp <> "N/A" Then
-            sTemp = Trim(CStr(sTemp)) + " min"
-            oMediaLibrary.AddMediaValue(sTitle, DURATION, CStr(sTemp))
+            sTemp = Trim(sTemp) + " min"
+            oMediaLibrary.AddMediaValue(sTitle, DURATION, sTemp)
         End If
 
         sTemp = htmltext
         sTemp = GetSubString(sTemp, "<strong>Distributör</strong> -", "</li")
         If sTemp <> "N/A" Then
-            oMediaLibrary.AddMediaValue(sTitle, DISTRIBUTOR, Trim(CStr(sTemp)))
+            oMediaLibrary.AddMediaValue(sTitle, DISTRIBUTOR, Trim(sTemp))
         End If
 
         sTemp = htmltext
         sTemp = GetSubString(sTemp, "<strong>Från</strong>", "</li")
         If sTemp <> "N/A" Then
-            oMediaLibrary.AddMediaValue(sTitle, RATING, Trim(CStr(sTemp)))
+            oMediaLibrary.AddMediaValue(sTitle, RATING, Trim(sTemp))
         End If
 
     End Sub

@@ -63,9 +63,9 @@ Public Class FlicksNZ
     End Sub
 	'---------------------------------------------------------------
 	Public Sub GetMovieData()
-		Dim sTemp1 As String
+		Dim sMovieUrl As String
 		Dim m As Integer, n As Integer
-		Dim sTemp2 As String
+		Dim sTheaterHtml As String
 		Dim sMovieFilePath As String
 
         ' Tags are registered before any value is added under them.
@@ -92,16 +92,16 @@ Public Class FlicksNZ
                     SaveWebPageToFileUTF8(sTempFolderPath & "FlicksNZ-TheaterList--" & Common.CleanUpFileName(sTheater) & TEMP_FILE_EXT, "http://www.flicks.co.nz" & asTheaterCodeList(m), False)
 				End If
 
-                sTemp2 = ReadTextFileUTF8(sTempFolderPath & "FlicksNZ-TheaterList--" & Common.CleanUpFileName(sTheater) & TEMP_FILE_EXT)
+                sTheaterHtml = ReadTextFileUTF8(sTempFolderPath & "FlicksNZ-TheaterList--" & Common.CleanUpFileName(sTheater) & TEMP_FILE_EXT)
                 ' Line breaks are removed so that start and end markers still match when the HTML
                 ' wraps between them.
-                sTemp2 = Replace(sTemp2, Chr(13), "")
-                sTemp2 = Replace(sTemp2, Chr(10), "")
+                sTheaterHtml = Replace(sTheaterHtml, Chr(13), "")
+                sTheaterHtml = Replace(sTheaterHtml, Chr(10), "")
                 ' Keeps only the target day's table. The page labels the current weekday "today"
                 ' instead of by name.
-                sTemp2 = GetSubString(sTemp2, "id=""" & DayOfWeekNZ(dTargetDate.DayOfWeek) & """>", "</table")
+                sTheaterHtml = GetSubString(sTheaterHtml, "id=""" & DayOfWeekNZ(dTargetDate.DayOfWeek) & """>", "</table")
 
-				GetMovieList(sTemp2)
+				GetMovieList(sTheaterHtml)
 
 				' Index n lines up across asMovieList, asMovieUrl and asMovieTime, which
 				' GetMovieList fills together.
@@ -115,12 +115,12 @@ Public Class FlicksNZ
 					' gets another location entry.
 					If Not oMediaLibrary.MediaExists(sTitle) Then
                         oMediaLibrary.AddMedia(sTitle)
-						sTemp1 = "http://www.flicks.co.nz" & asMovieUrl(n)
+						sMovieUrl = "http://www.flicks.co.nz" & asMovieUrl(n)
                         ' The cache file is keyed by the cleaned title, not the URL.
                         sMovieFilePath = sTempFolderPath & CleanUpFileName(sTitle) & TEMP_FILE_EXT
 
 						If Not FileExists(sMovieFilePath) Then
-                            SaveWebPageToFileUTF8(sMovieFilePath, sTemp1, False)
+                            SaveWebPageToFileUTF8(sMovieFilePath, sMovieUrl, False)
 						End If
 
 						GetMoreMovieData(sMovieFilePath)
@@ -138,10 +138,10 @@ Public Class FlicksNZ
 
     '---------------------------------------------------------------
     Private Sub GetMovieList(ByVal moviehtml As String)
-        Dim oTemp1 As Object
-        Dim oTemp2 As Object
-        Dim oTemp3 As Object
-        Dim oTemp4 As Object
+        Dim oRow As Object
+        Dim oTitle As Object
+        Dim oUrl As Object
+        Dim oTimes As Object
 
         ' Cleared so the previous theater's films don't carry over.
         asMovieList = Nothing
@@ -152,48 +152,48 @@ Public Class FlicksNZ
             ' Each pass moves past the next title cell. "N/A" means no further row was found and
             ' ends the loop.
             moviehtml = GetSubString(moviehtml, "<td class=""title"">", "")
-            oTemp1 = GetSubString(moviehtml, "", "</tr")
+            oRow = GetSubString(moviehtml, "", "</tr")
 
-            If Not oTemp1 = "N/A" Then
-                oTemp2 = GetSubString(oTemp1, "", "</a")
-                oTemp2 = StripAnyHTML(oTemp2).Trim()
-                oTemp2 = CleanUpHtmlText(oTemp2)
+            If Not oRow = "N/A" Then
+                oTitle = GetSubString(oRow, "", "</a")
+                oTitle = StripAnyHTML(oTitle).Trim()
+                oTitle = CleanUpHtmlText(oTitle)
 
-                oTemp3 = GetSubString(oTemp1, "<a href=""", """").Trim()
+                oUrl = GetSubString(oRow, "<a href=""", """").Trim()
 
-                oTemp4 = GetSubString(oTemp1, "<td class=""movie-session-times"">", "")
+                oTimes = GetSubString(oRow, "<td class=""movie-session-times"">", "")
                 ' These rows hold only a link, so the times come from the linked page.
-                If oTemp4.ToString.IndexOf("Playing today, click for times") > 0 Then
-                    Dim oMovieUrl = GetSubString(oTemp4, "<a href=""", """").Trim()
-                    oTemp4 = GetMovieTimes(oMovieUrl, CType(oTemp2, String))
+                If oTimes.ToString.IndexOf("Playing today, click for times") > 0 Then
+                    Dim oMovieUrl = GetSubString(oTimes, "<a href=""", """").Trim()
+                    oTimes = GetMovieTimes(oMovieUrl, oTitle)
                 Else
-                    oTemp4 = StripAnyHTML(oTemp4).Trim()
-                    oTemp4 = CleanUpHtmlText(oTemp4)
+                    oTimes = StripAnyHTML(oTimes).Trim()
+                    oTimes = CleanUpHtmlText(oTimes)
 
                     ' Joins the comma-separated times with single spaces and drops empty items,
                     ' e.g. "1:00pm, 3:30pm, " becomes "1:00pm 3:30pm".
-                    Dim vals = oTemp4.ToString.Split(",")
-                    oTemp4 = ""
+                    Dim vals = oTimes.ToString.Split(",")
+                    oTimes = ""
                     For Each sVal In vals
                         If sVal.Trim <> "" Then
-                            oTemp4 += sVal.Trim + " "
+                            oTimes += sVal.Trim + " "
                         End If
                     Next
-                    If oTemp4.ToString.EndsWith(" ") Then
-                        oTemp4 = oTemp4.ToString.Substring(0, oTemp4.ToString.Length - 1)
+                    If oTimes.ToString.EndsWith(" ") Then
+                        oTimes = oTimes.ToString.Substring(0, oTimes.ToString.Length - 1)
                     End If
                 End If
 
                 ReDim Preserve asMovieList(UpBound(asMovieList, 1) + 1)
-                asMovieList(UpBound(asMovieList, 1)) = oTemp2
+                asMovieList(UpBound(asMovieList, 1)) = oTitle
 
                 ReDim Preserve asMovieUrl(UpBound(asMovieUrl, 1) + 1)
-                asMovieUrl(UpBound(asMovieUrl, 1)) = oTemp3
+                asMovieUrl(UpBound(asMovieUrl, 1)) = oUrl
 
                 ReDim Preserve asMovieTime(UpBound(asMovieTime, 1) + 1)
-                asMovieTime(UpBound(asMovieTime, 1)) = oTemp4
+                asMovieTime(UpBound(asMovieTime, 1)) = oTimes
             End If
-        Loop Until oTemp1 = "N/A"
+        Loop Until oRow = "N/A"
     End Sub
 
     ''' <summary>
@@ -205,23 +205,23 @@ Public Class FlicksNZ
             SaveWebPageToFileUTF8(sTempFolderPath & "FlicksNZ-TheaterList--" & Common.CleanUpFileName(url) & TEMP_FILE_EXT, "http://www.flicks.co.nz" & url, False)
         End If
 
-        Dim oTemp3 As Object = ReadTextFileUTF8(sTempFolderPath & "FlicksNZ-TheaterList--" & Common.CleanUpFileName(url) & TEMP_FILE_EXT)
-        oTemp3 = Replace(oTemp3, Chr(13), "")
-        oTemp3 = Replace(oTemp3, Chr(10), "")
+        Dim oPage As Object = ReadTextFileUTF8(sTempFolderPath & "FlicksNZ-TheaterList--" & Common.CleanUpFileName(url) & TEMP_FILE_EXT)
+        oPage = Replace(oPage, Chr(13), "")
+        oPage = Replace(oPage, Chr(10), "")
         ' Non-breaking spaces become plain spaces so that the "Sat 5" style day marker below can
         ' match.
-        oTemp3 = Replace(oTemp3, Chr(160), " ")
-        oTemp3 = CleanUpHtmlText(CStr(oTemp3))
+        oPage = Replace(oPage, Chr(160), " ")
+        oPage = CleanUpHtmlText(oPage)
 
         ' The end marker includes exact whitespace, so any change in the page's indentation breaks
         ' this match.
-        oTemp3 = GetSubString(CStr(oTemp3), """>" & movietitle & "<", "</table>                </td>              </tr>            </table>")
+        oPage = GetSubString(oPage, """>" & movietitle & "<", "</table>                </td>              </tr>            </table>")
 
         ' Three-letter day name plus the day number with no leading zero, e.g. a Saturday the 5th
         ' gives "Sat 5".
         Dim sDayOfWeek = DaysOfWeek(dTargetDate.DayOfWeek).ToString.Substring(0, 3) & " " & dTargetDate.Day
 
-        Dim oMovieTimes As Object = GetSubString(CStr(oTemp3), "class=""SessionDay"">" & sDayOfWeek, "</table>")
+        Dim oMovieTimes As Object = GetSubString(oPage, "class=""SessionDay"">" & sDayOfWeek, "</table>")
         If oMovieTimes <> "N/A" Then
             oMovieTimes = GetSubString(oMovieTimes, ">", "")
             oMovieTimes = StripAnyHTML(oMovieTimes)
@@ -235,7 +235,7 @@ Public Class FlicksNZ
             oMovieTimes = Replace(oMovieTimes, "*", "")
         End If
 
-        Return CStr(oMovieTimes)
+        Return oMovieTimes
 
     End Function
     '---------------------------------------------------------------
@@ -256,16 +256,16 @@ Public Class FlicksNZ
         Dim oTemp As Object = htmlText
         ' The audience rating is preferred. The Flicks review grade is used only when it is
         ' absent.
-        oTemp = GetSubString(CStr(oTemp), "The People's Reviews</a>", "</span")
+        oTemp = GetSubString(oTemp, "The People's Reviews</a>", "</span")
         If oTemp <> "N/A" Then
             oTemp = StripAnyHTML(oTemp).Trim()
-            oTemp = CleanUpHtmlText(Trim(CStr(oTemp)))
+            oTemp = CleanUpHtmlText(Trim(oTemp))
             ' Val reads the leading number, e.g. "3.5 stars" gives "3.5/5". Text with no leading
             ' number gives "0/5".
             oMediaLibrary.AddMediaValue(sTitle, CRITICS_GRADE, Val(oTemp) & "/5")
         Else
             oTemp = htmlText
-            oTemp = GetSubString(CStr(oTemp), "Flicks Review</a>", "</span")
+            oTemp = GetSubString(oTemp, "Flicks Review</a>", "</span")
             If oTemp <> "N/A" Then
                 oTemp = StripAnyHTML(oTemp).Trim()
                 oTemp = CleanUpHtmlText(Trim(oTemp))
@@ -274,23 +274,23 @@ Public Class FlicksNZ
         End If
 
         oTemp = htmlText
-        oTemp = GetSubString(CStr(oTemp), "<div class=""left"">", "</div")
+        oTemp = GetSubString(oTemp, "<div class=""left"">", "</div")
         If oTemp <> "N/A" Then
             oTemp = StripAnyHTML(oTemp)
-            oTemp = CleanUpHtmlText(Trim(CStr(oTemp))).Trim()
+            oTemp = CleanUpHtmlText(Trim(oTemp)).Trim()
 
             ' Cuts off the trailing " [source: ...]" credit.
             If oTemp.ToString.IndexOf(" [source: ") > 0 Then
                 oTemp = GetSubString(oTemp, "", " [source: ")
             End If
-            oMediaLibrary.AddMediaValue(sTitle, PLOT_OUTLINE, CStr(oTemp))
+            oMediaLibrary.AddMediaValue(sTitle, PLOT_OUTLINE, oTemp)
         End If
 
         oTemp = htmlText
-        oTemp = GetSubString(CStr(oTemp), "<strong>Directed by</strong>", "</p")
+        oTemp = GetSubString(oTemp, "<strong>Directed by</strong>", "</p")
         If oTemp <> "N/A" Then
             oTemp = StripAnyHTML(oTemp).Trim()
-            oTemp = CleanUpHtmlText(Trim(CStr(oTemp))).Trim()
+            oTemp = CleanUpHtmlText(Trim(oTemp)).Trim()
             ' Drops trailing bracketed notes after the names.
             If oTemp.ToString.IndexOf(" (") > 0 Then
                 oTemp = GetSubString(oTemp, "", " (")
@@ -298,28 +298,28 @@ Public Class FlicksNZ
             If oTemp.ToString.IndexOf(" [") > 0 Then
                 oTemp = GetSubString(oTemp, "", " [")
             End If
-            oMediaLibrary.AddMediaValue(sTitle, DIRECTOR, CStr(oTemp))
+            oMediaLibrary.AddMediaValue(sTitle, DIRECTOR, oTemp)
         End If
 
         oTemp = htmlText
-        oTemp = GetSubString(CStr(oTemp), "<strong>Starring</strong>", "</p")
+        oTemp = GetSubString(oTemp, "<strong>Starring</strong>", "</p")
         If oTemp <> "N/A" Then
             oTemp = StripAnyHTML(oTemp).Trim()
-            oTemp = CleanUpHtmlText(Trim(CStr(oTemp))).Trim()
+            oTemp = CleanUpHtmlText(Trim(oTemp)).Trim()
             If oTemp.ToString.IndexOf(" ('") > 0 Then
                 oTemp = GetSubString(oTemp, "", " ('")
             End If
             If oTemp.ToString.IndexOf(" [") > 0 Then
                 oTemp = GetSubString(oTemp, "", " [")
             End If
-            oMediaLibrary.AddMediaValue(sTitle, STARRING, CStr(oTemp))
+            oMediaLibrary.AddMediaValue(sTitle, STARRING, oTemp)
         End If
 
         oTemp = htmlText
-        oTemp = GetSubStringLastFirst(CStr(oTemp), "<p class=""details"">", "</p")
+        oTemp = GetSubStringLastFirst(oTemp, "<p class=""details"">", "</p")
         If oTemp <> "N/A" Then
             oTemp = StripAnyHTML(oTemp).Trim()
-            oTemp = CleanUpHtmlText(Trim(CStr(oTemp))).Trim()
+            oTemp = CleanUpHtmlText(Trim(oTemp)).Trim()
             Dim str() As String = oTemp.ToString.Split("|")
             ' Values are stored only when there are exactly four "|" fields. The third field holds
             ' an origin rather than a rating when it starts with "origin:".
@@ -336,10 +336,9 @@ Public Class FlicksNZ
         oTemp = htmlText
         ' The end marker is excluded, so ".flv" is appended again, e.g. file:"a/b.flv gives
         ' "a/b.flv".
-        oTemp = GetSubString(CStr(oTemp), "[""Trailer""]", ".flv")
+        oTemp = GetSubString(oTemp, "[""Trailer""]", ".flv")
         If oTemp <> "N/A" Then
-            Dim oTemp2 = GetSubString(oTemp, "file:""", "") & ".flv"
-            oMediaLibrary.AddMediaValue(sTitle, sTrailerMovieTag, oTemp2)
+            oMediaLibrary.AddMediaValue(sTitle, sTrailerMovieTag, GetSubString(oTemp, "file:""", "") & ".flv")
             oMediaLibrary.AddMediaValue(sTitle, TRAILER_AVAILABLE, "Yes")
         End If
     End Sub
