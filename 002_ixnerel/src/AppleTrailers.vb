@@ -145,10 +145,10 @@ Public Class AppleTrailers
         Dim sAppleTrailerSourceCodeFile As Object
         Dim sAppleTrailerDownloadTmp1 As Object
         Dim sAppleTrailerDownloadTmp2 As Object
-        Dim iAppleTrailersFinder As Object
+        Dim sSearchText As Object
         Dim sAppleTrailersFinderIndex As Object
         Dim sAppleFilePageString As Object
-        Dim sThisPageFixed As String
+        Dim sAppleTitle As String
         Dim sMovieTitle As Object
         Dim oAppleMovieDownloadHttp As Object
         Dim sAppleTrailerFileName As Object
@@ -173,24 +173,24 @@ Public Class AppleTrailers
         If sMovieTitle.EndsWith(" 3D") Or sMovieTitle.EndsWith(" 3-D") Or sMovieTitle.EndsWith(" 3 D") Then
             sMovieTitle = sMovieTitle.Substring(0, sMovieTitle.Length - 3).Trim
         End If
-        iAppleTrailersFinder = ", The"
+        sSearchText = ", The"
         ' InStr on the reversed strings returning 1 means the title ends with ", The" in any case;
         ' the article moves to the front, e.g. "Matrix, The" becomes "The Matrix".
-        If InStr(StrReverse(sMovieTitle), StrReverse(iAppleTrailersFinder), CompareMethod.Text) = 1 Then
+        If InStr(StrReverse(sMovieTitle), StrReverse(sSearchText), CompareMethod.Text) = 1 Then
             sMovieTitle = StrReverse(sMovieTitle)
-            sMovieTitle = GetSubString(sMovieTitle, StrReverse(iAppleTrailersFinder), "")
+            sMovieTitle = GetSubString(sMovieTitle, StrReverse(sSearchText), "")
             sMovieTitle = "The " & StrReverse(sMovieTitle)
         End If
-        iAppleTrailersFinder = ", A"
-        If InStr(StrReverse(sMovieTitle), StrReverse(iAppleTrailersFinder), CompareMethod.Text) = 1 Then
+        sSearchText = ", A"
+        If InStr(StrReverse(sMovieTitle), StrReverse(sSearchText), CompareMethod.Text) = 1 Then
             sMovieTitle = StrReverse(sMovieTitle)
-            sMovieTitle = GetSubString(sMovieTitle, StrReverse(iAppleTrailersFinder), "")
+            sMovieTitle = GetSubString(sMovieTitle, StrReverse(sSearchText), "")
             sMovieTitle = "A " & StrReverse(sMovieTitle)
         End If
-        iAppleTrailersFinder = ", Der"
-        If InStr(StrReverse(sMovieTitle), StrReverse(iAppleTrailersFinder), CompareMethod.Text) = 1 Then
+        sSearchText = ", Der"
+        If InStr(StrReverse(sMovieTitle), StrReverse(sSearchText), CompareMethod.Text) = 1 Then
             sMovieTitle = StrReverse(sMovieTitle)
-            sMovieTitle = GetSubString(sMovieTitle, StrReverse(iAppleTrailersFinder), "")
+            sMovieTitle = GetSubString(sMovieTitle, StrReverse(sSearchText), "")
             sMovieTitle = "Der " & StrReverse(sMovieTitle)
         End If
         Dim sRomanNumberals() As String = {"i", "ii", "iii", "iv", "v", "vi", "vii", "viii", "ix", "x"}
@@ -215,15 +215,15 @@ Public Class AppleTrailers
 
         sAppleTrailerSourceCodeFile = ReadTextFile(CObj(sAppleTrailersFinderIndex))
 
-        iAppleTrailersFinder = "{""title"":"
-        oFoundIndex = sAppleTrailerSourceCodeFile.ToString.IndexOf(iAppleTrailersFinder)
+        sSearchText = "{""title"":"
+        oFoundIndex = sAppleTrailerSourceCodeFile.ToString.IndexOf(sSearchText)
         Do While oFoundIndex >= 0
             sAppleTrailerSourceCodeFile = sAppleTrailerSourceCodeFile.ToString.Substring(oFoundIndex)
             ' A record runs to the next "}]"; its title is the first quoted value after
             ' "{"title":", URL-decoded with "\/" unescaped.
             sAppleFilePageString = GetSubString(sAppleTrailerSourceCodeFile, "", "}]")
-            sThisPageFixed = GetSubString(sAppleFilePageString, "{""title"":""", """")
-            sThisPageFixed = UrlDecode(sThisPageFixed).Replace(Chr(160), " ").Replace("\/", "/")
+            sAppleTitle = GetSubString(sAppleFilePageString, "{""title"":""", """")
+            sAppleTitle = UrlDecode(sAppleTitle).Replace(Chr(160), " ").Replace("\/", "/")
 
             ' Matching restarts from the untouched title for every record; the normalised title
             ' built above only feeds the search query, so changes there do not affect which record
@@ -235,102 +235,102 @@ Public Class AppleTrailers
             ' Each following step edits sMovieTitle cumulatively and retries, so a later variant
             ' already carries the earlier edits; reordering the steps changes which titles can
             ' match.
-            oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+            oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
 
             '3-18 -> 3-18 (OV)
             If oAppleMovieDownloadHttp = "N/A" Then
                 sMovieTitle = sMovieTitle.ToString.Replace(" & ", " and ")
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
                 If sMovieTitle.EndsWith(" (OV)") Or sMovieTitle.EndsWith(" (NL)") Or sMovieTitle.EndsWith(" (BE)") Then
                     sMovieTitle = sMovieTitle.Substring(0, sMovieTitle.Length - 5).Trim
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
-                iAppleTrailersFinder = ", The"
-                If InStr(StrReverse(sMovieTitle), StrReverse(iAppleTrailersFinder)) = 1 Then
+                sSearchText = ", The"
+                If InStr(StrReverse(sMovieTitle), StrReverse(sSearchText)) = 1 Then
                     sMovieTitle = StrReverse(sMovieTitle)
-                    sMovieTitle = GetSubString(sMovieTitle, StrReverse(iAppleTrailersFinder), "")
+                    sMovieTitle = GetSubString(sMovieTitle, StrReverse(sSearchText), "")
                     sMovieTitle = "The " & StrReverse(sMovieTitle)
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
-                iAppleTrailersFinder = ", A"
-                If InStr(StrReverse(sMovieTitle), StrReverse(iAppleTrailersFinder)) = 1 Then
+                sSearchText = ", A"
+                If InStr(StrReverse(sMovieTitle), StrReverse(sSearchText)) = 1 Then
                     sMovieTitle = StrReverse(sMovieTitle)
-                    sMovieTitle = GetSubString(sMovieTitle, StrReverse(iAppleTrailersFinder), "")
+                    sMovieTitle = GetSubString(sMovieTitle, StrReverse(sSearchText), "")
                     ' Here a trailing ", A" is dropped without putting "A " in front.
                     sMovieTitle = StrReverse(sMovieTitle)
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
-                iAppleTrailersFinder = ": Number Two"
-                If InStr(sMovieTitle, iAppleTrailersFinder) > 0 Then
-                    sMovieTitle = Replace(sMovieTitle, iAppleTrailersFinder, " 2")
+                sSearchText = ": Number Two"
+                If InStr(sMovieTitle, sSearchText) > 0 Then
+                    sMovieTitle = Replace(sMovieTitle, sSearchText, " 2")
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
-                iAppleTrailersFinder = " 3: "
-                If InStr(sMovieTitle, iAppleTrailersFinder) > 0 Then
-                    sMovieTitle = Replace(sMovieTitle, iAppleTrailersFinder, ": ")
+                sSearchText = " 3: "
+                If InStr(sMovieTitle, sSearchText) > 0 Then
+                    sMovieTitle = Replace(sMovieTitle, sSearchText, ": ")
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
-                iAppleTrailersFinder = " and "
+                sSearchText = " and "
                 ' When the title has both " and " and ", ", a comma is added before " and ", e.g.
                 ' "Lock, Stock and Two Smoking Barrels" becomes "Lock, Stock, and Two Smoking
                 ' Barrels".
-                If InStr(sMovieTitle, iAppleTrailersFinder) > 0 And InStr(sMovieTitle, ", ") > 0 Then
-                    sMoveFirst = GetSubStringFirstLast(sMovieTitle, "", iAppleTrailersFinder)
+                If InStr(sMovieTitle, sSearchText) > 0 And InStr(sMovieTitle, ", ") > 0 Then
+                    sMoveFirst = GetSubStringFirstLast(sMovieTitle, "", sSearchText)
                     sMoveFirst = sMoveFirst & ","
-                    sMoveLast = GetSubStringLastFirst(sMovieTitle, iAppleTrailersFinder, "")
-                    sMovieTitle = sMoveFirst & iAppleTrailersFinder & sMoveLast
+                    sMoveLast = GetSubStringLastFirst(sMovieTitle, sSearchText, "")
+                    sMovieTitle = sMoveFirst & sSearchText & sMoveLast
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
-                iAppleTrailersFinder = " and "
-                If InStr(sMovieTitle, iAppleTrailersFinder) > 0 Then
+                sSearchText = " and "
+                If InStr(sMovieTitle, sSearchText) > 0 Then
                     ' Only the first " and " becomes "&amp;"; the catalogue title is URL-decoded
                     ' but not HTML-decoded, so an entity there stays as text.
-                    sMovieTitle = Replace(sMovieTitle, iAppleTrailersFinder, " &amp; ", 1, 1)
+                    sMovieTitle = Replace(sMovieTitle, sSearchText, " &amp; ", 1, 1)
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
-                iAppleTrailersFinder = ": "
-                If InStr(sMovieTitle, iAppleTrailersFinder) > 0 Then
-                    sMovieTitle = Replace(sMovieTitle, iAppleTrailersFinder, " - ")
+                sSearchText = ": "
+                If InStr(sMovieTitle, sSearchText) > 0 Then
+                    sMovieTitle = Replace(sMovieTitle, sSearchText, " - ")
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
-                iAppleTrailersFinder = " - "
-                If InStr(sMovieTitle, iAppleTrailersFinder) > 0 Then
-                    sMovieTitle = Replace(sMovieTitle, iAppleTrailersFinder, " ")
+                sSearchText = " - "
+                If InStr(sMovieTitle, sSearchText) > 0 Then
+                    sMovieTitle = Replace(sMovieTitle, sSearchText, " ")
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
                 ' Reverses the Chr(146) mapping applied to the search query.
                 sMovieTitle = sMovieTitle.ToString.Replace("'"c, Chr(146))
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
@@ -340,10 +340,10 @@ Public Class AppleTrailers
                 ' Strips a trailing ": 3D" or ": 3-D" from the catalogue title and removes all its
                 ' colons, e.g. "Up: 3D" and "Up: 3-D" both become "Up"; this lasts only for the
                 ' current record.
-                If sThisPageFixed.EndsWith(": 3D") Or sThisPageFixed.EndsWith(": 3-D") Then
-                    sThisPageFixed = sThisPageFixed.Substring(0, sThisPageFixed.Length - 3).Trim.Replace(":", "")
+                If sAppleTitle.EndsWith(": 3D") Or sAppleTitle.EndsWith(": 3-D") Then
+                    sAppleTitle = sAppleTitle.Substring(0, sAppleTitle.Length - 3).Trim.Replace(":", "")
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             '20080117
@@ -451,11 +451,11 @@ Public Class AppleTrailers
                     End If
                 End If
             End If
-            iAppleTrailersFinder = "{""title"":"
+            sSearchText = "{""title"":"
             ' The string was cut at the current match, so it sits at index 0; starting the search
             ' at index 2 skips it and finds the next "{"title":" record, and the loop ends when
             ' none is left.
-            oFoundIndex = sAppleTrailerSourceCodeFile.ToString.IndexOf(iAppleTrailersFinder, 2)
+            oFoundIndex = sAppleTrailerSourceCodeFile.ToString.IndexOf(sSearchText, 2)
         Loop
 
         Return ""
@@ -562,7 +562,7 @@ Public Class AppleTrailers
         '20080112
         'Step 1: Find base filename (case sensitive flobkat to flobka)
         '20080117
-        Dim sOffset As Object
+        Dim sFolderUrl As Object
         Dim sFileString As Object = ReadBinaryAsTextFile(infilepath)
         Dim iOffset As Object
         Dim sTempString As Object = ".mov"
@@ -583,15 +583,15 @@ Public Class AppleTrailers
             End If
             'step 2:  Find http://path
             '20080117
-            sOffset = outfilepath
-            sOffset = StrReverse(sOffset)
+            sFolderUrl = outfilepath
+            sFolderUrl = StrReverse(sFolderUrl)
             ' Keeps everything before the last "/" of outfilepath; without a "/" the name cannot
             ' be placed and "N/A" is returned.
-            sOffset = GetSubString(sOffset, "/", "")
-            If sOffset <> "N/A" Then
-                sOffset = "/" & sOffset
-                sOffset = StrReverse(sOffset)
-                Return sOffset & sFileString
+            sFolderUrl = GetSubString(sFolderUrl, "/", "")
+            If sFolderUrl <> "N/A" Then
+                sFolderUrl = "/" & sFolderUrl
+                sFolderUrl = StrReverse(sFolderUrl)
+                Return sFolderUrl & sFileString
             Else   ' 20080117 - Added
                 Return "N/A"
             End If
