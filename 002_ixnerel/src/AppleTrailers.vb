@@ -143,15 +143,15 @@ Public Class AppleTrailers
         '20080117 - Added additional checks for after successful load of applw.com page check for empty page (html)
         'Launch App: http://www.apple.com/trailers/home/scripts/quickfind.php?callback=searchCallback&q=Ghost%20Rider
         Dim sAppleTrailerSourceCodeFile As Object
-        Dim sAppleTrailerDownloadTmp1 As Object
-        Dim sAppleTrailerDownloadTmp2 As Object
-        Dim sSearchText As Object
-        Dim sAppleTrailersFinderIndex As Object
+        Dim sAppleTrailerDownloadTmp1 As String
+        Dim sAppleTrailerDownloadTmp2 As String
+        Dim sSearchText As String
+        Dim sAppleTrailersFinderIndex As String
         Dim sAppleFilePageString As Object
         Dim sAppleTitle As String
-        Dim sMovieTitle As Object
+        Dim sMovieTitle As String
         Dim oAppleMovieDownloadHttp As Object
-        Dim sAppleTrailerFileName As Object
+        Dim sAppleTrailerFileName As String
         Dim oAppleFileSize As Object
         Dim oFoundIndex As Object
         Dim sMovieFileName As Object
@@ -198,22 +198,22 @@ Public Class AppleTrailers
         Dim sTempStringChar As String
         ' A last word that is a number or a Roman numeral i to x is dropped from the query, e.g.
         ' "Rocky IV" becomes "Rocky"; a one-word title is left alone.
-        If sMovieTitle.ToString.LastIndexOf(" ") > 0 Then
-            iSpaceIndex = sMovieTitle.ToString.LastIndexOf(" ")
-            sTempStringChar = sMovieTitle.ToString.Substring(iSpaceIndex + 1, sMovieTitle.ToString.Length - (iSpaceIndex + 1))
+        If sMovieTitle.LastIndexOf(" ") > 0 Then
+            iSpaceIndex = sMovieTitle.LastIndexOf(" ")
+            sTempStringChar = sMovieTitle.Substring(iSpaceIndex + 1, sMovieTitle.Length - (iSpaceIndex + 1))
             If IsNumeric(sTempStringChar) OrElse Array.IndexOf(sRomanNumberals, sTempStringChar.ToLower) >= 0 Then
-                sMovieTitle = sMovieTitle.ToString.Substring(0, iSpaceIndex)
+                sMovieTitle = sMovieTitle.Substring(0, iSpaceIndex)
             End If
         End If
 
         'Job: Get Apple Trailers source code file. On date last updated file changes with 
         ' "http://www.apple.com/trailers/home/scripts/quickfind.php?q=" & movietitle.replace(":","").replace(" ","+")
 
-        If Not FileExists(CObj(sAppleTrailersFinderIndex)) Then
+        If Not FileExists(sAppleTrailersFinderIndex) Then
             SaveWebPageToFile_UserAgent(sAppleTrailersFinderIndex, "http://www.apple.com/trailers/home/scripts/quickfind.php?q=" & CleanUpURL(sMovieTitle, False), APPLE_USERAGENT, True)
         End If
 
-        sAppleTrailerSourceCodeFile = ReadTextFile(CObj(sAppleTrailersFinderIndex))
+        sAppleTrailerSourceCodeFile = ReadTextFile(sAppleTrailersFinderIndex)
 
         sSearchText = "{""title"":"
         oFoundIndex = sAppleTrailerSourceCodeFile.ToString.IndexOf(sSearchText)
@@ -239,7 +239,7 @@ Public Class AppleTrailers
 
             '3-18 -> 3-18 (OV)
             If oAppleMovieDownloadHttp = "N/A" Then
-                sMovieTitle = sMovieTitle.ToString.Replace(" & ", " and ")
+                sMovieTitle = sMovieTitle.Replace(" & ", " and ")
                 oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
@@ -329,7 +329,7 @@ Public Class AppleTrailers
 
             If oAppleMovieDownloadHttp = "N/A" Then
                 ' Reverses the Chr(146) mapping applied to the search query.
-                sMovieTitle = sMovieTitle.ToString.Replace("'"c, Chr(146))
+                sMovieTitle = sMovieTitle.Replace("'"c, Chr(146))
                 oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
@@ -350,9 +350,9 @@ Public Class AppleTrailers
             If oAppleMovieDownloadHttp <> "N/A" Then
                 ' tmp1 is reused if present, even when an earlier record saved it; one retry after
                 ' 2 s if no file was left.
-                If Not FileExists(CObj(sAppleTrailerDownloadTmp1)) Then
+                If Not FileExists(sAppleTrailerDownloadTmp1) Then
                     SaveWebPageToFile_UserAgent(sAppleTrailerDownloadTmp1, oAppleMovieDownloadHttp, APPLE_USERAGENT, True)
-                    If Not FileExists(CObj(sAppleTrailerDownloadTmp1)) Then
+                    If Not FileExists(sAppleTrailerDownloadTmp1) Then
                         System.Threading.Thread.Sleep(2000)
                         SaveWebPageToFile_UserAgent(sAppleTrailerDownloadTmp1, oAppleMovieDownloadHttp, APPLE_USERAGENT, True)
                     End If
@@ -360,23 +360,23 @@ Public Class AppleTrailers
 
                 'First check to see if need to redirect with apple preapre page information
                 'If iTunes click 480p, 720p or 1080p option apple launches a movie prepare page now and then displays the movie
-                sAppleTrailerFileName = GetTrailerFileName1(CObj(sAppleTrailerDownloadTmp1), False, False)
+                sAppleTrailerFileName = GetTrailerFileName1(sAppleTrailerDownloadTmp1, False, False)
                 If sAppleTrailerFileName = "N/A" Then
                     Dim bXml As Boolean = False
                     ' With no .mov link found, GetTrailerFileName3 overwrites tmp1 with an XML
                     ' listing (True) or a page for the chosen resolution; the second parse uses
                     ' "640w.mov" for XML and, with last set, may fall back to a fixed HD suffix.
-                    bXml = GetTrailerFileName3(CObj(sAppleTrailerDownloadTmp1), oAppleMovieDownloadHttp)
-                    sAppleTrailerFileName = GetTrailerFileName1(CObj(sAppleTrailerDownloadTmp1), bXml, True)
+                    bXml = GetTrailerFileName3(sAppleTrailerDownloadTmp1, oAppleMovieDownloadHttp)
+                    sAppleTrailerFileName = GetTrailerFileName1(sAppleTrailerDownloadTmp1, bXml, True)
                 End If
                 If sAppleTrailerFileName <> "N/A" Then
 
                     'save temp file (or get temp file if available)
                     sMovieFileName = CleanUpFileName(movietitle) & ".mov"
-                    oAppleFileSize = HttpFileSize(CObj(sAppleTrailerFileName))
+                    oAppleFileSize = HttpFileSize(sAppleTrailerFileName)
                     If oAppleFileSize < 0 Then
                         Thread.Sleep(2000)
-                        oAppleFileSize = HttpFileSize(CObj(sAppleTrailerFileName))
+                        oAppleFileSize = HttpFileSize(sAppleTrailerFileName)
                         If oAppleFileSize < 0 Then
                             ' A size still negative after one retry ends the search for this
                             ' title; the remaining catalogue records are not tried.
@@ -393,26 +393,26 @@ Public Class AppleTrailers
                             ' success only by the .mov file at sTrailerFolderPath &
                             ' CleanUpFileName(title) & ".mov", so sMovieFileName must be built the
                             ' same way as there.
-                            SaveWebBinaryToFile(CObj(sTrailerFolderPath & sMovieFileName), CObj(sAppleTrailerFileName))
+                            SaveWebBinaryToFile(sTrailerFolderPath & sMovieFileName, sAppleTrailerFileName)
                             Return ""
                         Else
                             Return sAppleTrailerFileName
                         End If
                     Else
-                        If Not FileExists(CObj(sAppleTrailerDownloadTmp2)) Then
-                            SaveWebBinaryToFile(CObj(sAppleTrailerDownloadTmp2), CObj(sAppleTrailerFileName))
-                            If Not FileExists(CObj(sAppleTrailerDownloadTmp2)) Then
+                        If Not FileExists(sAppleTrailerDownloadTmp2) Then
+                            SaveWebBinaryToFile(sAppleTrailerDownloadTmp2, sAppleTrailerFileName)
+                            If Not FileExists(sAppleTrailerDownloadTmp2) Then
                                 System.Threading.Thread.Sleep(2000)
-                                SaveWebBinaryToFile(CObj(sAppleTrailerDownloadTmp2), CObj(sAppleTrailerFileName))
+                                SaveWebBinaryToFile(sAppleTrailerDownloadTmp2, sAppleTrailerFileName)
                             End If
                         End If
-                        sAppleTrailerFileName = GetTrailerFileName2(CObj(sAppleTrailerDownloadTmp2), CObj(sAppleTrailerFileName))
+                        sAppleTrailerFileName = GetTrailerFileName2(sAppleTrailerDownloadTmp2, sAppleTrailerFileName)
                         If sAppleTrailerFileName <> "N/A" Then
                             'check if there is actual movie there
-                            oAppleFileSize = HttpFileSize(CObj(sAppleTrailerFileName))
+                            oAppleFileSize = HttpFileSize(sAppleTrailerFileName)
                             If oAppleFileSize < 0 Then
                                 Thread.Sleep(2000)
-                                oAppleFileSize = HttpFileSize(CObj(sAppleTrailerFileName))
+                                oAppleFileSize = HttpFileSize(sAppleTrailerFileName)
                                 If oAppleFileSize < 0 Then
                                     Return ""
                                 End If
@@ -421,7 +421,7 @@ Public Class AppleTrailers
                             If oAppleFileSize > 5000 Then
                                 'load actual trailer movie
                                 If sDownloadFile Then
-                                    SaveWebBinaryToFile(CObj(sTrailerFolderPath & sMovieFileName), CObj(sAppleTrailerFileName))
+                                    SaveWebBinaryToFile(sTrailerFolderPath & sMovieFileName, sAppleTrailerFileName)
                                     Return ""
                                 Else
                                     Return sAppleTrailerFileName
@@ -430,17 +430,17 @@ Public Class AppleTrailers
                                 ' The resolved link still points at a small file, so it is fetched
                                 ' again into tmp2 and resolved one level further; that result is
                                 ' used without a size check.
-                                DeleteFileSpec(CObj(sAppleTrailerDownloadTmp2))
-                                SaveWebBinaryToFile(CObj(sAppleTrailerDownloadTmp2), CObj(sAppleTrailerFileName))
-                                If Not FileExists(CObj(sAppleTrailerDownloadTmp2)) Then
+                                DeleteFileSpec(sAppleTrailerDownloadTmp2)
+                                SaveWebBinaryToFile(sAppleTrailerDownloadTmp2, sAppleTrailerFileName)
+                                If Not FileExists(sAppleTrailerDownloadTmp2) Then
                                     System.Threading.Thread.Sleep(2000)
-                                    SaveWebBinaryToFile(CObj(sAppleTrailerDownloadTmp2), CObj(sAppleTrailerFileName))
+                                    SaveWebBinaryToFile(sAppleTrailerDownloadTmp2, sAppleTrailerFileName)
                                 End If
 
-                                sAppleTrailerFileName = GetTrailerFileName2(CObj(sAppleTrailerDownloadTmp2), CObj(sAppleTrailerFileName))
+                                sAppleTrailerFileName = GetTrailerFileName2(sAppleTrailerDownloadTmp2, sAppleTrailerFileName)
                                 If sAppleTrailerFileName <> "N/A" Then
                                     If sDownloadFile Then
-                                        SaveWebBinaryToFile(CObj(sTrailerFolderPath & sMovieFileName), CObj(sAppleTrailerFileName))
+                                        SaveWebBinaryToFile(sTrailerFolderPath & sMovieFileName, sAppleTrailerFileName)
                                         Return ""
                                     Else
                                         Return sAppleTrailerFileName
@@ -467,7 +467,7 @@ Public Class AppleTrailers
         If appletitle.ToLower = moviename.ToLower Then
             appleDownloadUri = GetSubString(moviedata, """location"":""", """")
             If appleDownloadUri <> "N/A" Then
-                appleDownloadUri = APPLE_ROOT & appleDownloadUri.ToString.Replace("\/", "/")
+                appleDownloadUri = APPLE_ROOT & appleDownloadUri.Replace("\/", "/")
             End If
         End If
         Return appleDownloadUri
@@ -481,7 +481,7 @@ Public Class AppleTrailers
     Private Function GetTrailerFileName1(ByVal filepath As String, ByVal xml As Boolean, ByVal last As Boolean) As String
         '20080117
         'resolution <a href="url_path"> (640.mov never used)
-        Dim sTempString As Object
+        Dim sTempString As String
         Dim sGetTrailerFileName As String
 
         'initialize variables
@@ -511,21 +511,21 @@ Public Class AppleTrailers
             ' For the bare ".mov" fallback, qualities below 3 and link mode take the link after
             ' "href:"; downloads at 3 and above use the text up to ".mov" instead.
             If byResolutionQuality < 3 OrElse Not sDownloadFile Then
-                sGetTrailerFileName = GetSubString(sFullPageOrLineBreaks, "href:", CStr(sTempString))
+                sGetTrailerFileName = GetSubString(sFullPageOrLineBreaks, "href:", sTempString)
                 If sGetTrailerFileName = "N/A" Then
-                    sGetTrailerFileName = GetSubString(sFullPageOrLineBreaks, "href:", CStr(sTempString))
+                    sGetTrailerFileName = GetSubString(sFullPageOrLineBreaks, "href:", sTempString)
                 End If
             Else
-                sGetTrailerFileName = GetSubStringFirstLast(sFullPageOrLineBreaks, "", CStr(sTempString))
+                sGetTrailerFileName = GetSubStringFirstLast(sFullPageOrLineBreaks, "", sTempString)
             End If
         Else
-            sGetTrailerFileName = GetSubStringFirstLast(sFullPageOrLineBreaks, "", CStr(sTempString))
+            sGetTrailerFileName = GetSubStringFirstLast(sFullPageOrLineBreaks, "", sTempString)
         End If
 
         If sGetTrailerFileName <> "N/A" Then
             sGetTrailerFileName &= sTempString
             sTempString = "http://"
-            sGetTrailerFileName = GetSubStringLastFirst(sGetTrailerFileName, CStr(sTempString), "")
+            sGetTrailerFileName = GetSubStringLastFirst(sGetTrailerFileName, sTempString, "")
             If sGetTrailerFileName <> "N/A" Then
                 sGetTrailerFileName = Replace(sGetTrailerFileName, "//", "/")
                 sGetTrailerFileName = sTempString & sGetTrailerFileName
@@ -543,11 +543,11 @@ Public Class AppleTrailers
                 Case 3, 4 : sTempString = "720p.mov"
                 Case Else : sTempString = "1080p.mov"
             End Select
-            sGetTrailerFileName = GetSubStringFirstLast(sFullPageOrLineBreaks, "", CStr(sTempString))
+            sGetTrailerFileName = GetSubStringFirstLast(sFullPageOrLineBreaks, "", sTempString)
             If sGetTrailerFileName <> "N/A" Then
                 sGetTrailerFileName &= sTempString
                 sTempString = "http://"
-                sGetTrailerFileName = GetSubStringLastFirst(sGetTrailerFileName, CStr(sTempString), "")
+                sGetTrailerFileName = GetSubStringLastFirst(sGetTrailerFileName, sTempString, "")
                 If sGetTrailerFileName <> "N/A" Then
                     sGetTrailerFileName = Replace(sGetTrailerFileName, "//", "/")
                     sGetTrailerFileName = sTempString & sGetTrailerFileName
