@@ -110,46 +110,46 @@ FindTrailer:
         Dim sMovieTitleTempFile
         Dim sNewMovieTitle As Object
         Dim sTrailerLink As Object
-        Dim sList As Object
+        Dim sListFile As Object
         Dim sListData As Object
         Dim sSearchText As Object
-        Dim sQuality As Object
+        Dim sTrailerFileName As Object
         sMovieTitle = movietitle
 
         ' One combined listing file per day is shared by every title, so the four pages are
         ' fetched only once a day.
-        sList = sTempFolderPath & ML_TEMP_NAME & Format(Today(), "yyyyMMdd") & ML_TEMP_EXT
+        sListFile = sTempFolderPath & ML_TEMP_NAME & Format(Today(), "yyyyMMdd") & ML_TEMP_EXT
         sMovieTitleTempFile = sTempFolderPath & CleanUpFileName(sMovieTitle) & TEMP_FILE_EXT
-        If Not FileExists(CStr(sList)) Then
+        If Not FileExists(CStr(sListFile)) Then
             ' Each save overwrites the same file, so it must be read and appended before the
             ' next page is fetched. The final write stores all four pages together.
-            SaveWebPageToFile(CStr(sList), "http://www.movie-list.com/comingsoon.php", True)
-            sListData = ReadTextFile(CStr(sList))
-            SaveWebPageToFile(CStr(sList), "http://www.movie-list.com/nowplaying.php", True)
-            sListData &= ReadTextFile(CStr(sList))
-            SaveWebPageToFile(CStr(sList), "http://www.movie-list.com/nowplaying2.php", True)
-            sListData &= ReadTextFile(CStr(sList))
-            SaveWebPageToFile(CStr(sList), "http://www.movie-list.com/nowplaying3.php", True)
-            sListData &= ReadTextFile(CStr(sList))
-            WriteTextFile(CStr(sList), True, CStr(sListData))
+            SaveWebPageToFile(CStr(sListFile), "http://www.movie-list.com/comingsoon.php", True)
+            sListData = ReadTextFile(CStr(sListFile))
+            SaveWebPageToFile(CStr(sListFile), "http://www.movie-list.com/nowplaying.php", True)
+            sListData &= ReadTextFile(CStr(sListFile))
+            SaveWebPageToFile(CStr(sListFile), "http://www.movie-list.com/nowplaying2.php", True)
+            sListData &= ReadTextFile(CStr(sListFile))
+            SaveWebPageToFile(CStr(sListFile), "http://www.movie-list.com/nowplaying3.php", True)
+            sListData &= ReadTextFile(CStr(sListFile))
+            WriteTextFile(CStr(sListFile), True, CStr(sListData))
         End If
         ' Each fallback below starts from the title the previous one left, so the rewrites
         ' build on each other.
         sNewMovieTitle = sMovieTitle
         ' SAMPLE for sTrailerLink = "http://www.movie-list.com/movie/feettoball/feettoball.html"
-        sTrailerLink = GetNextLink(CStr(sList), CStr(sNewMovieTitle))
+        sTrailerLink = GetNextLink(CStr(sListFile), CStr(sNewMovieTitle))
         ' try again after replacing " 3D" with " 3-D"
         If sTrailerLink = "N/A" Then
             sSearchText = " 3D"
             If InStr(CStr(sNewMovieTitle), CStr(sSearchText)) > 0 Then _
                 sNewMovieTitle = Replace(CStr(sNewMovieTitle), CStr(sSearchText), " 3-D")
-            sTrailerLink = GetNextLink(CStr(sList), CStr(sNewMovieTitle))
+            sTrailerLink = GetNextLink(CStr(sListFile), CStr(sNewMovieTitle))
         End If
         ' try again after removing substring after last " ("
         If sTrailerLink = "N/A" Then
             If GetSubStringLastFirst(CStr(sNewMovieTitle), " (", ")") <> "N/A" Then _
                 sNewMovieTitle = GetSubStringFirstLast(CStr(sNewMovieTitle), "", " (")
-            sTrailerLink = GetNextLink(CStr(sList), CStr(sNewMovieTitle))
+            sTrailerLink = GetNextLink(CStr(sListFile), CStr(sNewMovieTitle))
         End If
         ' try again after fixing series
         If sTrailerLink = "N/A" Then
@@ -170,7 +170,7 @@ FindTrailer:
             sSearchText = " - "
             If InStr(CStr(sNewMovieTitle), CStr(sSearchText)) > 0 Then _
                 sNewMovieTitle = Replace(CStr(sNewMovieTitle), CStr(sSearchText), ": ")
-            sTrailerLink = GetNextLink(CStr(sList), CStr(sNewMovieTitle))
+            sTrailerLink = GetNextLink(CStr(sListFile), CStr(sNewMovieTitle))
         End If
         ' try again after fixing possessive title
         If sTrailerLink = "N/A" Then
@@ -179,7 +179,7 @@ FindTrailer:
             If InStr(CStr(sNewMovieTitle), CStr(sSearchText)) > 0 Then _
                 sNewMovieTitle = (GetSubString(CStr(sNewMovieTitle), CStr(sSearchText), "") & ", " & _
                                   GetSubString(CStr(sNewMovieTitle), "", CStr(sSearchText)) & "'s")
-            sTrailerLink = GetNextLink(CStr(sList), CStr(sNewMovieTitle))
+            sTrailerLink = GetNextLink(CStr(sListFile), CStr(sNewMovieTitle))
         End If
 
         ' "N/A" is the not-found marker throughout this class, and the caller compares against
@@ -188,16 +188,16 @@ FindTrailer:
             Return sTrailerLink
 
         SaveWebPageToFile(CStr(sMovieTitleTempFile), CStr(sTrailerLink), True)
-        ' SAMPLE for sQuality = "http://web.movie-list.com/movie/feettoball/feettoball-500k.mov"
-        sQuality = GetTrailerFileName(CStr(sMovieTitleTempFile))
-        If sQuality = "N/A" Then Return sQuality
+        ' SAMPLE for sTrailerFileName = "http://web.movie-list.com/movie/feettoball/feettoball-500k.mov"
+        sTrailerFileName = GetTrailerFileName(CStr(sMovieTitleTempFile))
+        If sTrailerFileName = "N/A" Then Return sTrailerFileName
 
         If sDownloadFile Then
             Dim sFileNameMov As Object = CleanUpFileName(movietitle) & ".mov"
-            Dim lngFileSize As Object = HttpFileSize(CStr(sQuality))
+            Dim lngFileSize As Object = HttpFileSize(CStr(sTrailerFileName))
             ' If the file size isn't available on the first pass, try once more
             If lngFileSize < 0 Then
-                lngFileSize = HttpFileSize(CStr(sQuality))
+                lngFileSize = HttpFileSize(CStr(sTrailerFileName))
                 If lngFileSize < 0 Then
                     Return "N/A"
                 End If
@@ -205,48 +205,48 @@ FindTrailer:
             ' A response over 5000 bytes is taken to be the video itself and saved directly. A
             ' smaller one is treated as a reference file whose contents name the real .mov.
             If lngFileSize > 5000 Then
-                SaveWebBinaryToFile(CStr(sTrailerFolderPath & sFileNameMov), CStr(sQuality))
+                SaveWebBinaryToFile(CStr(sTrailerFolderPath & sFileNameMov), CStr(sTrailerFileName))
                 Return "N/A"
             Else
-                SaveWebBinaryToFile(CStr(sMovieTitleTempFile), CStr(sQuality))
+                SaveWebBinaryToFile(CStr(sMovieTitleTempFile), CStr(sTrailerFileName))
                 If Not FileExists(CStr(sMovieTitleTempFile)) Then
                     ' Pauses 300 ms before one more attempt when the temp file did not appear.
                     System.Threading.Thread.Sleep(300)
-                    SaveWebBinaryToFile(CStr(sMovieTitleTempFile), CStr(sQuality))
+                    SaveWebBinaryToFile(CStr(sMovieTitleTempFile), CStr(sTrailerFileName))
                 End If
                 ' add the url path prefix to the trailer file name
-                sQuality = GetTrailerFileName2(CStr(sMovieTitleTempFile), CStr(sQuality))
+                sTrailerFileName = GetTrailerFileName2(CStr(sMovieTitleTempFile), CStr(sTrailerFileName))
                 ' check to see If temp file correctly downloaded
-                If sQuality <> "N/A" Then
-                    ' SAMPLE for sQuality = "http://movie-list.com/movie-hand400hsv-mp4.mp4"
+                If sTrailerFileName <> "N/A" Then
+                    ' SAMPLE for sTrailerFileName = "http://movie-list.com/movie-hand400hsv-mp4.mp4"
                     ' get filesize of new trailer file
-                    lngFileSize = HttpFileSize(CStr(sQuality))
+                    lngFileSize = HttpFileSize(CStr(sTrailerFileName))
                     ' if filesize isn't available then get filesize again
                     If lngFileSize < 0 Then
-                        lngFileSize = HttpFileSize(CStr(sQuality))
+                        lngFileSize = HttpFileSize(CStr(sTrailerFileName))
                         If lngFileSize < 0 Then
                             Return "N/A"
                         End If
                     End If
                     If lngFileSize > 5000 Then
-                        SaveWebBinaryToFile(CStr(sTrailerFolderPath & sFileNameMov), CStr(sQuality))
+                        SaveWebBinaryToFile(CStr(sTrailerFolderPath & sFileNameMov), CStr(sTrailerFileName))
                         Return "N/A"
                     Else
                         ' re-download the file
                         DeleteFileSpec(CStr(sMovieTitleTempFile))
-                        SaveWebBinaryToFile(CStr(sMovieTitleTempFile), CStr(sQuality))
+                        SaveWebBinaryToFile(CStr(sMovieTitleTempFile), CStr(sTrailerFileName))
                         ' add the url path prefix to the trailer file name
-                        sQuality = GetTrailerFileName2(CStr(sMovieTitleTempFile), CStr(sQuality))
+                        sTrailerFileName = GetTrailerFileName2(CStr(sMovieTitleTempFile), CStr(sTrailerFileName))
                         ' check to see If temp file correctly downloaded
-                        If sQuality <> "N/A" Then
-                            SaveWebBinaryToFile(CStr(sTrailerFolderPath & sFileNameMov), CStr(sQuality))
+                        If sTrailerFileName <> "N/A" Then
+                            SaveWebBinaryToFile(CStr(sTrailerFolderPath & sFileNameMov), CStr(sTrailerFileName))
                             Return "N/A"
                         End If
                     End If
                 End If
             End If
         Else
-            Return CStr(sQuality)
+            Return CStr(sTrailerFileName)
         End If
     End Function
 
