@@ -53,7 +53,7 @@ Public Class MovieListTrailers : Implements IDisposable
         oLogFile.AddEntry(SOURCE_LABEL & " Searching for trailers ...")
 
         Dim i As Object
-        Dim sNewLink As Object
+        Dim sNewLink As String
         Dim aryAliases As Object = oMediaLibrary.GetUniqueMediaAliases(False)
 
         ' Titles are skipped when the trailer tag already holds a value, so a later run
@@ -63,9 +63,9 @@ Public Class MovieListTrailers : Implements IDisposable
             ' stored value not ending in ".mov" then jumps past the empty check and is
             ' searched again.
             If sPreferred = "True" Then 'Only look for .mov trailers
-                If Not oMediaLibrary.GetMediaValue(CStr(aryAliases(i)), sTrailerMovieTag).ToLower.EndsWith(".mov") Then GoTo FindTrailer
+                If Not oMediaLibrary.GetMediaValue(aryAliases(i), sTrailerMovieTag).ToLower.EndsWith(".mov") Then GoTo FindTrailer
             End If
-            If oMediaLibrary.GetMediaValue(CStr(aryAliases(i)), sTrailerMovieTag) <> "" Then Continue For
+            If oMediaLibrary.GetMediaValue(aryAliases(i), sTrailerMovieTag) <> "" Then Continue For
 FindTrailer:
             oLogFile.AddEntry(vbTab & """" & aryAliases(i) & """")
             ' In download mode GetTrailer returns "N/A" even after saving a file, so success
@@ -73,30 +73,30 @@ FindTrailer:
             ' because the name is appended directly.
             If sDownloadFile Then
                 ' If .mov file isn't available then download it and rename trailer to "MovieTitle.mov".
-                If Not FileExists(sTrailerFolderPath & CleanUpFileName(CStr(aryAliases(i))) & ".mov") Then GetTrailer(CStr(aryAliases(i)))
+                If Not FileExists(sTrailerFolderPath & CleanUpFileName(aryAliases(i)) & ".mov") Then GetTrailer(aryAliases(i))
 
                 ' If .mov file is available then store its path in the library.
-                If FileExists(sTrailerFolderPath & CleanUpFileName(CStr(aryAliases(i))) & ".mov") Then
-                    oMediaLibrary.AddMediaValue(CStr(aryAliases(i)), sTrailerMovieTag, sTrailerFolderPath & _
-                                                CleanUpFileName(CStr(aryAliases(i))) & ".mov")
-                    oMediaLibrary.AddMediaValue(CStr(aryAliases(i)), TRAILER_AVAILABLE, "Yes")
+                If FileExists(sTrailerFolderPath & CleanUpFileName(aryAliases(i)) & ".mov") Then
+                    oMediaLibrary.AddMediaValue(aryAliases(i), sTrailerMovieTag, sTrailerFolderPath & _
+                                                CleanUpFileName(aryAliases(i)) & ".mov")
+                    oMediaLibrary.AddMediaValue(aryAliases(i), TRAILER_AVAILABLE, "Yes")
                 Else
                     oLogFile.AddEntry(vbTab & vbTab & NOT_FOUND_TEXT)
                     ' "No" is written only when the tag is empty, so a title keeping an older
                     ' non-.mov value is not marked as having no trailer.
-                    If oMediaLibrary.GetMediaValue(CStr(aryAliases(i)), sTrailerMovieTag).Trim = "" Then _
-                        oMediaLibrary.AddMediaValue(CStr(aryAliases(i)), TRAILER_AVAILABLE, "No")
+                    If oMediaLibrary.GetMediaValue(aryAliases(i), sTrailerMovieTag).Trim = "" Then _
+                        oMediaLibrary.AddMediaValue(aryAliases(i), TRAILER_AVAILABLE, "No")
                 End If
             Else
                 ' Here GetTrailer returns the trailer URL itself, or "N/A".
-                sNewLink = GetTrailer(CStr(aryAliases(i)))
+                sNewLink = GetTrailer(aryAliases(i))
                 If sNewLink <> "N/A" Then
-                    oMediaLibrary.AddMediaValue(CStr(aryAliases(i)), sTrailerMovieTag, CStr(sNewLink))
-                    oMediaLibrary.AddMediaValue(CStr(aryAliases(i)), TRAILER_AVAILABLE, "Yes")
+                    oMediaLibrary.AddMediaValue(aryAliases(i), sTrailerMovieTag, sNewLink)
+                    oMediaLibrary.AddMediaValue(aryAliases(i), TRAILER_AVAILABLE, "Yes")
                 Else
                     oLogFile.AddEntry(vbTab & vbTab & NOT_FOUND_TEXT)
-                    If oMediaLibrary.GetMediaValue(CStr(aryAliases(i)), sTrailerMovieTag).Trim = "" Then _
-                        oMediaLibrary.AddMediaValue(CStr(aryAliases(i)), TRAILER_AVAILABLE, "No")
+                    If oMediaLibrary.GetMediaValue(aryAliases(i), sTrailerMovieTag).Trim = "" Then _
+                        oMediaLibrary.AddMediaValue(aryAliases(i), TRAILER_AVAILABLE, "No")
                 End If
             End If
         Next i
@@ -107,79 +107,79 @@ FindTrailer:
 
 #Region "Trailer Functions"
     Private Function GetTrailer(ByVal movietitle As String) As String
-        Dim sMovieTitleTempFile
-        Dim sNewMovieTitle As Object
-        Dim sTrailerLink As Object
-        Dim sListFile As Object
-        Dim sListData As Object
-        Dim sSearchText As Object
-        Dim sTrailerFileName As Object
+        Dim sMovieTitleTempFile As String
+        Dim sNewMovieTitle As String
+        Dim sTrailerLink As String
+        Dim sListFile As String
+        Dim sListData As String
+        Dim sSearchText As String
+        Dim sTrailerFileName As String
         sMovieTitle = movietitle
 
         ' One combined listing file per day is shared by every title, so the four pages are
         ' fetched only once a day.
         sListFile = sTempFolderPath & ML_TEMP_NAME & Format(Today(), "yyyyMMdd") & ML_TEMP_EXT
         sMovieTitleTempFile = sTempFolderPath & CleanUpFileName(sMovieTitle) & TEMP_FILE_EXT
-        If Not FileExists(CStr(sListFile)) Then
+        If Not FileExists(sListFile) Then
             ' Each save overwrites the same file, so it must be read and appended before the
             ' next page is fetched. The final write stores all four pages together.
-            SaveWebPageToFile(CStr(sListFile), "http://www.movie-list.com/comingsoon.php", True)
-            sListData = ReadTextFile(CStr(sListFile))
-            SaveWebPageToFile(CStr(sListFile), "http://www.movie-list.com/nowplaying.php", True)
-            sListData &= ReadTextFile(CStr(sListFile))
-            SaveWebPageToFile(CStr(sListFile), "http://www.movie-list.com/nowplaying2.php", True)
-            sListData &= ReadTextFile(CStr(sListFile))
-            SaveWebPageToFile(CStr(sListFile), "http://www.movie-list.com/nowplaying3.php", True)
-            sListData &= ReadTextFile(CStr(sListFile))
-            WriteTextFile(CStr(sListFile), True, CStr(sListData))
+            SaveWebPageToFile(sListFile, "http://www.movie-list.com/comingsoon.php", True)
+            sListData = ReadTextFile(sListFile)
+            SaveWebPageToFile(sListFile, "http://www.movie-list.com/nowplaying.php", True)
+            sListData &= ReadTextFile(sListFile)
+            SaveWebPageToFile(sListFile, "http://www.movie-list.com/nowplaying2.php", True)
+            sListData &= ReadTextFile(sListFile)
+            SaveWebPageToFile(sListFile, "http://www.movie-list.com/nowplaying3.php", True)
+            sListData &= ReadTextFile(sListFile)
+            WriteTextFile(sListFile, True, sListData)
         End If
         ' Each fallback below starts from the title the previous one left, so the rewrites
         ' build on each other.
         sNewMovieTitle = sMovieTitle
         ' SAMPLE for sTrailerLink = "http://www.movie-list.com/movie/feettoball/feettoball.html"
-        sTrailerLink = GetNextLink(CStr(sListFile), CStr(sNewMovieTitle))
+        sTrailerLink = GetNextLink(sListFile, sNewMovieTitle)
         ' try again after replacing " 3D" with " 3-D"
         If sTrailerLink = "N/A" Then
             sSearchText = " 3D"
-            If InStr(CStr(sNewMovieTitle), CStr(sSearchText)) > 0 Then _
-                sNewMovieTitle = Replace(CStr(sNewMovieTitle), CStr(sSearchText), " 3-D")
-            sTrailerLink = GetNextLink(CStr(sListFile), CStr(sNewMovieTitle))
+            If InStr(sNewMovieTitle, sSearchText) > 0 Then _
+                sNewMovieTitle = Replace(sNewMovieTitle, sSearchText, " 3-D")
+            sTrailerLink = GetNextLink(sListFile, sNewMovieTitle)
         End If
         ' try again after removing substring after last " ("
         If sTrailerLink = "N/A" Then
-            If GetSubStringLastFirst(CStr(sNewMovieTitle), " (", ")") <> "N/A" Then _
-                sNewMovieTitle = GetSubStringFirstLast(CStr(sNewMovieTitle), "", " (")
-            sTrailerLink = GetNextLink(CStr(sListFile), CStr(sNewMovieTitle))
+            If GetSubStringLastFirst(sNewMovieTitle, " (", ")") <> "N/A" Then _
+                sNewMovieTitle = GetSubStringFirstLast(sNewMovieTitle, "", " (")
+            sTrailerLink = GetNextLink(sListFile, sNewMovieTitle)
         End If
         ' try again after fixing series
         If sTrailerLink = "N/A" Then
             ' These replacements run in order and feed each other, e.g. "X: Episode I" becomes
             ' "X Episode I" and then "X, Episode I".
             sSearchText = ": Episode "
-            If InStr(CStr(sNewMovieTitle), CStr(sSearchText)) > 0 Then _
-                sNewMovieTitle = Replace(CStr(sNewMovieTitle), CStr(sSearchText), " Episode ")
+            If InStr(sNewMovieTitle, sSearchText) > 0 Then _
+                sNewMovieTitle = Replace(sNewMovieTitle, sSearchText, " Episode ")
             sSearchText = " Episode "
-            If InStr(CStr(sNewMovieTitle), CStr(sSearchText)) > 0 Then _
-                sNewMovieTitle = Replace(CStr(sNewMovieTitle), CStr(sSearchText), ", Episode ")
+            If InStr(sNewMovieTitle, sSearchText) > 0 Then _
+                sNewMovieTitle = Replace(sNewMovieTitle, sSearchText, ", Episode ")
             sSearchText = " III "
-            If InStr(CStr(sNewMovieTitle), CStr(sSearchText)) > 0 Then _
-                sNewMovieTitle = Replace(CStr(sNewMovieTitle), CStr(sSearchText), " 3 ")
+            If InStr(sNewMovieTitle, sSearchText) > 0 Then _
+                sNewMovieTitle = Replace(sNewMovieTitle, sSearchText, " 3 ")
             sSearchText = " : "
-            If InStr(CStr(sNewMovieTitle), CStr(sSearchText)) > 0 Then _
-                sNewMovieTitle = Replace(CStr(sNewMovieTitle), CStr(sSearchText), ": ")
+            If InStr(sNewMovieTitle, sSearchText) > 0 Then _
+                sNewMovieTitle = Replace(sNewMovieTitle, sSearchText, ": ")
             sSearchText = " - "
-            If InStr(CStr(sNewMovieTitle), CStr(sSearchText)) > 0 Then _
-                sNewMovieTitle = Replace(CStr(sNewMovieTitle), CStr(sSearchText), ": ")
-            sTrailerLink = GetNextLink(CStr(sListFile), CStr(sNewMovieTitle))
+            If InStr(sNewMovieTitle, sSearchText) > 0 Then _
+                sNewMovieTitle = Replace(sNewMovieTitle, sSearchText, ": ")
+            sTrailerLink = GetNextLink(sListFile, sNewMovieTitle)
         End If
         ' try again after fixing possessive title
         If sTrailerLink = "N/A" Then
             ' Movie "Dr. Katz's Guide to the Sight"
             sSearchText = "'s "
-            If InStr(CStr(sNewMovieTitle), CStr(sSearchText)) > 0 Then _
-                sNewMovieTitle = (GetSubString(CStr(sNewMovieTitle), CStr(sSearchText), "") & ", " & _
-                                  GetSubString(CStr(sNewMovieTitle), "", CStr(sSearchText)) & "'s")
-            sTrailerLink = GetNextLink(CStr(sListFile), CStr(sNewMovieTitle))
+            If InStr(sNewMovieTitle, sSearchText) > 0 Then _
+                sNewMovieTitle = (GetSubString(sNewMovieTitle, sSearchText, "") & ", " & _
+                                  GetSubString(sNewMovieTitle, "", sSearchText) & "'s")
+            sTrailerLink = GetNextLink(sListFile, sNewMovieTitle)
         End If
 
         ' "N/A" is the not-found marker throughout this class, and the caller compares against
@@ -187,17 +187,17 @@ FindTrailer:
         If sTrailerLink = "N/A" Then _
             Return sTrailerLink
 
-        SaveWebPageToFile(CStr(sMovieTitleTempFile), CStr(sTrailerLink), True)
+        SaveWebPageToFile(sMovieTitleTempFile, sTrailerLink, True)
         ' SAMPLE for sTrailerFileName = "http://web.movie-list.com/movie/feettoball/feettoball-500k.mov"
-        sTrailerFileName = GetTrailerFileName(CStr(sMovieTitleTempFile))
+        sTrailerFileName = GetTrailerFileName(sMovieTitleTempFile)
         If sTrailerFileName = "N/A" Then Return sTrailerFileName
 
         If sDownloadFile Then
-            Dim sFileNameMov As Object = CleanUpFileName(movietitle) & ".mov"
-            Dim lngFileSize As Object = HttpFileSize(CStr(sTrailerFileName))
+            Dim sFileNameMov As String = CleanUpFileName(movietitle) & ".mov"
+            Dim lngFileSize As Long = HttpFileSize(sTrailerFileName)
             ' If the file size isn't available on the first pass, try once more
             If lngFileSize < 0 Then
-                lngFileSize = HttpFileSize(CStr(sTrailerFileName))
+                lngFileSize = HttpFileSize(sTrailerFileName)
                 If lngFileSize < 0 Then
                     Return "N/A"
                 End If
@@ -205,48 +205,48 @@ FindTrailer:
             ' A response over 5000 bytes is taken to be the video itself and saved directly. A
             ' smaller one is treated as a reference file whose contents name the real .mov.
             If lngFileSize > 5000 Then
-                SaveWebBinaryToFile(CStr(sTrailerFolderPath & sFileNameMov), CStr(sTrailerFileName))
+                SaveWebBinaryToFile(sTrailerFolderPath & sFileNameMov, sTrailerFileName)
                 Return "N/A"
             Else
-                SaveWebBinaryToFile(CStr(sMovieTitleTempFile), CStr(sTrailerFileName))
-                If Not FileExists(CStr(sMovieTitleTempFile)) Then
+                SaveWebBinaryToFile(sMovieTitleTempFile, sTrailerFileName)
+                If Not FileExists(sMovieTitleTempFile) Then
                     ' Pauses 300 ms before one more attempt when the temp file did not appear.
                     System.Threading.Thread.Sleep(300)
-                    SaveWebBinaryToFile(CStr(sMovieTitleTempFile), CStr(sTrailerFileName))
+                    SaveWebBinaryToFile(sMovieTitleTempFile, sTrailerFileName)
                 End If
                 ' add the url path prefix to the trailer file name
-                sTrailerFileName = GetTrailerFileName2(CStr(sMovieTitleTempFile), CStr(sTrailerFileName))
+                sTrailerFileName = GetTrailerFileName2(sMovieTitleTempFile, sTrailerFileName)
                 ' check to see If temp file correctly downloaded
                 If sTrailerFileName <> "N/A" Then
                     ' SAMPLE for sTrailerFileName = "http://movie-list.com/movie-hand400hsv-mp4.mp4"
                     ' get filesize of new trailer file
-                    lngFileSize = HttpFileSize(CStr(sTrailerFileName))
+                    lngFileSize = HttpFileSize(sTrailerFileName)
                     ' if filesize isn't available then get filesize again
                     If lngFileSize < 0 Then
-                        lngFileSize = HttpFileSize(CStr(sTrailerFileName))
+                        lngFileSize = HttpFileSize(sTrailerFileName)
                         If lngFileSize < 0 Then
                             Return "N/A"
                         End If
                     End If
                     If lngFileSize > 5000 Then
-                        SaveWebBinaryToFile(CStr(sTrailerFolderPath & sFileNameMov), CStr(sTrailerFileName))
+                        SaveWebBinaryToFile(sTrailerFolderPath & sFileNameMov, sTrailerFileName)
                         Return "N/A"
                     Else
                         ' re-download the file
-                        DeleteFileSpec(CStr(sMovieTitleTempFile))
-                        SaveWebBinaryToFile(CStr(sMovieTitleTempFile), CStr(sTrailerFileName))
+                        DeleteFileSpec(sMovieTitleTempFile)
+                        SaveWebBinaryToFile(sMovieTitleTempFile, sTrailerFileName)
                         ' add the url path prefix to the trailer file name
-                        sTrailerFileName = GetTrailerFileName2(CStr(sMovieTitleTempFile), CStr(sTrailerFileName))
+                        sTrailerFileName = GetTrailerFileName2(sMovieTitleTempFile, sTrailerFileName)
                         ' check to see If temp file correctly downloaded
                         If sTrailerFileName <> "N/A" Then
-                            SaveWebBinaryToFile(CStr(sTrailerFolderPath & sFileNameMov), CStr(sTrailerFileName))
+                            SaveWebBinaryToFile(sTrailerFolderPath & sFileNameMov, sTrailerFileName)
                             Return "N/A"
                         End If
                     End If
                 End If
             End If
         Else
-            Return CStr(sTrailerFileName)
+            Return sTrailerFileName
         End If
     End Function
 
@@ -256,13 +256,13 @@ FindTrailer:
     ''' outfilepath, e.g. ".../a/a-500k.mov" plus "a-h480.mov" gives ".../a/a-h480.mov".
     ''' </summary>
     Private Function GetTrailerFileName2(ByVal infilepath As String, ByVal outfilepath As String) As String
-        Dim sTemp As Object
-        Dim sTempFileNameMov As Object = ReadBinaryAsTextFile(infilepath)
-        Dim i As Object
+        Dim sTemp As String
+        Dim sTempFileNameMov As String = ReadBinaryAsTextFile(infilepath)
+        Dim i As Integer
         ' remove following subtext...
-        Dim sSubText As Object = ".mov"
-        sTempFileNameMov = StrReverse(CStr(sTempFileNameMov))
-        sTempFileNameMov = GetSubString(CStr(sTempFileNameMov), StrReverse(CStr(sSubText)), "")
+        Dim sSubText As String = ".mov"
+        sTempFileNameMov = StrReverse(sTempFileNameMov)
+        sTempFileNameMov = GetSubString(sTempFileNameMov, StrReverse(sSubText), "")
         If sTempFileNameMov <> "N/A" Then
             i = 0
             ' The text is reversed, so this walks backwards from ".mov" until the first
@@ -270,19 +270,19 @@ FindTrailer:
             ' i - 1 characters.
             Do
                 i = i + 1
-            Loop While i <= Len(CStr(sTempFileNameMov)) AndAlso InStr("0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz_-", _
-                Mid(CStr(sTempFileNameMov), CInt(i), 1)) <> 0
-            sTempFileNameMov = Mid(CStr(sTempFileNameMov), 1, CInt(i - 1))
-            sTempFileNameMov = StrReverse(CStr(sTempFileNameMov)) & sSubText
+            Loop While i <= Len(sTempFileNameMov) AndAlso InStr("0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz_-", _
+                Mid(sTempFileNameMov, i, 1)) <> 0
+            sTempFileNameMov = Mid(sTempFileNameMov, 1, i - 1)
+            sTempFileNameMov = StrReverse(sTempFileNameMov) & sSubText
             ' A single leading digit, "_" or "-" is dropped from the name.
-            If InStr("0123456789_-", Mid(CStr(sTempFileNameMov), 1, 1)) > 0 Then sTempFileNameMov = Mid(CStr(sTempFileNameMov), 2, Len(sTempFileNameMov))
+            If InStr("0123456789_-", Mid(sTempFileNameMov, 1, 1)) > 0 Then sTempFileNameMov = Mid(sTempFileNameMov, 2, Len(sTempFileNameMov))
             sTemp = outfilepath
-            sTemp = StrReverse(CStr(sTemp))
-            sTemp = GetSubString(CStr(sTemp), "/", "")
+            sTemp = StrReverse(sTemp)
+            sTemp = GetSubString(sTemp, "/", "")
             If sTemp <> "N/A" Then
                 sTemp = "/" & sTemp
-                sTemp = StrReverse(CStr(sTemp))
-                GetTrailerFileName2 = CStr(sTemp & sTempFileNameMov)
+                sTemp = StrReverse(sTemp)
+                GetTrailerFileName2 = sTemp & sTempFileNameMov
             Else
                 GetTrailerFileName2 = "N/A"
             End If
@@ -296,12 +296,12 @@ FindTrailer:
     ''' href just before it is taken, so the returned path is lowercase too.
     ''' </summary>
     Private Function GetNextLink(ByVal filepath As String, ByVal fixedtitle As String) As String
-        Dim sTemp As Object = ReadTextFile(filepath)
+        Dim sTemp As String = ReadTextFile(filepath)
         sTemp = LCase(sTemp)
-        sTemp = GetSubString(CStr(sTemp), "", """>" & LCase(fixedtitle) & "</a>")
-        sTemp = GetSubStringLastFirst(CStr(sTemp), """", "")
+        sTemp = GetSubString(sTemp, "", """>" & LCase(fixedtitle) & "</a>")
+        sTemp = GetSubStringLastFirst(sTemp, """", "")
         If sTemp <> "N/A" Then sTemp = "http://www.movie-list.com" & sTemp
-        GetNextLink = CStr(sTemp)
+        GetNextLink = sTemp
     End Function
 
     ''' <summary>
