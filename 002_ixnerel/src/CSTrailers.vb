@@ -11,8 +11,8 @@ Public Class CSTrailers
     Private Const DEBUG_ON As Boolean = False
 
     Private Const SOURCE_LABEL As String = "[CSTrailers]"
-    Private Const SF_TEMP_NAME As String = "CS-"
-    Private Const SF_TEMP_EXT As String = ".tmp"
+    Private Const CS_TEMP_NAME As String = "CS-"
+    Private Const CS_TEMP_EXT As String = ".tmp"
     Private Const TEMP_FILE_EXT As String = "-cs.tmp"
 
     Private Const TRAILER_AVAILABLE As String = "Trailer"
@@ -64,7 +64,7 @@ Public Class CSTrailers
 
         Dim sMoviePageURL As String
 
-        Dim sTrailerPageHTML As String
+        Dim sTrailerPageURL As String
         Dim vntTrailerLink As Object
 
         Dim sTempFile As String
@@ -77,7 +77,7 @@ Public Class CSTrailers
             oLogFile.AddEntry(vbTab & """" & sMovieName & """")
 
             ' Save file to disk, or read from downloaded file so we don't download it again if already done before
-            sTempFile = sTempFolderPath & SF_TEMP_NAME & CleanUpFileName(sMovieName) & SF_TEMP_EXT
+            sTempFile = sTempFolderPath & CS_TEMP_NAME & CleanUpFileName(sMovieName) & CS_TEMP_EXT
             If Not FileExists(sTempFile) Then
                 sMoviePageURL = "http://www.comingsoon.it/trailer.asp?Tipo=7&Video=&TrovaVideo=Trova&x=0&y=0&direz=ASC&sorting=tTitoloIta&Film=" & CleanUpURL(sMovieName, True)
                 SaveWebPageToFile(sTempFile, sMoviePageURL, True)
@@ -88,10 +88,10 @@ Public Class CSTrailers
             sWebHTMLString = GetSubString(sWebHTMLString, "<!--DATA-->", "<td align=""center"">trovati")
 
             'find film
-            sTrailerPageHTML = FindMovie(sWebHTMLString, sMovieName)
-            If sTrailerPageHTML <> "N/A" Then
+            sTrailerPageURL = FindMovie(sWebHTMLString, sMovieName)
+            If sTrailerPageURL <> "N/A" Then
                 'get trailer link
-                vntTrailerLink = GetTrailerFileName(CStr(sTrailerPageHTML))
+                vntTrailerLink = GetTrailerFileName(CStr(sTrailerPageURL))
 
                 'Enter details in media library
                 If vntTrailerLink <> "N/A" Then
