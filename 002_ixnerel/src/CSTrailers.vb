@@ -91,7 +91,7 @@ Public Class CSTrailers
             sTrailerPageURL = FindMovie(sWebHTMLString, sMovieName)
             If sTrailerPageURL <> "N/A" Then
                 'get trailer link
-                vntTrailerLink = GetTrailerFileName(CStr(sTrailerPageURL))
+                vntTrailerLink = GetTrailerFileName(sTrailerPageURL)
 
                 'Enter details in media library
                 If vntTrailerLink <> "N/A" Then
@@ -103,7 +103,7 @@ Public Class CSTrailers
                             Dim sNewTrailerName As String = sTrailerFolderPath & CleanUpFileName(sMovieName) & vntTrailerLink.Substring(vntTrailerLink.Length - 4)
                             ' A trailer file that already exists is not downloaded again.
                             If Not FileExists(sNewTrailerName) Then
-                                SaveWebBinaryToFile(sNewTrailerName, CStr(vntTrailerLink))
+                                SaveWebBinaryToFile(sNewTrailerName, vntTrailerLink)
                             End If
                             If FileExists(sNewTrailerName) Then
                                 oMediaLibrary.AddMediaValue(sMovieName, sTrailerMovieTag, sNewTrailerName)
@@ -118,7 +118,7 @@ Public Class CSTrailers
                             End If
                         Else
                             'Get link only, don't download
-                            oMediaLibrary.AddMediaValue(sMovieName, sTrailerMovieTag, CStr(vntTrailerLink))
+                            oMediaLibrary.AddMediaValue(sMovieName, sTrailerMovieTag, vntTrailerLink)
                             oMediaLibrary.AddMediaValue(sMovieName, TRAILER_AVAILABLE, "Yes")
                         End If
                     End If
@@ -145,26 +145,26 @@ Public Class CSTrailers
         sMovieTitle = movietitle
 
         'search for movie in listmovie and return link to movie info
-        Dim sTemp As Object
-        Dim sMovieString As Object = "<div id=""BoxVideo"">"
+        Dim sTemp As String
+        Dim sMovieString As String = "<div id=""BoxVideo"">"
         Dim sNewMovieName As String
         Dim sCurrentMovieName As String
 
-        movielist = GetSubString(movielist, CStr(sMovieString), "")
+        movielist = GetSubString(movielist, sMovieString, "")
 
         While movielist <> "N/A"
             ' A block runs up to the next "<div id".
             sTemp = GetSubString(movielist, "", "<div id")
 
             'if right movie, check name and return link
-            Dim sLink As String = GetSubString(CStr(sTemp), "href=""", """")
+            Dim sLink As String = GetSubString(sTemp, "href=""", """")
 
             If sLink <> "" Then
 
-                Dim sDescription As String = GetSubString(CStr(sTemp), "<br />", "</div").Trim
+                Dim sDescription As String = GetSubString(sTemp, "<br />", "</div").Trim
                 If InStr(sDescription.ToLower, "trailer in hd") > 0 Then
 
-                    Dim sTitleOriginal As String = GetSubString(CStr(sTemp), "occhiellobox"">", "</span").Trim
+                    Dim sTitleOriginal As String = GetSubString(sTemp, "occhiellobox"">", "</span").Trim
 
                     Dim bMovieFound As Boolean = False
 
@@ -181,14 +181,14 @@ Public Class CSTrailers
                         'Comingsoon doesn't use numbers for the final part of the number - odd
                         Dim sNumberParts As String() = {"i", "ii", "iii", "iv", "v", "vi", "vii", "viii", "ix", "x"}
 
-                        If sNewMovieName.ToString.LastIndexOf(" ") > 0 Then
-                            Dim iSpacePos As Integer = sNewMovieName.ToString.LastIndexOf(" ")
-                            Dim sNumberPart As String = sNewMovieName.ToString.Substring(iSpacePos + 1, sNewMovieName.ToString.Length - (iSpacePos + 1))
+                        If sNewMovieName.LastIndexOf(" ") > 0 Then
+                            Dim iSpacePos As Integer = sNewMovieName.LastIndexOf(" ")
+                            Dim sNumberPart As String = sNewMovieName.Substring(iSpacePos + 1, sNewMovieName.Length - (iSpacePos + 1))
 
                             ' Example: "rocky 3" becomes "rocky iii". Numbers outside 1 to 10
                             ' stay as digits. The library title is converted the same way below.
                             If IsNumeric(sNumberPart) AndAlso CType(sNumberPart, Integer) >= 1 AndAlso CType(sNumberPart, Integer) <= 10 Then
-                                sNewMovieName = sNewMovieName.ToString.Substring(0, iSpacePos) & " " & sNumberParts(CType(sNumberPart, Integer) - 1)
+                                sNewMovieName = sNewMovieName.Substring(0, iSpacePos) & " " & sNumberParts(CType(sNumberPart, Integer) - 1)
                             End If
                         End If
                         If sCurrentMovieName.LastIndexOf(" ") > 0 Then
@@ -236,7 +236,7 @@ Public Class CSTrailers
 
             End If
 
-            movielist = GetSubString(movielist, CStr(sMovieString), "")
+            movielist = GetSubString(movielist, sMovieString, "")
         End While
 
         Return "N/A"
@@ -262,23 +262,22 @@ Public Class CSTrailers
                 lngQualityIndex = 2
         End Select
 
-        Dim sWebHTMLFile As Object = "N/A"
-        sWebHTMLFile = SaveWebPageToStringUTF8("http://www.comingsoon.it" & trailerlink, True)
+        Dim sWebHTMLFile As String = SaveWebPageToStringUTF8("http://www.comingsoon.it" & trailerlink, True)
 
         'Check if this file exists, drop down to lower quality if not
         Dim vntQualityIndex As Object = lngQualityIndex
         vntQualityText = vntQualityList(CInt(vntQualityIndex))
         ' Example: with HD1080 set and only "720P.qtl" on the page, the index steps from 2 to 1
         ' and stops.
-        While (InStr(CStr(sWebHTMLFile), CStr(vntQualityText)) = 0) And (vntQualityIndex > 0)
+        While (InStr(sWebHTMLFile, vntQualityText) = 0) And (vntQualityIndex > 0)
             vntQualityIndex -= 1
             vntQualityText = vntQualityList(CInt(vntQualityIndex))
         End While
 
         ' When no listed quality appears, any ".qtl" link is accepted.
-        If InStr(CStr(sWebHTMLFile), CStr(vntQualityText)) = 0 Then vntQualityText = ".qtl"
+        If InStr(sWebHTMLFile, vntQualityText) = 0 Then vntQualityText = ".qtl"
 
-        sWebHTMLFile = GetSubStringFirstLast(CStr(sWebHTMLFile), "", CStr(vntQualityText))
+        sWebHTMLFile = GetSubStringFirstLast(sWebHTMLFile, "", vntQualityText)
 
         If sWebHTMLFile <> "N/A" Then
             ' The quality marker is added back so the result ends in the file's suffix.
@@ -286,19 +285,19 @@ Public Class CSTrailers
 
             vntQualityText = "http://"
             'remove first part of url
-            sWebHTMLFile = GetSubStringLastFirst(CStr(sWebHTMLFile), CStr(vntQualityText), "")
+            sWebHTMLFile = GetSubStringLastFirst(sWebHTMLFile, vntQualityText, "")
             If sWebHTMLFile <> "N/A" Then
-                sWebHTMLFile = Replace(CStr(sWebHTMLFile), "//", "/")
+                sWebHTMLFile = Replace(sWebHTMLFile, "//", "/")
                 sWebHTMLFile = vntQualityText & sWebHTMLFile
             End If
         End If
 
         'We should have welformted results by now, but check just in case
-        If CType(sWebHTMLFile, String).EndsWith(".qtl") Then
-            sWebHTMLFile = System.IO.Path.ChangeExtension(CType(sWebHTMLFile, String), ".mov")
+        If sWebHTMLFile.EndsWith(".qtl") Then
+            sWebHTMLFile = System.IO.Path.ChangeExtension(sWebHTMLFile, ".mov")
         End If
 
-        Return CType(sWebHTMLFile, String)
+        Return sWebHTMLFile
     End Function
 
     ''' <summary>
