@@ -7,8 +7,8 @@ Public Class FilmAffinityTrailers
     Const DEBUG_ON As Boolean = False
 
     Const SOURCE_LABEL As String = "[FilmAffinityTrailers]"
-    Const ML_TEMP_NAME As String = "FilmAffinity-"
-    Const ML_TEMP_EXT As String = ".tmp"
+    Const FA_TEMP_NAME As String = "FilmAffinity-"
+    Const FA_TEMP_EXT As String = ".tmp"
     Const TEMP_FILE_EXT As String = "-filmaffinity.tmp"
 
     Const TRAILER_AVAILABLE As String = "Trailer"
@@ -235,7 +235,7 @@ Public Class FilmAffinityTrailers
     Private Function GetTrailerFileName(ByVal filepath As String) As String
 
         Dim sFileContent
-        Dim sTrailerId As String, sTrailerToken As String, sYoutubeVideoURL As String
+        Dim sTrailerId As String, sTrailerToken As String, sYoutubeVideoInfo As String
 
         sFileContent = ReadTextFile(filepath)
 
@@ -254,10 +254,10 @@ Public Class FilmAffinityTrailers
             ' This is reset so that any failure in the YouTube lookup below returns "N/A".
             GetTrailerFileName = "N/A"
 
-            sYoutubeVideoURL = SaveWebPageToStringUTF8("http://www.youtube.com/get_video_info?&video_id=" & sTrailerId, False)
+            sYoutubeVideoInfo = SaveWebPageToStringUTF8("http://www.youtube.com/get_video_info?&video_id=" & sTrailerId, False)
             ' A token is read only from a reply that starts with "status=ok".
-            If sYoutubeVideoURL.StartsWith("status=ok") Then
-                sTrailerToken = GetSubString(sYoutubeVideoURL, "&token=", "&")
+            If sYoutubeVideoInfo.StartsWith("status=ok") Then
+                sTrailerToken = GetSubString(sYoutubeVideoInfo, "&token=", "&")
                 If sTrailerToken <> "N/A" Then
                     GetTrailerFileName = "http://www.youtube.com/get_video?video_id=" & sTrailerId & "&t=" & sTrailerToken
                 End If
@@ -272,7 +272,7 @@ Public Class FilmAffinityTrailers
     Public Sub Dispose() Implements System.IDisposable.Dispose
 
         ' Removes this class's temp files, including the cached pages named from movie titles.
-        DeleteFileSpec(sTempFolderPath & ML_TEMP_NAME & "*" & ML_TEMP_EXT)
+        DeleteFileSpec(sTempFolderPath & FA_TEMP_NAME & "*" & FA_TEMP_EXT)
 
         DeleteFileSpec(sTempFolderPath & "*" & TEMP_FILE_EXT)
 
