@@ -156,7 +156,7 @@ Public Class MsnGermanTrailers
         Dim sTempString As Object = ReadTextFile(filepath)
         Dim sNextPossibility As Object
         Dim sQuality As Object
-        Dim sBackupPage As Object
+        Dim sBaseUrl As Object
         Dim sLastPage As Object
         Dim sLink As Object
 
@@ -172,7 +172,7 @@ Public Class MsnGermanTrailers
         If sNextPossibility = "N/A" Then
             sLink = "N/A"
         Else
-            sBackupPage = "http://tv.tomorrow.de/"
+            sBaseUrl = "http://tv.tomorrow.de/"
             sLink = ""
             ' Each tested HREF (the first, with its quotes) is removed from the map text so the
             ' next search finds a different one. The loop stops at the first quality match or
@@ -180,13 +180,13 @@ Public Class MsnGermanTrailers
             Do
                 For Each sQuality In aQuality
                     If InStr(LCase(sNextPossibility), sQuality) > 0 Then
-                        sLink = sBackupPage & sNextPossibility
+                        sLink = sBaseUrl & sNextPossibility
                         Exit For
                     End If
                 Next
 
                 sTempString = Replace(sTempString, "HREF=""" & sNextPossibility & """", "", 1, 1, CompareMethod.Text)
-                sLastPage = sBackupPage & sNextPossibility
+                sLastPage = sBaseUrl & sNextPossibility
                 sNextPossibility = GetNextPossibility(sTempString)
 
             Loop Until (sLink <> "") Or (sNextPossibility = "N/A")
