@@ -127,10 +127,10 @@ Public Class MsnGermanTrailers
         ' is returned either way.
         If (sTrailer = "N/A") OrElse (sDownloadFile = False) Then
         Else
-            SaveWebBinaryToFile(sTrailerFolderPath & CleanUpFileName(sMovieTitle) & ".asx", CType(sTrailer, String))
+            SaveWebBinaryToFile(sTrailerFolderPath & CleanUpFileName(sMovieTitle) & ".asx", sTrailer)
         End If
 
-        Return CType(sTrailer, String)
+        Return sTrailer
 
     End Function
 
@@ -139,12 +139,12 @@ Public Class MsnGermanTrailers
     ''' starten&lt;" button text.
     ''' </summary>
     Private Function GetPopUpLink(ByVal filepath As String) As String
-        Dim sTempString As Object = ReadTextFile(filepath)
+        Dim sTempString As String = ReadTextFile(filepath)
 
         sTempString = GetSubStringFirstLast(sTempString, "", ">Trailer starten<")
         sTempString = GetSubStringLastFirst(sTempString, "popup('", "'")
 
-        Return CType(sTempString, String)
+        Return sTempString
     End Function
 
     Private Function GetQualityLink(ByVal filepath As String) As String
@@ -198,11 +198,11 @@ Public Class MsnGermanTrailers
 
         End If
 
-        Return CType(sLink, String)
+        Return sLink
     End Function
 
     Private Function GetNextPossibility(ByVal htmltext As String) As String
-        Dim sTemp As Object = htmltext
+        Dim sTemp As String = htmltext
 
         ' Only site-relative links count. The slash taken by the search is put back, e.g.
         ' HREF="/play.asp?id=1" gives "/play.asp?id=1".
@@ -211,7 +211,7 @@ Public Class MsnGermanTrailers
             sTemp = "/" & sTemp
         End If
 
-        Return CType(sTemp, String)
+        Return sTemp
     End Function
 
     Private Function ExtractTrailerLink(ByVal url As String) As String
@@ -282,7 +282,7 @@ Public Class YahooPosters
             Else
                 sLinkTemp = GetPosterPath(aMovieTitles(iPtr))
                 If sLinkTemp <> "N/A" Then
-                    oMediaLibrary.AddMediaValue(aMovieTitles(iPtr), sPosterImageTag, CType(sLinkTemp, String))
+                    oMediaLibrary.AddMediaValue(aMovieTitles(iPtr), sPosterImageTag, sLinkTemp)
                 End If
             End If
         Next
@@ -296,7 +296,7 @@ Public Class YahooPosters
     'CLASS PRIVATE PROPERTIES/METHODS=================================================================
     Private Function GetPosterPath(ByVal movietitle As String) As String
         Dim sFilePath1, sFilePath2, sTempString
-        Dim sPoster As Object
+        Dim sPoster As String
 
         sTempString = movietitle
         sFilePath1 = (sTempFolderPath & CleanUpFileName(movietitle) & TEMP_FILE_EXT1)
@@ -307,13 +307,13 @@ Public Class YahooPosters
         End If
 
 
-        sTempString = GetNextLink(sFilePath1, CType(sTempString, String))
+        sTempString = GetNextLink(sFilePath1, sTempString)
 
 
         ' The poster page is fetched only when the search page gave a link.
         If sTempString <> "N/A" Then
             If FileExists(sFilePath2) = False Then
-                SaveWebPageToFile(sFilePath2, CType(sTempString, String), True)
+                SaveWebPageToFile(sFilePath2, sTempString, True)
             End If
 
             sPoster = GetPosterLink(sFilePath2)
@@ -322,7 +322,7 @@ Public Class YahooPosters
         End If
 
 
-        Return CType(sPoster, String)
+        Return sPoster
     End Function
 
 
@@ -331,15 +331,15 @@ Public Class YahooPosters
     ''' the site reports no matches.
     ''' </summary>
     Private Function GetNextLink(ByVal filepath As String, ByVal fixedtitle As String) As String
-        Dim sTemp As Object = ReadTextFile(filepath)
-        Dim sTempString As Object
-        Dim sLinkStart As Object
+        Dim sTemp As String = ReadTextFile(filepath)
+        Dim sTempString As String
+        Dim sLinkStart As String
 
         If InStr(sTemp, "Sorry, no matches were found") = 0 Then
             sTemp = GetSubString(sTemp, "Top Matching Movie Titles", "<br>")
 
             sLinkStart = "http://"
-            sTemp = GetSubString(sTemp, CType(sLinkStart, String), """")
+            sTemp = GetSubString(sTemp, sLinkStart, """")
 
             If sTemp <> "N/A" Then
                 sTempString = sLinkStart & sTemp
@@ -350,18 +350,18 @@ Public Class YahooPosters
             sTempString = "N/A"
         End If
 
-        Return CType(sTempString, String)
+        Return sTempString
     End Function
 
 
     Private Function GetPosterLink(ByVal filepath As String) As String
-        Dim sTemp As Object = ReadTextFile(filepath)
+        Dim sTemp As String = ReadTextFile(filepath)
         Dim sStartString, sJPG As Object
 
 
         sStartString = "class=""posterleft"
         If InStr(sTemp, sStartString) > 0 Then
-            sTemp = GetSubString(sTemp, CType(sStartString, String), ".jpg")
+            sTemp = GetSubString(sTemp, sStartString, ".jpg")
             sTemp = GetSubStringLastFirst(sTemp, """", "")
             If sTemp <> "N/A" Then
                 ' The search consumes ".jpg", so it is appended again.
@@ -371,14 +371,14 @@ Public Class YahooPosters
             sJPG = ".jpg"
             sTemp = GetSubString(sTemp, "", sJPG) & sJPG
             sStartString = "http://"
-            sTemp = GetSubStringLastFirst(sTemp, CType(sStartString, String), "")
+            sTemp = GetSubStringLastFirst(sTemp, sStartString, "")
 
             If sTemp <> "N/A" Then
                 sTemp = sStartString & sTemp
             End If
         End If
 
-        Return CType(sTemp, String)
+        Return sTemp
     End Function
 
     'CLASS IDISPOSIBLE INTERFACE ===================================================================
