@@ -362,11 +362,10 @@ Public Class AppleTrailers
                 'If iTunes click 480p, 720p or 1080p option apple launches a movie prepare page now and then displays the movie
                 sAppleTrailerFileName = GetTrailerFileName1(sAppleTrailerDownloadTmp1, False, False)
                 If sAppleTrailerFileName = "N/A" Then
-                    Dim bXml As Boolean = False
                     ' With no .mov link found, GetTrailerFileName3 overwrites tmp1 with an XML
                     ' listing (True) or a page for the chosen resolution; the second parse uses
                     ' "640w.mov" for XML and, with last set, may fall back to a fixed HD suffix.
-                    bXml = GetTrailerFileName3(sAppleTrailerDownloadTmp1, oAppleMovieDownloadHttp)
+                    Dim bXml As Boolean = GetTrailerFileName3(sAppleTrailerDownloadTmp1, oAppleMovieDownloadHttp)
                     sAppleTrailerFileName = GetTrailerFileName1(sAppleTrailerDownloadTmp1, bXml, True)
                 End If
                 If sAppleTrailerFileName <> "N/A" Then
