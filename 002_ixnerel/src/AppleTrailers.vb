@@ -143,15 +143,15 @@ Public Class AppleTrailers
         '20080117 - Added additional checks for after successful load of applw.com page check for empty page (html)
         'Launch App: http://www.apple.com/trailers/home/scripts/quickfind.php?callback=searchCallback&q=Ghost%20Rider
         Dim sAppleTrailerSourceCodeFile As Object
-        Dim sAppleTrailerDownloadTmp1 As Object
-        Dim sAppleTrailerDownloadTmp2 As Object
-        Dim iAppleTrailersFinder As Object
-        Dim sAppleTrailersFinderIndex As Object
+        Dim sAppleTrailerDownloadTmp1 As String
+        Dim sAppleTrailerDownloadTmp2 As String
+        Dim sSearchText As String
+        Dim sAppleTrailersFinderIndex As String
         Dim sAppleFilePageString As Object
-        Dim sThisPageFixed As String
-        Dim sMovieTitle As Object
+        Dim sAppleTitle As String
+        Dim sMovieTitle As String
         Dim oAppleMovieDownloadHttp As Object
-        Dim sAppleTrailerFileName As Object
+        Dim sAppleTrailerFileName As String
         Dim oAppleFileSize As Object
         Dim oFoundIndex As Object
         Dim sMovieFileName As Object
@@ -173,24 +173,24 @@ Public Class AppleTrailers
         If sMovieTitle.EndsWith(" 3D") Or sMovieTitle.EndsWith(" 3-D") Or sMovieTitle.EndsWith(" 3 D") Then
             sMovieTitle = sMovieTitle.Substring(0, sMovieTitle.Length - 3).Trim
         End If
-        iAppleTrailersFinder = ", The"
+        sSearchText = ", The"
         ' InStr on the reversed strings returning 1 means the title ends with ", The" in any case;
         ' the article moves to the front, e.g. "Matrix, The" becomes "The Matrix".
-        If InStr(StrReverse(sMovieTitle), StrReverse(iAppleTrailersFinder), CompareMethod.Text) = 1 Then
+        If InStr(StrReverse(sMovieTitle), StrReverse(sSearchText), CompareMethod.Text) = 1 Then
             sMovieTitle = StrReverse(sMovieTitle)
-            sMovieTitle = GetSubString(sMovieTitle, StrReverse(iAppleTrailersFinder), "")
+            sMovieTitle = GetSubString(sMovieTitle, StrReverse(sSearchText), "")
             sMovieTitle = "The " & StrReverse(sMovieTitle)
         End If
-        iAppleTrailersFinder = ", A"
-        If InStr(StrReverse(sMovieTitle), StrReverse(iAppleTrailersFinder), CompareMethod.Text) = 1 Then
+        sSearchText = ", A"
+        If InStr(StrReverse(sMovieTitle), StrReverse(sSearchText), CompareMethod.Text) = 1 Then
             sMovieTitle = StrReverse(sMovieTitle)
-            sMovieTitle = GetSubString(sMovieTitle, StrReverse(iAppleTrailersFinder), "")
+            sMovieTitle = GetSubString(sMovieTitle, StrReverse(sSearchText), "")
             sMovieTitle = "A " & StrReverse(sMovieTitle)
         End If
-        iAppleTrailersFinder = ", Der"
-        If InStr(StrReverse(sMovieTitle), StrReverse(iAppleTrailersFinder), CompareMethod.Text) = 1 Then
+        sSearchText = ", Der"
+        If InStr(StrReverse(sMovieTitle), StrReverse(sSearchText), CompareMethod.Text) = 1 Then
             sMovieTitle = StrReverse(sMovieTitle)
-            sMovieTitle = GetSubString(sMovieTitle, StrReverse(iAppleTrailersFinder), "")
+            sMovieTitle = GetSubString(sMovieTitle, StrReverse(sSearchText), "")
             sMovieTitle = "Der " & StrReverse(sMovieTitle)
         End If
         Dim sRomanNumberals() As String = {"i", "ii", "iii", "iv", "v", "vi", "vii", "viii", "ix", "x"}
@@ -198,32 +198,32 @@ Public Class AppleTrailers
         Dim sTempStringChar As String
         ' A last word that is a number or a Roman numeral i to x is dropped from the query, e.g.
         ' "Rocky IV" becomes "Rocky"; a one-word title is left alone.
-        If sMovieTitle.ToString.LastIndexOf(" ") > 0 Then
-            iSpaceIndex = sMovieTitle.ToString.LastIndexOf(" ")
-            sTempStringChar = sMovieTitle.ToString.Substring(iSpaceIndex + 1, sMovieTitle.ToString.Length - (iSpaceIndex + 1))
+        If sMovieTitle.LastIndexOf(" ") > 0 Then
+            iSpaceIndex = sMovieTitle.LastIndexOf(" ")
+            sTempStringChar = sMovieTitle.Substring(iSpaceIndex + 1, sMovieTitle.Length - (iSpaceIndex + 1))
             If IsNumeric(sTempStringChar) OrElse Array.IndexOf(sRomanNumberals, sTempStringChar.ToLower) >= 0 Then
-                sMovieTitle = sMovieTitle.ToString.Substring(0, iSpaceIndex)
+                sMovieTitle = sMovieTitle.Substring(0, iSpaceIndex)
             End If
         End If
 
         'Job: Get Apple Trailers source code file. On date last updated file changes with 
         ' "http://www.apple.com/trailers/home/scripts/quickfind.php?q=" & movietitle.replace(":","").replace(" ","+")
 
-        If Not FileExists(CObj(sAppleTrailersFinderIndex)) Then
+        If Not FileExists(sAppleTrailersFinderIndex) Then
             SaveWebPageToFile_UserAgent(sAppleTrailersFinderIndex, "http://www.apple.com/trailers/home/scripts/quickfind.php?q=" & CleanUpURL(sMovieTitle, False), APPLE_USERAGENT, True)
         End If
 
-        sAppleTrailerSourceCodeFile = ReadTextFile(CObj(sAppleTrailersFinderIndex))
+        sAppleTrailerSourceCodeFile = ReadTextFile(sAppleTrailersFinderIndex)
 
-        iAppleTrailersFinder = "{""title"":"
-        oFoundIndex = sAppleTrailerSourceCodeFile.ToString.IndexOf(iAppleTrailersFinder)
+        sSearchText = "{""title"":"
+        oFoundIndex = sAppleTrailerSourceCodeFile.ToString.IndexOf(sSearchText)
         Do While oFoundIndex >= 0
             sAppleTrailerSourceCodeFile = sAppleTrailerSourceCodeFile.ToString.Substring(oFoundIndex)
             ' A record runs to the next "}]"; its title is the first quoted value after
             ' "{"title":", URL-decoded with "\/" unescaped.
             sAppleFilePageString = GetSubString(sAppleTrailerSourceCodeFile, "", "}]")
-            sThisPageFixed = GetSubString(sAppleFilePageString, "{""title"":""", """")
-            sThisPageFixed = UrlDecode(sThisPageFixed).Replace(Chr(160), " ").Replace("\/", "/")
+            sAppleTitle = GetSubString(sAppleFilePageString, "{""title"":""", """")
+            sAppleTitle = UrlDecode(sAppleTitle).Replace(Chr(160), " ").Replace("\/", "/")
 
             ' Matching restarts from the untouched title for every record; the normalised title
             ' built above only feeds the search query, so changes there do not affect which record
@@ -235,102 +235,102 @@ Public Class AppleTrailers
             ' Each following step edits sMovieTitle cumulatively and retries, so a later variant
             ' already carries the earlier edits; reordering the steps changes which titles can
             ' match.
-            oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+            oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
 
             '3-18 -> 3-18 (OV)
             If oAppleMovieDownloadHttp = "N/A" Then
-                sMovieTitle = sMovieTitle.ToString.Replace(" & ", " and ")
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                sMovieTitle = sMovieTitle.Replace(" & ", " and ")
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
                 If sMovieTitle.EndsWith(" (OV)") Or sMovieTitle.EndsWith(" (NL)") Or sMovieTitle.EndsWith(" (BE)") Then
                     sMovieTitle = sMovieTitle.Substring(0, sMovieTitle.Length - 5).Trim
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
-                iAppleTrailersFinder = ", The"
-                If InStr(StrReverse(sMovieTitle), StrReverse(iAppleTrailersFinder)) = 1 Then
+                sSearchText = ", The"
+                If InStr(StrReverse(sMovieTitle), StrReverse(sSearchText)) = 1 Then
                     sMovieTitle = StrReverse(sMovieTitle)
-                    sMovieTitle = GetSubString(sMovieTitle, StrReverse(iAppleTrailersFinder), "")
+                    sMovieTitle = GetSubString(sMovieTitle, StrReverse(sSearchText), "")
                     sMovieTitle = "The " & StrReverse(sMovieTitle)
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
-                iAppleTrailersFinder = ", A"
-                If InStr(StrReverse(sMovieTitle), StrReverse(iAppleTrailersFinder)) = 1 Then
+                sSearchText = ", A"
+                If InStr(StrReverse(sMovieTitle), StrReverse(sSearchText)) = 1 Then
                     sMovieTitle = StrReverse(sMovieTitle)
-                    sMovieTitle = GetSubString(sMovieTitle, StrReverse(iAppleTrailersFinder), "")
+                    sMovieTitle = GetSubString(sMovieTitle, StrReverse(sSearchText), "")
                     ' Here a trailing ", A" is dropped without putting "A " in front.
                     sMovieTitle = StrReverse(sMovieTitle)
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
-                iAppleTrailersFinder = ": Number Two"
-                If InStr(sMovieTitle, iAppleTrailersFinder) > 0 Then
-                    sMovieTitle = Replace(sMovieTitle, iAppleTrailersFinder, " 2")
+                sSearchText = ": Number Two"
+                If InStr(sMovieTitle, sSearchText) > 0 Then
+                    sMovieTitle = Replace(sMovieTitle, sSearchText, " 2")
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
-                iAppleTrailersFinder = " 3: "
-                If InStr(sMovieTitle, iAppleTrailersFinder) > 0 Then
-                    sMovieTitle = Replace(sMovieTitle, iAppleTrailersFinder, ": ")
+                sSearchText = " 3: "
+                If InStr(sMovieTitle, sSearchText) > 0 Then
+                    sMovieTitle = Replace(sMovieTitle, sSearchText, ": ")
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
-                iAppleTrailersFinder = " and "
+                sSearchText = " and "
                 ' When the title has both " and " and ", ", a comma is added before " and ", e.g.
                 ' "Lock, Stock and Two Smoking Barrels" becomes "Lock, Stock, and Two Smoking
                 ' Barrels".
-                If InStr(sMovieTitle, iAppleTrailersFinder) > 0 And InStr(sMovieTitle, ", ") > 0 Then
-                    sMoveFirst = GetSubStringFirstLast(sMovieTitle, "", iAppleTrailersFinder)
+                If InStr(sMovieTitle, sSearchText) > 0 And InStr(sMovieTitle, ", ") > 0 Then
+                    sMoveFirst = GetSubStringFirstLast(sMovieTitle, "", sSearchText)
                     sMoveFirst = sMoveFirst & ","
-                    sMoveLast = GetSubStringLastFirst(sMovieTitle, iAppleTrailersFinder, "")
-                    sMovieTitle = sMoveFirst & iAppleTrailersFinder & sMoveLast
+                    sMoveLast = GetSubStringLastFirst(sMovieTitle, sSearchText, "")
+                    sMovieTitle = sMoveFirst & sSearchText & sMoveLast
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
-                iAppleTrailersFinder = " and "
-                If InStr(sMovieTitle, iAppleTrailersFinder) > 0 Then
+                sSearchText = " and "
+                If InStr(sMovieTitle, sSearchText) > 0 Then
                     ' Only the first " and " becomes "&amp;"; the catalogue title is URL-decoded
                     ' but not HTML-decoded, so an entity there stays as text.
-                    sMovieTitle = Replace(sMovieTitle, iAppleTrailersFinder, " &amp; ", 1, 1)
+                    sMovieTitle = Replace(sMovieTitle, sSearchText, " &amp; ", 1, 1)
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
-                iAppleTrailersFinder = ": "
-                If InStr(sMovieTitle, iAppleTrailersFinder) > 0 Then
-                    sMovieTitle = Replace(sMovieTitle, iAppleTrailersFinder, " - ")
+                sSearchText = ": "
+                If InStr(sMovieTitle, sSearchText) > 0 Then
+                    sMovieTitle = Replace(sMovieTitle, sSearchText, " - ")
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
-                iAppleTrailersFinder = " - "
-                If InStr(sMovieTitle, iAppleTrailersFinder) > 0 Then
-                    sMovieTitle = Replace(sMovieTitle, iAppleTrailersFinder, " ")
+                sSearchText = " - "
+                If InStr(sMovieTitle, sSearchText) > 0 Then
+                    sMovieTitle = Replace(sMovieTitle, sSearchText, " ")
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
                 ' Reverses the Chr(146) mapping applied to the search query.
-                sMovieTitle = sMovieTitle.ToString.Replace("'"c, Chr(146))
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                sMovieTitle = sMovieTitle.Replace("'"c, Chr(146))
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             If oAppleMovieDownloadHttp = "N/A" Then
@@ -340,19 +340,19 @@ Public Class AppleTrailers
                 ' Strips a trailing ": 3D" or ": 3-D" from the catalogue title and removes all its
                 ' colons, e.g. "Up: 3D" and "Up: 3-D" both become "Up"; this lasts only for the
                 ' current record.
-                If sThisPageFixed.EndsWith(": 3D") Or sThisPageFixed.EndsWith(": 3-D") Then
-                    sThisPageFixed = sThisPageFixed.Substring(0, sThisPageFixed.Length - 3).Trim.Replace(":", "")
+                If sAppleTitle.EndsWith(": 3D") Or sAppleTitle.EndsWith(": 3-D") Then
+                    sAppleTitle = sAppleTitle.Substring(0, sAppleTitle.Length - 3).Trim.Replace(":", "")
                 End If
-                oAppleMovieDownloadHttp = GetNextLink(sThisPageFixed, sMovieTitle, sAppleFilePageString)
+                oAppleMovieDownloadHttp = GetNextLink(sAppleTitle, sMovieTitle, sAppleFilePageString)
             End If
 
             '20080117
             If oAppleMovieDownloadHttp <> "N/A" Then
                 ' tmp1 is reused if present, even when an earlier record saved it; one retry after
                 ' 2 s if no file was left.
-                If Not FileExists(CObj(sAppleTrailerDownloadTmp1)) Then
+                If Not FileExists(sAppleTrailerDownloadTmp1) Then
                     SaveWebPageToFile_UserAgent(sAppleTrailerDownloadTmp1, oAppleMovieDownloadHttp, APPLE_USERAGENT, True)
-                    If Not FileExists(CObj(sAppleTrailerDownloadTmp1)) Then
+                    If Not FileExists(sAppleTrailerDownloadTmp1) Then
                         System.Threading.Thread.Sleep(2000)
                         SaveWebPageToFile_UserAgent(sAppleTrailerDownloadTmp1, oAppleMovieDownloadHttp, APPLE_USERAGENT, True)
                     End If
@@ -360,23 +360,22 @@ Public Class AppleTrailers
 
                 'First check to see if need to redirect with apple preapre page information
                 'If iTunes click 480p, 720p or 1080p option apple launches a movie prepare page now and then displays the movie
-                sAppleTrailerFileName = GetTrailerFileName1(CObj(sAppleTrailerDownloadTmp1), False, False)
+                sAppleTrailerFileName = GetTrailerFileName1(sAppleTrailerDownloadTmp1, False, False)
                 If sAppleTrailerFileName = "N/A" Then
-                    Dim bXml As Boolean = False
                     ' With no .mov link found, GetTrailerFileName3 overwrites tmp1 with an XML
                     ' listing (True) or a page for the chosen resolution; the second parse uses
                     ' "640w.mov" for XML and, with last set, may fall back to a fixed HD suffix.
-                    bXml = GetTrailerFileName3(CObj(sAppleTrailerDownloadTmp1), oAppleMovieDownloadHttp)
-                    sAppleTrailerFileName = GetTrailerFileName1(CObj(sAppleTrailerDownloadTmp1), bXml, True)
+                    Dim bXml As Boolean = GetTrailerFileName3(sAppleTrailerDownloadTmp1, oAppleMovieDownloadHttp)
+                    sAppleTrailerFileName = GetTrailerFileName1(sAppleTrailerDownloadTmp1, bXml, True)
                 End If
                 If sAppleTrailerFileName <> "N/A" Then
 
                     'save temp file (or get temp file if available)
                     sMovieFileName = CleanUpFileName(movietitle) & ".mov"
-                    oAppleFileSize = HttpFileSize(CObj(sAppleTrailerFileName))
+                    oAppleFileSize = HttpFileSize(sAppleTrailerFileName)
                     If oAppleFileSize < 0 Then
                         Thread.Sleep(2000)
-                        oAppleFileSize = HttpFileSize(CObj(sAppleTrailerFileName))
+                        oAppleFileSize = HttpFileSize(sAppleTrailerFileName)
                         If oAppleFileSize < 0 Then
                             ' A size still negative after one retry ends the search for this
                             ' title; the remaining catalogue records are not tried.
@@ -393,26 +392,26 @@ Public Class AppleTrailers
                             ' success only by the .mov file at sTrailerFolderPath &
                             ' CleanUpFileName(title) & ".mov", so sMovieFileName must be built the
                             ' same way as there.
-                            SaveWebBinaryToFile(CObj(sTrailerFolderPath & sMovieFileName), CObj(sAppleTrailerFileName))
+                            SaveWebBinaryToFile(sTrailerFolderPath & sMovieFileName, sAppleTrailerFileName)
                             Return ""
                         Else
                             Return sAppleTrailerFileName
                         End If
                     Else
-                        If Not FileExists(CObj(sAppleTrailerDownloadTmp2)) Then
-                            SaveWebBinaryToFile(CObj(sAppleTrailerDownloadTmp2), CObj(sAppleTrailerFileName))
-                            If Not FileExists(CObj(sAppleTrailerDownloadTmp2)) Then
+                        If Not FileExists(sAppleTrailerDownloadTmp2) Then
+                            SaveWebBinaryToFile(sAppleTrailerDownloadTmp2, sAppleTrailerFileName)
+                            If Not FileExists(sAppleTrailerDownloadTmp2) Then
                                 System.Threading.Thread.Sleep(2000)
-                                SaveWebBinaryToFile(CObj(sAppleTrailerDownloadTmp2), CObj(sAppleTrailerFileName))
+                                SaveWebBinaryToFile(sAppleTrailerDownloadTmp2, sAppleTrailerFileName)
                             End If
                         End If
-                        sAppleTrailerFileName = GetTrailerFileName2(CObj(sAppleTrailerDownloadTmp2), CObj(sAppleTrailerFileName))
+                        sAppleTrailerFileName = GetTrailerFileName2(sAppleTrailerDownloadTmp2, sAppleTrailerFileName)
                         If sAppleTrailerFileName <> "N/A" Then
                             'check if there is actual movie there
-                            oAppleFileSize = HttpFileSize(CObj(sAppleTrailerFileName))
+                            oAppleFileSize = HttpFileSize(sAppleTrailerFileName)
                             If oAppleFileSize < 0 Then
                                 Thread.Sleep(2000)
-                                oAppleFileSize = HttpFileSize(CObj(sAppleTrailerFileName))
+                                oAppleFileSize = HttpFileSize(sAppleTrailerFileName)
                                 If oAppleFileSize < 0 Then
                                     Return ""
                                 End If
@@ -421,7 +420,7 @@ Public Class AppleTrailers
                             If oAppleFileSize > 5000 Then
                                 'load actual trailer movie
                                 If sDownloadFile Then
-                                    SaveWebBinaryToFile(CObj(sTrailerFolderPath & sMovieFileName), CObj(sAppleTrailerFileName))
+                                    SaveWebBinaryToFile(sTrailerFolderPath & sMovieFileName, sAppleTrailerFileName)
                                     Return ""
                                 Else
                                     Return sAppleTrailerFileName
@@ -430,17 +429,17 @@ Public Class AppleTrailers
                                 ' The resolved link still points at a small file, so it is fetched
                                 ' again into tmp2 and resolved one level further; that result is
                                 ' used without a size check.
-                                DeleteFileSpec(CObj(sAppleTrailerDownloadTmp2))
-                                SaveWebBinaryToFile(CObj(sAppleTrailerDownloadTmp2), CObj(sAppleTrailerFileName))
-                                If Not FileExists(CObj(sAppleTrailerDownloadTmp2)) Then
+                                DeleteFileSpec(sAppleTrailerDownloadTmp2)
+                                SaveWebBinaryToFile(sAppleTrailerDownloadTmp2, sAppleTrailerFileName)
+                                If Not FileExists(sAppleTrailerDownloadTmp2) Then
                                     System.Threading.Thread.Sleep(2000)
-                                    SaveWebBinaryToFile(CObj(sAppleTrailerDownloadTmp2), CObj(sAppleTrailerFileName))
+                                    SaveWebBinaryToFile(sAppleTrailerDownloadTmp2, sAppleTrailerFileName)
                                 End If
 
-                                sAppleTrailerFileName = GetTrailerFileName2(CObj(sAppleTrailerDownloadTmp2), CObj(sAppleTrailerFileName))
+                                sAppleTrailerFileName = GetTrailerFileName2(sAppleTrailerDownloadTmp2, sAppleTrailerFileName)
                                 If sAppleTrailerFileName <> "N/A" Then
                                     If sDownloadFile Then
-                                        SaveWebBinaryToFile(CObj(sTrailerFolderPath & sMovieFileName), CObj(sAppleTrailerFileName))
+                                        SaveWebBinaryToFile(sTrailerFolderPath & sMovieFileName, sAppleTrailerFileName)
                                         Return ""
                                     Else
                                         Return sAppleTrailerFileName
@@ -451,11 +450,11 @@ Public Class AppleTrailers
                     End If
                 End If
             End If
-            iAppleTrailersFinder = "{""title"":"
+            sSearchText = "{""title"":"
             ' The string was cut at the current match, so it sits at index 0; starting the search
             ' at index 2 skips it and finds the next "{"title":" record, and the loop ends when
             ' none is left.
-            oFoundIndex = sAppleTrailerSourceCodeFile.ToString.IndexOf(iAppleTrailersFinder, 2)
+            oFoundIndex = sAppleTrailerSourceCodeFile.ToString.IndexOf(sSearchText, 2)
         Loop
 
         Return ""
@@ -467,7 +466,7 @@ Public Class AppleTrailers
         If appletitle.ToLower = moviename.ToLower Then
             appleDownloadUri = GetSubString(moviedata, """location"":""", """")
             If appleDownloadUri <> "N/A" Then
-                appleDownloadUri = APPLE_ROOT & appleDownloadUri.ToString.Replace("\/", "/")
+                appleDownloadUri = APPLE_ROOT & appleDownloadUri.Replace("\/", "/")
             End If
         End If
         Return appleDownloadUri
@@ -481,7 +480,7 @@ Public Class AppleTrailers
     Private Function GetTrailerFileName1(ByVal filepath As String, ByVal xml As Boolean, ByVal last As Boolean) As String
         '20080117
         'resolution <a href="url_path"> (640.mov never used)
-        Dim sTempString As Object
+        Dim sTempString As String
         Dim sGetTrailerFileName As String
 
         'initialize variables
@@ -511,21 +510,21 @@ Public Class AppleTrailers
             ' For the bare ".mov" fallback, qualities below 3 and link mode take the link after
             ' "href:"; downloads at 3 and above use the text up to ".mov" instead.
             If byResolutionQuality < 3 OrElse Not sDownloadFile Then
-                sGetTrailerFileName = GetSubString(sFullPageOrLineBreaks, "href:", CStr(sTempString))
+                sGetTrailerFileName = GetSubString(sFullPageOrLineBreaks, "href:", sTempString)
                 If sGetTrailerFileName = "N/A" Then
-                    sGetTrailerFileName = GetSubString(sFullPageOrLineBreaks, "href:", CStr(sTempString))
+                    sGetTrailerFileName = GetSubString(sFullPageOrLineBreaks, "href:", sTempString)
                 End If
             Else
-                sGetTrailerFileName = GetSubStringFirstLast(sFullPageOrLineBreaks, "", CStr(sTempString))
+                sGetTrailerFileName = GetSubStringFirstLast(sFullPageOrLineBreaks, "", sTempString)
             End If
         Else
-            sGetTrailerFileName = GetSubStringFirstLast(sFullPageOrLineBreaks, "", CStr(sTempString))
+            sGetTrailerFileName = GetSubStringFirstLast(sFullPageOrLineBreaks, "", sTempString)
         End If
 
         If sGetTrailerFileName <> "N/A" Then
             sGetTrailerFileName &= sTempString
             sTempString = "http://"
-            sGetTrailerFileName = GetSubStringLastFirst(sGetTrailerFileName, CStr(sTempString), "")
+            sGetTrailerFileName = GetSubStringLastFirst(sGetTrailerFileName, sTempString, "")
             If sGetTrailerFileName <> "N/A" Then
                 sGetTrailerFileName = Replace(sGetTrailerFileName, "//", "/")
                 sGetTrailerFileName = sTempString & sGetTrailerFileName
@@ -543,11 +542,11 @@ Public Class AppleTrailers
                 Case 3, 4 : sTempString = "720p.mov"
                 Case Else : sTempString = "1080p.mov"
             End Select
-            sGetTrailerFileName = GetSubStringFirstLast(sFullPageOrLineBreaks, "", CStr(sTempString))
+            sGetTrailerFileName = GetSubStringFirstLast(sFullPageOrLineBreaks, "", sTempString)
             If sGetTrailerFileName <> "N/A" Then
                 sGetTrailerFileName &= sTempString
                 sTempString = "http://"
-                sGetTrailerFileName = GetSubStringLastFirst(sGetTrailerFileName, CStr(sTempString), "")
+                sGetTrailerFileName = GetSubStringLastFirst(sGetTrailerFileName, sTempString, "")
                 If sGetTrailerFileName <> "N/A" Then
                     sGetTrailerFileName = Replace(sGetTrailerFileName, "//", "/")
                     sGetTrailerFileName = sTempString & sGetTrailerFileName
@@ -562,7 +561,7 @@ Public Class AppleTrailers
         '20080112
         'Step 1: Find base filename (case sensitive flobkat to flobka)
         '20080117
-        Dim sOffset As Object
+        Dim sFolderUrl As Object
         Dim sFileString As Object = ReadBinaryAsTextFile(infilepath)
         Dim iOffset As Object
         Dim sTempString As Object = ".mov"
@@ -583,15 +582,15 @@ Public Class AppleTrailers
             End If
             'step 2:  Find http://path
             '20080117
-            sOffset = outfilepath
-            sOffset = StrReverse(sOffset)
+            sFolderUrl = outfilepath
+            sFolderUrl = StrReverse(sFolderUrl)
             ' Keeps everything before the last "/" of outfilepath; without a "/" the name cannot
             ' be placed and "N/A" is returned.
-            sOffset = GetSubString(sOffset, "/", "")
-            If sOffset <> "N/A" Then
-                sOffset = "/" & sOffset
-                sOffset = StrReverse(sOffset)
-                Return sOffset & sFileString
+            sFolderUrl = GetSubString(sFolderUrl, "/", "")
+            If sFolderUrl <> "N/A" Then
+                sFolderUrl = "/" & sFolderUrl
+                sFolderUrl = StrReverse(sFolderUrl)
+                Return sFolderUrl & sFileString
             Else   ' 20080117 - Added
                 Return "N/A"
             End If
