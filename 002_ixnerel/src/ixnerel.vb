@@ -922,23 +922,23 @@ Module ixnerel
         'Configure Apple Trailers downloader class
         Select Case sTrailerQuality
             Case QUALITY_LOW
-                oAppleTrailers = New AppleTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, CByte("0"), sPreferEnglishTrailers, False)
+                oAppleTrailers = New AppleTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, 0, sPreferEnglishTrailers, False)
             Case QUALITY_LOW_STREAM
-                oAppleTrailers = New AppleTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, False, CByte("0"), sPreferEnglishTrailers, False)
+                oAppleTrailers = New AppleTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, False, 0, sPreferEnglishTrailers, False)
             Case QUALITY_MEDIUM
-                oAppleTrailers = New AppleTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, CByte("1"), sPreferEnglishTrailers, False)
+                oAppleTrailers = New AppleTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, 1, sPreferEnglishTrailers, False)
             Case QUALITY_MEDIUM_STREAM
-                oAppleTrailers = New AppleTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, False, CByte("1"), sPreferEnglishTrailers, False)
+                oAppleTrailers = New AppleTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, False, 1, sPreferEnglishTrailers, False)
             Case QUALITY_HIGH
-                oAppleTrailers = New AppleTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, CByte("2"), sPreferEnglishTrailers, False)
+                oAppleTrailers = New AppleTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, 2, sPreferEnglishTrailers, False)
             Case QUALITY_HIGH_STREAM
-                oAppleTrailers = New AppleTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, False, CByte("2"), sPreferEnglishTrailers, False)
+                oAppleTrailers = New AppleTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, False, 2, sPreferEnglishTrailers, False)
             Case QUALITY_HD480
-                oAppleTrailers = New AppleTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, CByte("3"), sPreferEnglishTrailers, False)
+                oAppleTrailers = New AppleTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, 3, sPreferEnglishTrailers, False)
             Case QUALITY_HD720
-                oAppleTrailers = New AppleTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, CByte("4"), sPreferEnglishTrailers, False)
+                oAppleTrailers = New AppleTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, 4, sPreferEnglishTrailers, False)
             Case QUALITY_HD1080
-                oAppleTrailers = New AppleTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, CByte("5"), sPreferEnglishTrailers, False)
+                oAppleTrailers = New AppleTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, 5, sPreferEnglishTrailers, False)
         End Select
 
         'Do the search if trailer is set to download
@@ -947,23 +947,23 @@ Module ixnerel
         'Configure Movie List Trailers downloader class
         Select Case sTrailerQuality
             Case QUALITY_LOW
-                oMovieListTrailers = New MovieListTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, CByte("0"), sPreferEnglishTrailers)
+                oMovieListTrailers = New MovieListTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, 0, sPreferEnglishTrailers)
             Case QUALITY_LOW_STREAM
-                oMovieListTrailers = New MovieListTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, False, CByte("0"), sPreferEnglishTrailers)
+                oMovieListTrailers = New MovieListTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, False, 0, sPreferEnglishTrailers)
             Case QUALITY_MEDIUM
-                oMovieListTrailers = New MovieListTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, CByte("1"), sPreferEnglishTrailers)
+                oMovieListTrailers = New MovieListTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, 1, sPreferEnglishTrailers)
             Case QUALITY_MEDIUM_STREAM
-                oMovieListTrailers = New MovieListTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, False, CByte("1"), sPreferEnglishTrailers)
+                oMovieListTrailers = New MovieListTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, False, 1, sPreferEnglishTrailers)
             Case QUALITY_HIGH
-                oMovieListTrailers = New MovieListTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, CByte("2"), sPreferEnglishTrailers)
+                oMovieListTrailers = New MovieListTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, 2, sPreferEnglishTrailers)
             Case QUALITY_HIGH_STREAM
-                oMovieListTrailers = New MovieListTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, False, CByte("2"), sPreferEnglishTrailers)
+                oMovieListTrailers = New MovieListTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, False, 2, sPreferEnglishTrailers)
             Case QUALITY_HD480
-                oMovieListTrailers = New MovieListTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, CByte("3"), sPreferEnglishTrailers)
+                oMovieListTrailers = New MovieListTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, 3, sPreferEnglishTrailers)
             Case QUALITY_HD720
-                oMovieListTrailers = New MovieListTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, CByte("4"), sPreferEnglishTrailers)
+                oMovieListTrailers = New MovieListTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, 4, sPreferEnglishTrailers)
             Case QUALITY_HD1080
-                oMovieListTrailers = New MovieListTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, CByte("5"), sPreferEnglishTrailers)
+                oMovieListTrailers = New MovieListTrailers(oMovieLibrary, oLogFile, TRAILER_MOVIE_TAG, sTempFolder, sTrailerFolder, True, 5, sPreferEnglishTrailers)
         End Select
 
         'Do the search if trailer is set to download
